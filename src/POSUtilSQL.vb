@@ -814,7 +814,7 @@ Public Class POSUtilSQL
         " 0 as SaleDocumentTypeID, 0 as VoidDocumentTypeID, ptg.PayTypeGroupID, " & _
         " 0 as DefaultPayPrice, 0 as IsFixPrice, 0 as MaxNoPayInTransaction, 0 as NotCheckSamePaymentDetail, " & _
         " 0 as IsDisplayNameByOriginalPayType, 0 as PayTypeFunction, " & _
-        " 0 as IsReachMaxNoPayment, 0 as CanEditDeletePaymentInMultiple, 0 as PayTypeOrdering, 0 as ConvertPayTypeTo, 0 as EDCType " & szNewPayTypeField & "From PayType pt, PayTypeGroup ptg Where pt.TypeID IN (" & paymentType & ") AND pt.Deleted = 0 AND " & _
+        " 0 as IsReachMaxNoPayment, 0 as CanEditDeletePaymentInMultiple, 0 as PayTypeOrdering, 0 as ConvertPayTypeTo, 0 as EDCType " & strForPayGroup & "From PayType pt, PayTypeGroup ptg Where pt.TypeID IN (" & paymentType & ") AND pt.Deleted = 0 AND " & _
         "pt.PayTypeGroupID <> 0 AND  pt.PayTypeGroupID = ptg.PayTypeGroupID AND ptg.LangID = " & langID & szPayTypeGroup
 
         szQuery = szQuery & " Order by PayTypeGroupID, PayTypeOrdering, PayTypeID, DisplayName "
