@@ -126,7 +126,7 @@ Public Class POSDocumentIDSQL
                             Case 0
                                 strSQL = "Select Max(DocumentID) as MaxDocID, Count(DocumentID) as RowCount From Document Where ShopID = " & docShopID & " AND DocumentID < " & BASE_ORDER_ID
                             Case 1
-                                strSQL = "Select Max(DocumentID) as MaxDocID, Count(DocumentID) as RowCount From Document Where ShopID = " & docShopID & " AND DocumentID < " & BASE_ORDER_ID
+                                strSQL = "Select Max(DocumentBatchID) as MaxDocID, Count(DocumentBatchID) as RowCount From DocumentBatch Where ShopID = " & docShopID & " AND DocumentBatchID < " & BASE_ORDER_ID
                             Case 2
                                 strSQL = "Select Max(TemplateID) as MaxDocID, Count(TemplateID) as RowCount From DocumentTemplate Where TemplateShopID = " & docShopID & " AND TemplateID < " & BASE_ORDER_ID
                             Case Else

@@ -32,7 +32,7 @@ CREATE TABLE ActionDataLog (
   ActionStaffID INT NOT NULL DEFAULT 0,
   ActionTime DATETIME NULL,
   ActionType INT NOT NULL DEFAULT 0,
-  ActionUDID INT NOT NULL DEFAULT 0,
+  ActionUDID VARCHAR(50) NULL,
   KeyID1 INT NOT NULL DEFAULT 0,
   KeyID2 INT NOT NULL DEFAULT 0,
   KeyID3 INT NOT NULL DEFAULT 0,
@@ -61,7 +61,7 @@ CREATE TABLE ChangeReturnTransactionLink (
   FromComputerID INT NOT NULL DEFAULT 0,
   FromTransactionID INT NOT NULL DEFAULT 0,
   ShopID INT NOT NULL DEFAULT 0,
-  UpdateDate DATE NULL
+  UpdateDate DATETIME NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE Commission (
@@ -125,11 +125,13 @@ CREATE TABLE DepositTransaction (
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE Document (
-  DocumentID INT NOT NULL DEFAULT 0
+  DocumentID INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE DocumentBatch (
-  DocumentBatchID INT NOT NULL DEFAULT 0
+  DocumentBatchID INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE DocumentTemplate (
@@ -160,7 +162,7 @@ CREATE TABLE EPrintFullTaxInvoiceDetail (
   TotalSalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
   TransactionExcludeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
   TransactionVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
-  UpdateDate DATE NULL
+  UpdateDate DATETIME NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE EPrintReceiptDetail (
@@ -219,7 +221,7 @@ CREATE TABLE EPrintReceiptTransactionDetail (
   TransactionExcludeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
   TransactionID INT NOT NULL DEFAULT 0,
   TransactionVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
-  UpdateDate DATE NULL
+  UpdateDate DATETIME NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE ExchangeRate_Currency (
@@ -484,7 +486,16 @@ CREATE TABLE Members (
   MemberZipCode VARCHAR(255) NULL,
   ReNewMemberID INT NOT NULL DEFAULT 0,
   UpdateBy INT NOT NULL DEFAULT 0,
-  UpdateDate DATE NULL
+  UpdateDate DATETIME NULL,
+  InsertAtProductLevelID INT NOT NULL DEFAULT 0,
+  InsertAtProductLevelCode VARCHAR(255) NULL,
+  InsertAtProductLevelName VARCHAR(255) NULL,
+  UpdateAtProductLevelID INT NOT NULL DEFAULT 0,
+  UpdateAtProductLevelCode VARCHAR(255) NULL,
+  UpdateAtProductLevelName VARCHAR(255) NULL,
+  ActivateAtProductLevelID INT NOT NULL DEFAULT 0,
+  ActivateAtProductLevelCode VARCHAR(255) NULL,
+  ActivateAtProductLevelName VARCHAR(255) NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE OrderCommentLinkFront (
@@ -641,7 +652,7 @@ CREATE TABLE OtherIncomeType (
 
 CREATE TABLE OutOfStockProduct (
   CurrentStock DECIMAL(18,4) NOT NULL DEFAULT 0,
-  UpdateDate DATE NULL,
+  UpdateDate DATETIME NULL,
   UpdateStaffID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
@@ -927,7 +938,7 @@ CREATE TABLE SyncDataLogFront (
   SyncSuccess TINYINT NOT NULL DEFAULT 0,
   SyncTime DATETIME NULL,
   SyncType INT NOT NULL DEFAULT 0,
-  UpdateDate DATE NULL
+  UpdateDate DATETIME NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE TableNo (
@@ -998,7 +1009,7 @@ CREATE TABLE VoucherDetail (
 
 CREATE TABLE Vouchers (
   ComputerID INT NOT NULL DEFAULT 0,
-  UpdateDate DATE NULL,
+  UpdateDate DATETIME NULL,
   Used TINYINT NOT NULL DEFAULT 0,
   VoucherID INT NOT NULL DEFAULT 0,
   VoucherTypeID INT NOT NULL DEFAULT 0
@@ -1009,7 +1020,7 @@ CREATE TABLE WebOrderingAPI_OrderingCodeForQROrdering (
   SaleDate DATE NULL,
   ShopID INT NOT NULL DEFAULT 0,
   TableID INT NOT NULL DEFAULT 0,
-  UpdateDate DATE NULL
+  UpdateDate DATETIME NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE WebOrderingAPI_RequestForQROrdering (
