@@ -79,7 +79,7 @@ Public Class POSManagePriceAndDiscountSQL
 
         ' OrderingNo sets the display order: vouchers 1, N-price 2, member 3, staff 4, coupons 5,
         ' then by promotion TypeID.
-        sql = sql & " Order by OrderingNo, pp.TypeID "
+        sql = sql & " Order by OrderingNo, TypeID "
         Return dbUtil.List(sql, objCnn)
     End Function
 
@@ -179,7 +179,7 @@ Public Class POSManagePriceAndDiscountSQL
 		sql = sql & " UNION Select 1 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(UsedAmount) as DiscountPrice From VoucherDetail vd, " & voucherTableName & " pv, PromotionPriceGroup pp Where pv.PriceGroupID = pp.PriceGroupID AND pv.VoucherTypeID = vd.VoucherTypeID AND vd.TypeID = 5 AND  pv.TransactionID = " & splitTransID & " AND pv.ComputerID = " & splitTransComID & " Group by pp.PromotionPriceName, pp.TypeID "
 		sql = sql & " UNION Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & condition & " od, " & calculateTempTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & otherCondition & " AND  od.OrderStatusID IN (" & _
 					1 & "," & 5 & ") AND od.PromotionNPriceID = pp.PriceGroupID AND od.PromotionNPriceID <> 0 Group by pp.PromotionPriceName, pp.TypeID "
-		sql = sql & " Order by OrderingNo, pp.TypeID "
+		sql = sql & " Order by OrderingNo, TypeID "
         Return dbUtil.List(sql, objCnn)
     End Function
     ''' <summary>
