@@ -76,12 +76,12 @@ Public Class POSMemberStaff
     Public Shared Function GetMemberDetail(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal memberFirstName As String, ByVal memberLastName As String) As DataTable
         Dim strSQL As String
 
-        strSQL = "Select * From Members " & _
+        strSQL = "Select m.* From Members m, MemberGroup mg " & _
                  "Where MemberFirstName = '" & _
                         ReplaceSuitableStringForSQL(memberFirstName) & "' " & _
                  "AND   MemberLastName = '" & _
                         ReplaceSuitableStringForSQL(memberLastName) & "' " & _
-                 "AND   MemberGroupID = mg.MemberGroupID " & _
+                 "AND   m.MemberGroupID = mg.MemberGroupID " & _
                  "AND m.Deleted = 0"
 
         Return dbUtil.List(strSQL, objCnn)
