@@ -152,8 +152,8 @@ Public Class POSManageTransactionHistory
     Public Shared Function InsertDeleteOrderHistory(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal transID As Integer, ByVal comID As Integer, ByVal orderDetailID() As Integer, ByVal delStaffID As Integer, _
                                             ByVal delComID As Integer, ByVal delTableID As Integer, ByVal delDateTime As Date, ByVal deleteFunction As Integer, ByVal delNote As String) As Integer
         Dim dt As New DataTable
-        ' With an empty table, the OrderDateTime column is never written. Whether the amount
-        ' lookup runs depends on IsFieldNameExist alone.
+        ' With an empty table, the OrderDateTime column is never written and the amount lookup
+        ' does not run, so the deleted amount is also used as OrderAmount.
         InsertDeleteOrderHistory(dbUtil, objCnn, objTrans, dt, transID, comID, orderDetailID, delStaffID, _
                                             delComID, delTableID, delDateTime, deleteFunction, delNote)
     End Function
@@ -237,7 +237,7 @@ Public Class POSManageTransactionHistory
         'with OrderDetailGarbage
         ' if  ProductID > 0 then
         ' list out order< Query sum order  > .. if orderAmount > amount in Garbage then that's orderAmount else Amount in Garbage
-        If POSUtilSQL.IsFieldNameExist(dtChangeDetailField, "OrderDateTime") = True Then
+        If dtChangeDetailField.Rows.Count > 0 AndAlso POSUtilSQL.IsFieldNameExist(dtChangeDetailField, "OrderDateTime") = True Then
             'get order time, some time, Changing table, will be lost
             sOrderDetailList = "" : sOtherProductNameList = ""
             For i = 0 To dt.Rows.Count - 1

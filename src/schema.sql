@@ -275,7 +275,9 @@ CREATE TABLE HistoryOfChangeDetailSubmitOrder (
   ProductPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
   StaffID INT NOT NULL DEFAULT 0,
   TableID INT NOT NULL DEFAULT 0,
-  TransactionID INT NOT NULL DEFAULT 0
+  TransactionID INT NOT NULL DEFAULT 0,
+  OrderDateTime DATETIME NULL,
+  HistoryNote VARCHAR(255) NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE HistoryOfChangeMemberCode (
@@ -361,7 +363,11 @@ CREATE TABLE HistoryOfMoveOrderDetail (
   ToOrderDetailID INT NOT NULL DEFAULT 0,
   ToTableID INT NOT NULL DEFAULT 0,
   ToTransactionID INT NOT NULL DEFAULT 0,
-  TransactionID INT NOT NULL DEFAULT 0
+  TransactionID INT NOT NULL DEFAULT 0,
+  ProductPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OrderDateTime DATETIME NULL,
+  ToTransactionOriginalAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  HistoryNote VARCHAR(255) NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE HistoryOfMoveTable (
@@ -374,7 +380,10 @@ CREATE TABLE HistoryOfMoveTable (
   ToComputerID INT NOT NULL DEFAULT 0,
   ToTableID INT NOT NULL DEFAULT 0,
   ToTransactionID INT NOT NULL DEFAULT 0,
-  TransactionID INT NOT NULL DEFAULT 0
+  TransactionID INT NOT NULL DEFAULT 0,
+  TotalPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OpenTime DATETIME NULL,
+  HistoryNote VARCHAR(255) NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE HistoryOfPrintBillDetail (
@@ -511,7 +520,8 @@ CREATE TABLE OrderCommentLinkFront (
   CommentForOrderID INT NOT NULL DEFAULT 0,
   ComputerID INT NOT NULL DEFAULT 0,
   ProductSetType INT NOT NULL DEFAULT 0,
-  TransactionID INT NOT NULL DEFAULT 0
+  TransactionID INT NOT NULL DEFAULT 0,
+  OrderDetailID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE OrderDetailFront (
@@ -848,7 +858,10 @@ CREATE TABLE Products (
   ProductExpireDateTime DATETIME NULL,
   ProductOrdering INT NOT NULL DEFAULT 0,
   ProductSet INT NOT NULL DEFAULT 0,
-  RequireAddAmountForProduct TINYINT NOT NULL DEFAULT 0
+  RequireAddAmountForProduct TINYINT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  ProductCode VARCHAR(255) NULL,
+  ProductName VARCHAR(255) NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE ProgramPropertyValue (
@@ -1079,7 +1092,13 @@ CREATE TABLE OrderDetail (
   TransactionID INT NOT NULL DEFAULT 0,
   ComputerID INT NOT NULL DEFAULT 0,
   OrderStatusID INT NOT NULL DEFAULT 0,
-  PromotionNPriceID INT NOT NULL DEFAULT 0
+  PromotionNPriceID INT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  ProductSetType INT NOT NULL DEFAULT 0,
+  Price DECIMAL(18,4) NOT NULL DEFAULT 0,
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  SubmitOrderDateTime DATETIME NULL,
+  OtherFoodName VARCHAR(255) NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE PayByVoucher (
