@@ -145,6 +145,7 @@ Public Class POSProductSQL
 
         previousProductID = -1
         For I = 0 To dtTable.Rows.Count - 1
+            If I >= dtTable.Rows.Count Then Exit For
             If previousProductID = dtTable.Rows(I)("ProductID") Then
                 dtTable.Rows.RemoveAt(I)
                 I = I - 1
@@ -248,7 +249,7 @@ Public Class POSProductSQL
                     " LEFT OUTER JOIN FavoriteProducts f ON p.ProductID = f.ProductID AND f.ComputerType= 2 " & _
                     "Where pc.ProductID = " & productID & " AND p.Deleted = 0 AND pc.SaleMode = " & (saleMode) & " AND pc.PGroupID = " & pGroupID & " AND " & _
                     " (p.ProductExpireDateTime >= " & strSaleDate & " OR p.ProductExpireDateTime IS NULL) " & _
-                    "Order by f.ButtonOrder, pc.Ordering, p.ProductOrdering, p.ProductName "
+                    "Order by ButtonOrder, pc.Ordering, p.ProductOrdering, p.ProductName "
 
         dtTable = dbUtil.List(strSQL, objCnn)
         Return dtTable
@@ -376,7 +377,7 @@ Public Class POSProductSQL
         End If
 
         If groupOfProductGroupID <> "" Then
-            strPorductGroupID = " AND ProductGroupID IN (" & groupOfProductGroupID & ") "
+            strPorductGroupID = " AND pg.ProductGroupID IN (" & groupOfProductGroupID & ") "
         Else
             strPorductGroupID = " "
         End If
@@ -396,7 +397,7 @@ Public Class POSProductSQL
 
         If dtTable.Rows.Count = 0 Then
             strSQL = "SELECT ProductGroupID as GroupID, ProductGroupCode as GroupCode, ProductGroupName as GroupName " & _
-                    "FROM ProductGroup " & _
+                    "FROM ProductGroup pg " & _
                     "Where ProductLevelID = " & shopID & _
                     " And Deleted = 0 AND ProductGroupActivate = 1 AND  IsComment = 0 " & strTakeAway & strPorductGroupID & _
                     "Order by " & orderBy
@@ -685,6 +686,7 @@ Public Class POSProductSQL
 
         previousProductID = 0
         For I = 0 To dtTable.Rows.Count - 1
+            If I >= dtTable.Rows.Count Then Exit For
             If previousProductID = dtTable.Rows(I)("ProductID") Then
                 dtTable.Rows.RemoveAt(I)
                 I = I - 1
@@ -780,6 +782,7 @@ Public Class POSProductSQL
 
         previousProductID = 0
         For I = 0 To dtTable.Rows.Count - 1
+            If I >= dtTable.Rows.Count Then Exit For
             If previousProductID = dtTable.Rows(I)("ProductID") Then
                 dtTable.Rows.RemoveAt(I)
                 I = I - 1
@@ -867,6 +870,7 @@ Public Class POSProductSQL
 
         previousProductID = 0
         For I = 0 To dtTable.Rows.Count - 1
+            If I >= dtTable.Rows.Count Then Exit For
             If previousProductID = dtTable.Rows(I)("ProductID") Then
                 dtTable.Rows.RemoveAt(I)
                 I = I - 1
