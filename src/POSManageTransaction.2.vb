@@ -138,7 +138,7 @@ Partial Public Class POSManageTransaction
                                                               ByVal memberPriceID As Integer) As Integer
         Dim sqlStr As String
         sqlStr = "Update OrderTransactionFront Set OpenStaffID = " & staffID & ", OpenTime = " & openTime & ", TransactionStatusID = 1, SaleMode = " & saleMode & _
-                 ", NoCustomer = " & noCustomer & ", NoCustomerWhenOpen = " & noCustomer & ", SaleDate = " & saleDate & ", TableID = " & tableID & ", ShopID = " & shopID & _
+                 ", NoCustomer = " & noCustomer & ", NoCustomerWhenOpen = " & noCustomer & ", SaleDate = " & FormatDateForMySQL(saleDate) & ", TableID = " & tableID & ", ShopID = " & shopID & _
                  ", MemberDiscountID = " & memberID & ", MemberPriceGroupID = " & memberPriceID & " Where TransactionID = " & transID & " AND ComputerID = " & transComID
         Return dbUtil.sqlExecute(sqlStr, objCnn)
     End Function

@@ -88,7 +88,8 @@ CREATE TABLE ComputerName (
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE Delivery_CustomerAddress (
-  AddressID INT NOT NULL DEFAULT 0
+  AddressID INT NOT NULL DEFAULT 0,
+  AddressName VARCHAR(255) NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE DepositOrderCommentDetailLink (
@@ -124,7 +125,9 @@ CREATE TABLE DepositOtherIncomeDetail (
 
 CREATE TABLE DepositTransaction (
   ComputerID INT NOT NULL DEFAULT 0,
-  TransactionID INT NOT NULL DEFAULT 0
+  TransactionID INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  TransactionName VARCHAR(255) NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE Document (
@@ -415,7 +418,8 @@ CREATE TABLE HistoryOfSkipCalculateSCDetail (
 
 CREATE TABLE KDS_OrderProcessDetailFront (
   ComputerID INT NOT NULL DEFAULT 0,
-  TransactionID INT NOT NULL DEFAULT 0
+  TransactionID INT NOT NULL DEFAULT 0,
+  OrderDetailID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE KDS_SaleModePropertySetting (
@@ -538,7 +542,7 @@ CREATE TABLE OrderDetailFront (
   LastComputerID INT NOT NULL DEFAULT 0,
   LastTransactionID INT NOT NULL DEFAULT 0,
   MinimumPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
-  NoPrintBill INT NOT NULL DEFAULT 0,
+  NoPrintBill TINYINT NOT NULL DEFAULT 0,
   OrderComputerID INT NOT NULL DEFAULT 0,
   OrderDetailID INT NOT NULL DEFAULT 0,
   OrderStaffID INT NOT NULL DEFAULT 0,
@@ -562,7 +566,10 @@ CREATE TABLE OrderDetailFront (
   SubmitOrderDateTime DATETIME NULL,
   TransactionID INT NOT NULL DEFAULT 0,
   VATType INT NOT NULL DEFAULT 0,
-  VoidStaffID INT NOT NULL DEFAULT 0
+  VoidStaffID INT NOT NULL DEFAULT 0,
+  TotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OrderGroupID INT NOT NULL DEFAULT 0,
+  ProductTotalPriceRoundingType INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE OrderDetailPriceCalculateTemp (
@@ -598,7 +605,38 @@ CREATE TABLE OrderTransaction (
   ReceiptYear INT NOT NULL DEFAULT 0,
   TransactionID INT NOT NULL DEFAULT 0,
   MemberPriceGroupID INT NOT NULL DEFAULT 0,
-  StaffPriceGroupID INT NOT NULL DEFAULT 0
+  StaffPriceGroupID INT NOT NULL DEFAULT 0,
+  OpenTime DATETIME NULL,
+  OpenStaffID INT NOT NULL DEFAULT 0,
+  PaidStaffID INT NOT NULL DEFAULT 0,
+  PaidTime DATETIME NULL,
+  CommStaffID INT NOT NULL DEFAULT 0,
+  OtherPercentDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OtherAmountDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionStatusID INT NOT NULL DEFAULT 0,
+  SaleMode INT NOT NULL DEFAULT 0,
+  TransactionName VARCHAR(255) NULL,
+  QueueName VARCHAR(255) NULL,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  NoCustomer INT NOT NULL DEFAULT 0,
+  NoCustomerWhenOpen INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  ShopID INT NOT NULL DEFAULT 0,
+  IsCalculateServiceCharge TINYINT NOT NULL DEFAULT 0,
+  MemberDiscountID INT NOT NULL DEFAULT 0,
+  MemberPriceDiscountID INT NOT NULL DEFAULT 0,
+  StaffDiscountID INT NOT NULL DEFAULT 0,
+  CouponDiscountID INT NOT NULL DEFAULT 0,
+  CouponDiscountTypeID INT NOT NULL DEFAULT 0,
+  CalculateProductFromMainPrice TINYINT NOT NULL DEFAULT 0,
+  HasOrder TINYINT NOT NULL DEFAULT 0,
+  TransactionNote VARCHAR(255) NULL,
+  CurrentAccessComputer INT NOT NULL DEFAULT 0,
+  TableID INT NOT NULL DEFAULT 0,
+  BeginTime DATETIME NULL,
+  EndTime DATETIME NULL,
+  BillDetailReferenceNo INT NOT NULL DEFAULT 0,
+  NoPrintBillDetail INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE OrderTransactionDeliveryDetailFront (
@@ -613,9 +651,9 @@ CREATE TABLE OrderTransactionDeliveryDetailFront (
   DeliveryAddressNumber VARCHAR(255) NULL,
   DeliveryBuildingNo VARCHAR(255) NULL,
   DeliveryCity VARCHAR(255) NULL,
-  DeliveryCountry VARCHAR(255) NULL,
+  DeliveryCountry INT NOT NULL DEFAULT 0,
   DeliveryCustomerID INT NOT NULL DEFAULT 0,
-  DeliveryDate DATE NULL,
+  DeliveryDate DATETIME NULL,
   DeliveryDistrict VARCHAR(255) NULL,
   DeliveryFloor VARCHAR(255) NULL,
   DeliveryGeneralDirection VARCHAR(255) NULL,
@@ -623,7 +661,7 @@ CREATE TABLE OrderTransactionDeliveryDetailFront (
   DeliveryMoo VARCHAR(255) NULL,
   DeliveryName VARCHAR(255) NULL,
   DeliveryNote VARCHAR(255) NULL,
-  DeliveryProvince VARCHAR(255) NULL,
+  DeliveryProvince INT NOT NULL DEFAULT 0,
   DeliveryRoomNumber VARCHAR(255) NULL,
   DeliverySoi VARCHAR(255) NULL,
   DeliveryStatus INT NOT NULL DEFAULT 0,
@@ -638,7 +676,7 @@ CREATE TABLE OrderTransactionDeliveryDetailFront (
 
 CREATE TABLE OrderTransactionFront (
   BeginTime DATETIME NULL,
-  BillDetailReferenceNo VARCHAR(255) NULL,
+  BillDetailReferenceNo INT NOT NULL DEFAULT 0,
   CloseComputerID INT NOT NULL DEFAULT 0,
   ComputerID INT NOT NULL DEFAULT 0,
   Deleted TINYINT NOT NULL DEFAULT 0,
@@ -659,7 +697,24 @@ CREATE TABLE OrderTransactionFront (
   TransactionID INT NOT NULL DEFAULT 0,
   TransactionName VARCHAR(255) NULL,
   TransactionStatusID INT NOT NULL DEFAULT 0,
-  StaffPriceGroupID INT NOT NULL DEFAULT 0
+  StaffPriceGroupID INT NOT NULL DEFAULT 0,
+  PaidStaffID INT NOT NULL DEFAULT 0,
+  PaidTime DATETIME NULL,
+  CommStaffID INT NOT NULL DEFAULT 0,
+  OtherPercentDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OtherAmountDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  QueueName VARCHAR(255) NULL,
+  IsCalculateServiceCharge TINYINT NOT NULL DEFAULT 0,
+  MemberPriceDiscountID INT NOT NULL DEFAULT 0,
+  StaffDiscountID INT NOT NULL DEFAULT 0,
+  CouponDiscountID INT NOT NULL DEFAULT 0,
+  CouponDiscountTypeID INT NOT NULL DEFAULT 0,
+  CalculateProductFromMainPrice TINYINT NOT NULL DEFAULT 0,
+  HasOrder TINYINT NOT NULL DEFAULT 0,
+  TransactionNote VARCHAR(255) NULL,
+  CurrentAccessComputer INT NOT NULL DEFAULT 0,
+  TableID INT NOT NULL DEFAULT 0,
+  NoPrintBillDetail INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE OrderTransactionFullTaxInvoice (
@@ -997,13 +1052,14 @@ CREATE TABLE TableNo (
   Deleted TINYINT NOT NULL DEFAULT 0,
   TableName VARCHAR(255) NULL,
   TableNumber INT NOT NULL DEFAULT 0,
-  ZoneID INT NOT NULL DEFAULT 0
+  ZoneID INT NOT NULL DEFAULT 0,
+  TableID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE TableNoForOrder (
   ComputerID INT NOT NULL DEFAULT 0,
   HistoryTrack INT NOT NULL DEFAULT 0,
-  InputID INT NOT NULL DEFAULT 0,
+  InputID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   TableNo INT NOT NULL DEFAULT 0,
   TransactionID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
@@ -1119,7 +1175,34 @@ CREATE TABLE OrderDetail (
   Price DECIMAL(18,4) NOT NULL DEFAULT 0,
   Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
   SubmitOrderDateTime DATETIME NULL,
-  OtherFoodName VARCHAR(255) NULL
+  OtherFoodName VARCHAR(255) NULL,
+  SaleMode INT NOT NULL DEFAULT 0,
+  RetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  MinimumPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  Comment VARCHAR(255) NULL,
+  OtherProductGroupID INT NOT NULL DEFAULT 0,
+  DiscountAllow TINYINT NOT NULL DEFAULT 0,
+  LastTransactionID INT NOT NULL DEFAULT 0,
+  LastComputerID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  PrinterID INT NOT NULL DEFAULT 0,
+  PrintGroup INT NOT NULL DEFAULT 0,
+  PromotionPriceID INT NOT NULL DEFAULT 0,
+  OrderStaffID INT NOT NULL DEFAULT 0,
+  OrderComputerID INT NOT NULL DEFAULT 0,
+  OrderTableID INT NOT NULL DEFAULT 0,
+  VoidStaffID INT NOT NULL DEFAULT 0,
+  VATType INT NOT NULL DEFAULT 0,
+  NoPrintBill TINYINT NOT NULL DEFAULT 0,
+  StaffID INT NOT NULL DEFAULT 0,
+  SubRoomID INT NOT NULL DEFAULT 0,
+  StartTime DATETIME NULL,
+  DurationTime INT NOT NULL DEFAULT 0,
+  HasServiceCharge TINYINT NOT NULL DEFAULT 0,
+  PrintStatus INT NOT NULL DEFAULT 0,
+  OrderGroupID INT NOT NULL DEFAULT 0,
+  ProductTotalPriceRoundingType INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE PayByVoucher (
@@ -1163,4 +1246,63 @@ CREATE TABLE MemberDepartment (
   DepartmentID INT NOT NULL DEFAULT 0,
   DepartmentName VARCHAR(255) NULL,
   Ordering INT NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE OrderTransactionOrderAPIFront (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  OrderAPIReference VARCHAR(255) NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE OrderTransactionOrderAPI (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  OrderAPIReference VARCHAR(255) NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE SplitOrderTransactionFront (
+  SplitTransactionID INT NOT NULL DEFAULT 0,
+  SplitComputerID INT NOT NULL DEFAULT 0,
+  SplitTransactionStatusID INT NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE SplitOrderTransaction (
+  SplitTransactionID INT NOT NULL DEFAULT 0,
+  SplitComputerID INT NOT NULL DEFAULT 0,
+  SplitTransactionStatusID INT NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE OrderTransactionDeliveryDetail (
+  AreaLV1ID INT NOT NULL DEFAULT 0,
+  AreaLV2ID INT NOT NULL DEFAULT 0,
+  AreaLV3ID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  DeliveryAddress1 VARCHAR(255) NULL,
+  DeliveryAddress2 VARCHAR(255) NULL,
+  DeliveryAddressArea VARCHAR(255) NULL,
+  DeliveryAddressName VARCHAR(255) NULL,
+  DeliveryAddressNumber VARCHAR(255) NULL,
+  DeliveryBuildingNo VARCHAR(255) NULL,
+  DeliveryCity VARCHAR(255) NULL,
+  DeliveryCountry INT NOT NULL DEFAULT 0,
+  DeliveryCustomerID INT NOT NULL DEFAULT 0,
+  DeliveryDate DATETIME NULL,
+  DeliveryDistrict VARCHAR(255) NULL,
+  DeliveryFloor VARCHAR(255) NULL,
+  DeliveryGeneralDirection VARCHAR(255) NULL,
+  DeliveryMobile VARCHAR(255) NULL,
+  DeliveryMoo VARCHAR(255) NULL,
+  DeliveryName VARCHAR(255) NULL,
+  DeliveryNote VARCHAR(255) NULL,
+  DeliveryProvince INT NOT NULL DEFAULT 0,
+  DeliveryRoomNumber VARCHAR(255) NULL,
+  DeliverySoi VARCHAR(255) NULL,
+  DeliveryStatus INT NOT NULL DEFAULT 0,
+  DeliveryTelephone VARCHAR(255) NULL,
+  DeliveryZipCode VARCHAR(255) NULL,
+  MemberID INT NOT NULL DEFAULT 0,
+  OrderDateTime DATETIME NULL,
+  QuoteTime DATETIME NULL,
+  SaleMode INT NOT NULL DEFAULT 0,
+  TransactionID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
