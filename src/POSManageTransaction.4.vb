@@ -172,9 +172,9 @@ Partial Public Class POSManageTransaction
             End If
             transInfo = dbUtil.List(strSQL, objCnn, objTrans)
             ' NewID is NULL when nothing matches, so the count is checked first and the first
-            ' number of a period is 1.
+            ' number of a period is the start plus one: 1, or day*10000+1 with daily reset.
             If transInfo.Rows(0).Item("NumRow") = 0 Then
-                newID = 1
+                newID = newID + 1
             Else
                 newID = transInfo.Rows(0).Item("NewID")
             End If

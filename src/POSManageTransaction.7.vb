@@ -330,13 +330,13 @@ Partial Public Class POSManageTransaction
 
             ' These document types keep their counter per shop. productLevelID is stored in the
             ' ComputerID column of the counter table, and the seed query filters detail rows by
-            ' ShopID.
+            ' ProductLevelID, where TransactionToReportedDB_InsertNewPickTransactionDetail keeps the shop.
             Case 5, 7
                 'Pick Desn, Pick Trans, Purchase Person Return
                 sSQL = "Select MaxReceiptID From PickTransactionMaxReceiptID Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & receiptMonthX & " AND  DocType = " & receiptHeaderID & " AND ComputerID = " & productLevelID
                 dtTable = dbUtil.List(sSQL, objCnn, objTrans)
                 If dtTable.Rows.Count = 0 Then
-                    sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID & " AND ShopID = " & productLevelID
+                    sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID & " AND ProductLevelID = " & productLevelID
                     If resetReceiptType = 1 Then
                         'Reset By Day
                         sSQL = sSQL & " AND SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(saleDate)
@@ -360,7 +360,7 @@ Partial Public Class POSManageTransaction
                 sSQL = "Select MaxReceiptID From PickTransactionMaxReceiptID Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & receiptMonthX & " AND  DocType = " & receiptHeaderID & " AND ComputerID = " & productLevelID
                 dtTable = dbUtil.List(sSQL, objCnn, objTrans)
                 If dtTable.Rows.Count = 0 Then
-                    sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID & " AND ShopID = " & productLevelID
+                    sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID & " AND ProductLevelID = " & productLevelID
                     If resetReceiptType = 1 Then
                         'Reset By Day
                         sSQL = sSQL & " AND SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(saleDate)
