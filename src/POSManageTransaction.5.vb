@@ -38,9 +38,8 @@ Partial Public Class POSManageTransaction
         Dim prefixPosition As Integer
         ' The suffix is the POS computer id plus the time to the millisecond. For example,
         ' computer 3 at 14:05:09.123 gives "3_140509123" and the table CurrentOrder3_140509123.
-        ' Group queries join SelectTransactionForOrder with this same suffix, so that table must
-        ' already exist under the identical name and list the TransactionID and ComputerID pairs
-        ' to read.
+        ' Group queries join SelectTransactionForOrder<posComID>, the table the group callers
+        ' create, which lists the TransactionID and ComputerID pairs to read.
         Dim tableName As String = posComID & "_" & Format(Now, "HHmmssfff")
 
         ' Check whether OrderDetailFront has an OrderGroupID column. If it has none, or the source
@@ -240,7 +239,7 @@ Partial Public Class POSManageTransaction
                         productNameField & " as ProductName, " &
                         productScreenNameField &
                         " s.PositionPrefix, s.PrefixText " &
-                        "From SelectTransactionForOrder" & tableName & " ot, " & orderTable & " od, Products p, SaleMode s " &
+                        "From SelectTransactionForOrder" & posComID & " ot, " & orderTable & " od, Products p, SaleMode s " &
                         "Where od.ProductSetType IN (" & productNo & ") AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID AND " &
                         " od.ProductID = p.ProductID AND od.ProductID <> 0 AND od.Deleted = 0 AND s.SaleModeID = od.SaleMode " &
@@ -248,7 +247,7 @@ Partial Public Class POSManageTransaction
                         "Select od.TransactionID, od.ComputerID, od.OrderDetailID, od.ProductSetType, '' as ProductCode, od.OtherFoodName as ProductName, " &
                         " od.OtherFoodName as ProductScreenName, od.OtherFoodName as ProductName1, od.OtherFoodName as ProductName2, od.OtherFoodName as ProductName3, " &
                         " 0 as PositionPrefix, '' as PrefixText " &
-                        "From SelectTransactionForOrder" & tableName & " ot, " & orderTable & " od " &
+                        "From SelectTransactionForOrder" & posComID & " ot, " & orderTable & " od " &
                         "Where od.Deleted = 0 AND" &
                         " od.ProductID = 0 AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID" &
@@ -258,7 +257,7 @@ Partial Public Class POSManageTransaction
                         productNameField & " as ProductName, " &
                         productScreenNameField &
                         " s.PositionPrefix, s.PrefixText " &
-                        "From SelectTransactionForOrder" & tableName & " ot, " & orderTable & " od, Products p, SaleMode s " &
+                        "From SelectTransactionForOrder" & posComID & " ot, " & orderTable & " od, Products p, SaleMode s " &
                         "Where od.ProductSetType IN (" & productNo & ") AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID AND " &
                         " od.ProductID = p.ProductID AND od.ProductID <> 0 AND s.SaleModeID = " & 4 &
@@ -266,7 +265,7 @@ Partial Public Class POSManageTransaction
                         "Select od.TransactionID, od.ComputerID, od.DepositOrderID as OrderDetailID, od.ProductSetType, '' as ProductCode, od.OtherProductName as ProductName, " &
                         " od.OtherFoodName as ProductScreenName, od.OtherFoodName as ProductName1, od.OtherFoodName as ProductName2, od.OtherFoodName as ProductName3, " &
                         " 0 as PositionPrefix, '' as PrefixText " &
-                        "From SelectTransactionForOrder" & tableName & " ot, " & orderTable & " od " &
+                        "From SelectTransactionForOrder" & posComID & " ot, " & orderTable & " od " &
                         "Where od.ProductID = 0 AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID" &
                         " Order by TransactionID, ComputerID, OrderDetailID DESC "
@@ -278,7 +277,7 @@ Partial Public Class POSManageTransaction
                         productNameField & " as ProductName, " &
                         productScreenNameField &
                         " oc.CommentForOrderID, s.PositionPrefix, s.PrefixText, p.RequireAddAmountForProduct " &
-                        "From SelectTransactionForOrder" + tableName & " ot, " & "OrderDetailFront" & " od, Products p, OrderCommentLinkFront oc, SaleMode s " &
+                        "From SelectTransactionForOrder" & posComID & " ot, " & "OrderDetailFront" & " od, Products p, OrderCommentLinkFront oc, SaleMode s " &
                         "Where " &
                         "od.OrderDetailID = oc.OrderDetailID AND " &
                         " od.TransactionID = oc.TransactionID AND od.ComputerID = oc.ComputerID AND " &
@@ -290,7 +289,7 @@ Partial Public Class POSManageTransaction
                         productNameField & " as ProductName, " &
                         productScreenNameField &
                         " oc.CommentForOrderID, s.PositionPrefix, s.PrefixText, p.RequireAddAmountForProduct " &
-                        "From SelectTransactionForOrder" + tableName & " ot, " & "DepositOrderDetail od, Products p, DepositOrderCommentDetailLink oc, SaleMode s " &
+                        "From SelectTransactionForOrder" & posComID & " ot, " & "DepositOrderDetail od, Products p, DepositOrderCommentDetailLink oc, SaleMode s " &
                         "Where " &
                         "od.DepositOrderID = oc.OrderDetailID AND " &
                         " od.TransactionID = oc.TransactionID AND od.ComputerID = oc.ComputerID AND " &
@@ -334,7 +333,7 @@ Partial Public Class POSManageTransaction
 
             ' The lookup is skipped when no comments were found at all.
             If dtSelectComment.Rows.Count > 0 Then
-                drSelectedCommentOrderDetail = dtSelectComment.Select("CommentForOrderID = " & dtSelect.Rows(i).Item("OrderDetailID"))
+                drSelectedCommentOrderDetail = dtSelectComment.Select("CommentForOrderID = " & dtSelect.Rows(i).Item("OrderDetailID") & " AND TransactionID = " & dtSelect.Rows(i).Item("TransactionID") & " AND ComputerID = " & dtSelect.Rows(i).Item("ComputerID"))
                 ' Start at 1 because the parent line took sub-order 0.
                 k = 1
                 For l = 0 To drSelectedCommentOrderDetail.Length - 1
@@ -378,10 +377,11 @@ Partial Public Class POSManageTransaction
                                   productNameField & " as ProductName, " &
                                   productScreenNameField &
                                   " s.PositionPrefix, s.PrefixText " &
-                                  "From SelectTransactionForOrder" + tableName & " ot, " &
+                                  "From SelectTransactionForOrder" & posComID & " ot, " &
                                   comboOrderTable & " osp, " & orderTable & " od, Products p, SaleMode s " &
                                   "Where osp.TransactionID = ot.TransactionID AND osp.ComputerID = ot.ComputerID AND " &
                                   " osp.OrderLinkID = " & dtSelect.Rows(i).Item("OrderDetailID") &
+                                  " AND osp.TransactionID = " & dtSelect.Rows(i).Item("TransactionID") & " AND osp.ComputerID = " & dtSelect.Rows(i).Item("ComputerID") &
                                   " AND osp.ProductID = p.ProductID AND " &
                                   " osp.TransactionID = od.TransactionID AND osp.ComputerID = od.ComputerID AND osp.OrderDetailID = od.OrderDetailID AND " &
                                   " od.SaleMode = s.SaleModeID " &
@@ -391,10 +391,11 @@ Partial Public Class POSManageTransaction
                                   productNameField & " as ProductName, " &
                                   productScreenNameField &
                                   " s.PositionPrefix, s.PrefixText " &
-                                  "From SelectTransactionForOrder" + tableName & " ot, " &
+                                  "From SelectTransactionForOrder" & posComID & " ot, " &
                                   comboOrderTable & " osp, " & orderTable & " od, Products p, SaleMode s " &
                                   "Where osp.TransactionID = ot.TransactionID AND osp.ComputerID = ot.ComputerID AND " &
                                   " osp.OrderLinkID = " & dtSelect.Rows(i).Item("OrderDetailID") &
+                                  " AND osp.TransactionID = " & dtSelect.Rows(i).Item("TransactionID") & " AND osp.ComputerID = " & dtSelect.Rows(i).Item("ComputerID") &
                                   " AND osp.ProductID = p.ProductID AND " &
                                   " osp.TransactionID = od.TransactionID AND osp.ComputerID = od.ComputerID AND osp.OrderDetailID = od.DepositOrderID AND " &
                                   " s.SaleModeID = " & 4 & " " &
@@ -419,7 +420,7 @@ Partial Public Class POSManageTransaction
                         ' The sub-order counter runs on across children and their comments, so
                         ' they interleave. For example: parent 0, child A 1, its two comments 2
                         ' and 3, child B 4.
-                        drSelectedCommentOrderDetail = dtSelectComment.Select("CommentForOrderID = " & dtProductTemp.Rows(l).Item("OrderDetailID"))
+                        drSelectedCommentOrderDetail = dtSelectComment.Select("CommentForOrderID = " & dtProductTemp.Rows(l).Item("OrderDetailID") & " AND TransactionID = " & dtProductTemp.Rows(l).Item("TransactionID") & " AND ComputerID = " & dtProductTemp.Rows(l).Item("ComputerID"))
                         For m As Integer = 0 To drSelectedCommentOrderDetail.Length - 1
                             Call StringForCurrentOrderDetail(drSelectedCommentOrderDetail(m), serialNo, k, -1, 0, 1, drSelectedCommentOrderDetail(m).Item("RequireAddAmountForProduct"), drSelectedCommentOrderDetail(m).Item("CommentForOrderID"), j, sbSQL)
 

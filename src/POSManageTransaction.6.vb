@@ -33,7 +33,8 @@ Partial Public Class POSManageTransaction
                                                  ByVal langIDForProductName As Integer, ByVal langIDForProductScreenName As Integer, _
                                                  ByVal dtProductNameField As DataTable) As DataTable
         Dim orderStatusID As Integer
-        ' Reverse ordering lists return-status lines instead of normal ones.
+        ' Reverse ordering passes ReturnStatus, which ListCurrentOrderDetail takes as its sort
+        ' order: the same lines come back with OrderingNo descending.
         If isReverseOrdering Then
             orderStatusID = ProductOrderStatus.ReturnStatus
         Else
