@@ -134,7 +134,8 @@ CREATE TABLE DepositOtherIncomeDetail (
   ComputerID INT NOT NULL DEFAULT 0,
   IncomeDetailID INT NOT NULL DEFAULT 0,
   IncomeTypeID INT NOT NULL DEFAULT 0,
-  TransactionID INT NOT NULL DEFAULT 0
+  TransactionID INT NOT NULL DEFAULT 0,
+  IncomePrice DECIMAL(18,4) NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE DepositTransaction (
@@ -603,7 +604,9 @@ CREATE TABLE OrderPrepaidTopupInfoFront (
   OrderDetailID INT NOT NULL DEFAULT 0,
   SalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
   TopupAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
-  TransactionID INT NOT NULL DEFAULT 0
+  TransactionID INT NOT NULL DEFAULT 0,
+  ExpireDate DATE NULL,
+  ForSystemType INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE OrderReturnProductLinkTemp (
@@ -653,7 +656,9 @@ CREATE TABLE OrderTransaction (
   BeginTime DATETIME NULL,
   EndTime DATETIME NULL,
   BillDetailReferenceNo INT NOT NULL DEFAULT 0,
-  NoPrintBillDetail INT NOT NULL DEFAULT 0
+  NoPrintBillDetail INT NOT NULL DEFAULT 0,
+  CallForCheckBill INT NOT NULL DEFAULT 0,
+  VoidTime DATETIME NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE OrderTransactionDeliveryDetailFront (
@@ -731,7 +736,9 @@ CREATE TABLE OrderTransactionFront (
   TransactionNote VARCHAR(255) NULL,
   CurrentAccessComputer INT NOT NULL DEFAULT 0,
   TableID INT NOT NULL DEFAULT 0,
-  NoPrintBillDetail INT NOT NULL DEFAULT 0
+  NoPrintBillDetail INT NOT NULL DEFAULT 0,
+  CallForCheckBill INT NOT NULL DEFAULT 0,
+  VoidTime DATETIME NULL
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE OrderTransactionFullTaxInvoice (
@@ -775,7 +782,7 @@ CREATE TABLE PComponentGroup (
 
 CREATE TABLE PayByVoucherFront (
   ComputerID INT NOT NULL DEFAULT 0,
-  ReferenceFromTELROMEXCard VARCHAR(255) NULL,
+  ReferenceFromTELROMEXCard TINYINT NOT NULL DEFAULT 0,
   TransactionID INT NOT NULL DEFAULT 0,
   PriceGroupID INT NOT NULL DEFAULT 0,
   VoucherTypeID INT NOT NULL DEFAULT 0,
@@ -918,7 +925,8 @@ CREATE TABLE ProductLevelLinkProductGroup (
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE ProductNotOrderTogether (
-  NotTogetherProductID TINYINT NOT NULL DEFAULT 0
+  NotTogetherProductID TINYINT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE ProductPrepaidSetting (
@@ -986,7 +994,9 @@ CREATE TABLE Provinces (
 CREATE TABLE QueueItemPPC (
   QueueDate DATE NULL,
   QueueIndex INT NOT NULL DEFAULT 0,
-  ShopID INT NOT NULL DEFAULT 0
+  ShopID INT NOT NULL DEFAULT 0,
+  SaleMode INT NOT NULL DEFAULT 0,
+  QueueConfigID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE ReasonOrderDetail (
@@ -1363,5 +1373,59 @@ CREATE TABLE DepositOrderProductSetLinkDetail (
   ComputerID INT NOT NULL DEFAULT 0,
   OrderDetailID INT NOT NULL DEFAULT 0,
   OrderLinkID INT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE OrderTransactionOtherIncomeDetailFront (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  IncomeDetailID INT NOT NULL DEFAULT 0,
+  IncomeTypeID INT NOT NULL DEFAULT 0,
+  IncomePrice DECIMAL(18,4) NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE OrderTransactionOtherIncomeDetail (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  IncomeDetailID INT NOT NULL DEFAULT 0,
+  IncomeTypeID INT NOT NULL DEFAULT 0,
+  IncomePrice DECIMAL(18,4) NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE SeatNoMapping (
+  SeatID INT NOT NULL DEFAULT 0,
+  SeatName VARCHAR(255) NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE OrderGroupNoMapping (
+  GroupNo INT NOT NULL DEFAULT 0,
+  GroupName VARCHAR(255) NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE OrderLoyaltyCardFront (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  CardNo VARCHAR(255) NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE OrderLoyaltyCard (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  CardNo VARCHAR(255) NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE VSmart_OrderMasterFront (
+  POS_TransactionID INT NOT NULL DEFAULT 0,
+  POS_ComputerID INT NOT NULL DEFAULT 0,
+  CardNo VARCHAR(255) NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE VSmart_OrderMaster (
+  POS_TransactionID INT NOT NULL DEFAULT 0,
+  POS_ComputerID INT NOT NULL DEFAULT 0,
+  CardNo VARCHAR(255) NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE ProductEVoucherSetting (
   ProductID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
