@@ -6,22 +6,18 @@ Public Class BillExtrasTests
         F = fixture
     End Sub
 
-    Private Function Rows(ByVal sql As String) As String()
-        Return F.Db.List(sql, F.Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
-    End Function
-
     <Fact>
     Public Sub ChangeAndReturnBillLinks()
         F.Clear("ChangeReturnTransactionLink", "ChangeReturnOrderDetailLink")
         POSManageTransaction.InsertChangeTransactionLink(F.Db, F.Cnn, 20, 1, 10, 1, "first", 3, "'2024-03-15'", #3/15/2024 10:00:00 AM#)
         POSManageTransaction.InsertChangeTransactionLink(F.Db, F.Cnn, 20, 1, 11, 1, "Tom's", 3, "'2024-03-16'", #3/16/2024 10:00:00 AM#)
-        Assert.Equal({"11|Tom's|3"}, Rows("SELECT FromTransactionID, ChangeNote, ShopID FROM ChangeReturnTransactionLink"))
+        Assert.Equal({"11|Tom's|3"}, F.Rows("SELECT FromTransactionID, ChangeNote, ShopID FROM ChangeReturnTransactionLink"))
         POSManageTransaction.InsertChangeTransactionOrderLink(F.Db, F.Cnn, 20, 1, 1, 11, 1, "4", 7, "", 2D, 40D)
         POSManageTransaction.InsertChangeTransactionOrderLink(F.Db, F.Cnn, 20, 1, 2, 11, 1, "5", 0, "Rice", 1D, 50D)
         POSManageTransaction.InsertChangeTransactionOrderLink(F.Db, F.Cnn, 21, 1, 1, 11, 1, "6", 7, "", 1D, 20D)
-        Assert.Equal({"1|4|7||2.0000|40.0000", "2|5|0|Rice|1.0000|50.0000"}, Rows("SELECT ChangeOrderDetailID, FromOrderDetailID, ProductID, OtherProductName, Amount, SalePrice FROM ChangeReturnOrderDetailLink WHERE ChangeTransactionID = 20 ORDER BY 1"))
+        Assert.Equal({"1|4|7||2.0000|40.0000", "2|5|0|Rice|1.0000|50.0000"}, F.Rows("SELECT ChangeOrderDetailID, FromOrderDetailID, ProductID, OtherProductName, Amount, SalePrice FROM ChangeReturnOrderDetailLink WHERE ChangeTransactionID = 20 ORDER BY 1"))
         POSManageTransaction.DeleteChangeTransactionOrderLink(F.Db, F.Cnn, 20, 1)
-        Assert.Equal({"21"}, Rows("SELECT ChangeTransactionID FROM ChangeReturnOrderDetailLink"))
+        Assert.Equal({"21"}, F.Rows("SELECT ChangeTransactionID FROM ChangeReturnOrderDetailLink"))
     End Sub
 
     <Fact>
@@ -83,8 +79,8 @@ Public Class BillExtrasTests
         F.Insert("OrderTransaction", "TransactionID", 10, "ComputerID", 1)
         POSManageTransaction.UpdateNoPrintBillDetailInOrderTransaction(F.Db, F.Cnn, 10, 1, 1, 2, "'2024-03-15 10:00:00'", True)
         POSManageTransaction.UpdateNoPrintBillDetailInOrderTransaction(F.Db, F.Cnn, 10, 1, 1, 3, "'2024-03-15 10:00:00'", False)
-        Assert.Equal({"1|2|15"}, Rows("SELECT NoPrintBillDetail, CallForCheckBill, DAY(VoidTime) FROM OrderTransactionFront"))
-        Assert.Equal({"1|3|"}, Rows("SELECT NoPrintBillDetail, CallForCheckBill, VoidTime FROM OrderTransaction"))
+        Assert.Equal({"1|2|15"}, F.Rows("SELECT NoPrintBillDetail, CallForCheckBill, DAY(VoidTime) FROM OrderTransactionFront"))
+        Assert.Equal({"1|3|"}, F.Rows("SELECT NoPrintBillDetail, CallForCheckBill, VoidTime FROM OrderTransaction"))
     End Sub
 
     <Fact>
@@ -102,7 +98,7 @@ Public Class BillExtrasTests
         Assert.Equal(102, POSManageTransaction.GetAndUpdateQueueNumberForFastFood(F.Db, F.Cnn, 3, day, 1, 100, 0, False))
         POSManageTransaction.UpdateQueueNumberForFastFood(F.Db, F.Cnn, 3, day, 1, 200, 0, False)
         Assert.Equal({"3|15|1|0|200", "3|15|1|7|200", "3|15|2|0|1", "3|16|1|0|100", "4|15|1|0|100"},
-                     Rows("SELECT ShopID, DAY(QueueDate), SaleMode, QueueConfigID, QueueIndex FROM QueueItemPPC ORDER BY 1, 2, 3, 4"))
+                     F.Rows("SELECT ShopID, DAY(QueueDate), SaleMode, QueueConfigID, QueueIndex FROM QueueItemPPC ORDER BY 1, 2, 3, 4"))
         ' The bill-detail reference number is queue 90 of the day, written to the bill; the table lock is released.
         F.Insert("OrderTransactionFront", "TransactionID", 10, "ComputerID", 1)
         Assert.Equal(1, POSManageTransaction.CreateAndUpdateBillDetailReferenceNo(F.Db, F.Cnn, 10, 1, 3, day))
@@ -127,7 +123,7 @@ Public Class BillExtrasTests
             POSManageTransaction.InsertDataIntoOrderPrepaidTopupInfoFront(F.Db, F.Cnn, trans, 10, 1, 2, 5, 3, "CARD-1", 300D, 290D, 7, "NULL", 2)
             trans.Commit()
         End Using
-        Assert.Equal({"300.0000|2|"}, Rows("SELECT TopupAmount, ForSystemType, ExpireDate FROM OrderPrepaidTopupInfoFront"))
+        Assert.Equal({"300.0000|2|"}, F.Rows("SELECT TopupAmount, ForSystemType, ExpireDate FROM OrderPrepaidTopupInfoFront"))
         F.Db.sqlExecute("ALTER TABLE OrderPrepaidTopupInfoFront DROP COLUMN ForSystemType", F.Cnn)
         Try
             POSManageTransaction.InsertDataIntoOrderPrepaidTopupInfoFront(F.Db, F.Cnn, Nothing, 10, 1, 3, 5, 3, "CARD-2", 100D, 100D, 7, "NULL", 2)
@@ -185,6 +181,6 @@ Public Class BillExtrasTests
         POSManageTransaction.OrderFromWebAPI_InsertOrderingCodeForQROrdering(F.Db, F.Cnn, 5, "'2024-03-16'", 3, "NEXT", "NOW()")
         POSManageTransaction.OrderFromWebAPI_ClearOrderingCodeAndRequestForQROrdering(F.Db, F.Cnn, 3, day)
         Assert.Equal(0, POSManageTransaction.OrderFromWebAPI_GetNumberOfRequestReference(F.Db, F.Cnn, day, 3))
-        Assert.Equal({"NEXT"}, Rows("SELECT OrderingCode FROM WebOrderingAPI_OrderingCodeForQROrdering"))
+        Assert.Equal({"NEXT"}, F.Rows("SELECT OrderingCode FROM WebOrderingAPI_OrderingCodeForQROrdering"))
     End Sub
 End Class

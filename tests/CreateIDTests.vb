@@ -11,6 +11,7 @@ Public Class CreateIDTests
         F.Clear("MaxIDByComputer", "CashOutOrderTransaction", "ExpenseOrderTransaction")
         F.Insert("CashOutOrderTransaction", "TransactionID", 57, "ComputerID", 2)
         F.Insert("CashOutOrderTransaction", "TransactionID", 90, "ComputerID", 3)
+        F.Insert("ExpenseOrderTransaction", "TransactionID", -4, "ComputerID", 2)
         Assert.Equal(58, POSCreateIDSQL.GetNewCashOutTransactionID(F.Db, F.Cnn, Nothing, 2))
         Assert.Equal(59, POSCreateIDSQL.GetNewCashOutTransactionID(F.Db, F.Cnn, Nothing, 2))
         Assert.Equal(1, POSCreateIDSQL.GetNewShopExpenseTransactionID(F.Db, F.Cnn, Nothing, 2))

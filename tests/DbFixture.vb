@@ -55,6 +55,11 @@ Public Class DbFixture
         End Using
     End Function
 
+    ''' <summary>The rows of a query, each as its values joined by "|".</summary>
+    Public Function Rows(ByVal sql As String) As String()
+        Return Db.List(sql, Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Cnn.Dispose()
     End Sub

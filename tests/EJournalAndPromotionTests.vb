@@ -6,10 +6,6 @@ Public Class EJournalTests
         F = fixture
     End Sub
 
-    Private Function Rows(ByVal sql As String) As String()
-        Return F.Db.List(sql, F.Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
-    End Function
-
     <Fact>
     Public Sub ReceiptLinesAreSavedAndDeletedByPrintTypeAndNumber()
         F.Clear("EPrintReceiptDetail")
@@ -20,13 +16,13 @@ Public Class EJournalTests
             POSEJournalSQL.StringForSaveReceiptInEReceiptDetail(10, 1, 1, 1, 2, "b", "", "", "", 0, 0, 1, 0, 0, 0))
         Dim sql As String = "SELECT PrintReceiptType, PrintNo, LineOrder, LeftText, RightText, StartPosition, EndPosition, NoNewLineAfterPrint " &
                             "FROM EPrintReceiptDetail ORDER BY PrintReceiptType, PrintNo, LineOrder"
-        Assert.Equal({"0|1|1|Tom's|120.00|0|0|0", "0|2|1|L|R|3|40|1", "1|1|1|a||0|0|0", "1|1|2|b||0|0|0"}, Rows(sql))
+        Assert.Equal({"0|1|1|Tom's|120.00|0|0|0", "0|2|1|L|R|3|40|1", "1|1|1|a||0|0|0", "1|1|2|b||0|0|0"}, F.Rows(sql))
         POSEJournalSQL.DeleteReceiptInEReceiptDetail(F.Db, F.Cnn, 10, 1, 0, 2)
-        Assert.Equal(3, Rows(sql).Length)
+        Assert.Equal(3, F.Rows(sql).Length)
         POSEJournalSQL.DeleteReceiptInEReceiptDetail(F.Db, F.Cnn, 10, 1, 1, -1)
-        Assert.Equal({"0|1|1|Tom's|120.00|0|0|0"}, Rows(sql))
+        Assert.Equal({"0|1|1|Tom's|120.00|0|0|0"}, F.Rows(sql))
         POSEJournalSQL.DeleteReceiptInEReceiptDetail(F.Db, F.Cnn, 10, 1)
-        Assert.Empty(Rows(sql))
+        Assert.Empty(F.Rows(sql))
     End Sub
 
     <Fact>
@@ -37,11 +33,11 @@ Public Class EJournalTests
             POSEJournalSQL.StringForSaveReceiptInEReceiptFontType(10, 1, 0, 2, 1, "Arial") & ", " &
             POSEJournalSQL.StringForSaveReceiptInEReceiptFontType(10, 1, 1, 2, 2, "Courier"))
         Dim sql As String = "SELECT PrintReceiptType, PrintNo, FontType, FontName FROM EPrintReceiptDetailFontType ORDER BY 1, 2, 3"
-        Assert.Equal({"0|1|1|Tahoma", "0|2|1|Arial", "1|2|2|Courier"}, Rows(sql))
+        Assert.Equal({"0|1|1|Tahoma", "0|2|1|Arial", "1|2|2|Courier"}, F.Rows(sql))
         POSEJournalSQL.DeleteReceiptInEReceiptFontType(F.Db, F.Cnn, 10, 1, -1, 2)
-        Assert.Equal({"0|1|1|Tahoma"}, Rows(sql))
+        Assert.Equal({"0|1|1|Tahoma"}, F.Rows(sql))
         POSEJournalSQL.DeleteReceiptInEReceiptFontType(F.Db, F.Cnn, 10, 1)
-        Assert.Empty(Rows(sql))
+        Assert.Empty(F.Rows(sql))
     End Sub
 
     <Fact>
@@ -49,7 +45,7 @@ Public Class EJournalTests
         F.Clear("EPrintReceiptDetailPrintTime")
         POSEJournalSQL.SaveReceiptInEReceiptPrintTime(F.Db, F.Cnn, 10, 1, 3, 0, 1, "'2024-03-15 10:00:00'")
         POSEJournalSQL.SaveReceiptInEReceiptPrintTime(F.Db, F.Cnn, 10, 1, 3, 0, 1, "'2024-03-15 11:30:00'")
-        Assert.Equal({"10|1|3|0|1|15/03/2024 11:30:00"}, Rows("SELECT TransactionID, ComputerID, ShopID, PrintReceiptType, PrintNo, " &
+        Assert.Equal({"10|1|3|0|1|15/03/2024 11:30:00"}, F.Rows("SELECT TransactionID, ComputerID, ShopID, PrintReceiptType, PrintNo, " &
                                                              "DATE_FORMAT(PrintDateTime, '%d/%m/%Y %H:%i:%s') FROM EPrintReceiptDetailPrintTime"))
     End Sub
 
@@ -60,14 +56,14 @@ Public Class EJournalTests
                                                               100.5D, 10D, 6.08D, 86.87D, 5D, 0.35D, 95.5D, 8, "NOW()")
         Dim sql As String = "SELECT ReceiptNumber, TotalItem, TotalPrice, GrandTotalPrice, ReceiptDocType, DATE_FORMAT(SaleDate, '%Y-%m-%d'), " &
                             "NoOfReprintBill, IsVoidReceipt, HasFullTaxInvoice, HasRedeemReceipt FROM EPrintReceiptTransactionDetail"
-        Assert.Equal({"R'01|2.0000|100.5000|95.5000|8|2024-03-15|0|0|0|0"}, Rows(sql))
+        Assert.Equal({"R'01|2.0000|100.5000|95.5000|8|2024-03-15|0|0|0|0"}, F.Rows(sql))
         POSEJournalSQL.UpdateNoOfReprintBillInEReceiptTransactionDetail(F.Db, F.Cnn, 10, 1, 2, "NOW()")
         POSEJournalSQL.UpdateVoidReceiptInEReceiptTransactionDetail(F.Db, F.Cnn, 10, 1, 1, "NOW()")
         POSEJournalSQL.UpdateHasFullTaxInEReceiptTransactionDetail(F.Db, F.Cnn, 10, 1, 1, "NOW()")
         POSEJournalSQL.UpdateHasPTTRedeemReceiptInEReceiptTransactionDetail(F.Db, F.Cnn, 10, 1, 1, "NOW()")
-        Assert.Equal({"R'01|2.0000|100.5000|95.5000|8|2024-03-15|2|1|1|1"}, Rows(sql))
+        Assert.Equal({"R'01|2.0000|100.5000|95.5000|8|2024-03-15|2|1|1|1"}, F.Rows(sql))
         POSEJournalSQL.DeleteReceiptInEReceiptTransactionDetail(F.Db, F.Cnn, 10, 1)
-        Assert.Empty(Rows(sql))
+        Assert.Empty(F.Rows(sql))
     End Sub
 
     <Fact>
@@ -75,12 +71,12 @@ Public Class EJournalTests
         F.Clear("EPrintFullTaxInvoiceDetail")
         POSEJournalSQL.SaveReceiptInEReceiptFullTaxDetail(F.Db, F.Cnn, 4, 1, 3, "'2024-03-15'", "FT01", 100D, 0D, 6.54D, 93.46D, 0D, 0D, 100D, 6.54D, 1, "NOW()")
         Dim sql As String = "SELECT FullTaxInvoiceReceiptNumber, TotalSalePrice, PaymentVAT, NoOfReprintBill, FullTaxStatus FROM EPrintFullTaxInvoiceDetail"
-        Assert.Equal({"FT01|100.0000|6.5400|0|1"}, Rows(sql))
+        Assert.Equal({"FT01|100.0000|6.5400|0|1"}, F.Rows(sql))
         POSEJournalSQL.UpdateFullTaxStatusInEReceiptFullTaxDetail(F.Db, F.Cnn, 4, 1, 99, "NOW()")
         POSEJournalSQL.UpdateNoOfReprintBillInEReceiptFullTaxDetail(F.Db, F.Cnn, 4, 1, 3, "NOW()")
-        Assert.Equal({"FT01|100.0000|6.5400|3|99"}, Rows(sql))
+        Assert.Equal({"FT01|100.0000|6.5400|3|99"}, F.Rows(sql))
         POSEJournalSQL.DeleteFullTaxInEReceiptFullTaxDetail(F.Db, F.Cnn, 4, 1)
-        Assert.Empty(Rows(sql))
+        Assert.Empty(F.Rows(sql))
     End Sub
 End Class
 

@@ -46,7 +46,7 @@ Public Class MemberStaffTests
             POSMemberStaff.UpdateMemberDataFromOnline(F.Db, F.Cnn, trans, 2, "Bobby", "Lee", "b1", "b2", "03", "082", 6, "'2024-03-16'")
             trans.Commit()
         End Using
-        Assert.Equal({"2|G2|Gold Plus", "5|S|Silver"}, F.Db.List("SELECT MemberGroupID, MemberGroupCode, MemberGroupName FROM MemberGroup ORDER BY 1", F.Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)))
+        Assert.Equal({"2|G2|Gold Plus", "5|S|Silver"}, F.Rows("SELECT MemberGroupID, MemberGroupCode, MemberGroupName FROM MemberGroup ORDER BY 1"))
         Dim added As DataRow = POSMemberStaff.GetMemberDetail(F.Db, F.Cnn, 10).Rows(0)
         Assert.Equal("O'Neil|1|4", CStr(added("MemberLastName") & "|" & added("Activated") & "|" & added("UpdateBy")))
         Dim updated As DataRow = POSMemberStaff.GetMemberDetail(F.Db, F.Cnn, 2).Rows(0)

@@ -143,7 +143,7 @@ Public Class ProductTests
         Dim sql As String = "SELECT " & POSProductSQL.StringForProductNameInSQLStatement(0) & ", " & POSProductSQL.StringForProductNameInSQLStatement(1) &
                             ", " & POSProductSQL.StringForProductDeptNameInSQLStatement(0) & ", " & POSProductSQL.StringForProductGroupNameInSQLStatement(0) &
                             " FROM Products p, ProductDept pd, ProductGroup pg WHERE p.ProductDeptID = pd.ProductDeptID AND pd.ProductGroupID = pg.ProductGroupID AND p.ProductID IN (1, 2) ORDER BY p.ProductID"
-        Assert.Equal({"Tea|ชา|Dept 10|Group 10", "Coffee|Coffee|Dept 10|Group 10"}, F.Db.List(sql, F.Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)))
+        Assert.Equal({"Tea|ชา|Dept 10|Group 10", "Coffee|Coffee|Dept 10|Group 10"}, F.Rows(sql))
         Assert.Equal("If ((pd.ProductDeptName2 = '' OR pd.ProductDeptName2 IS NULL), pd.ProductDeptName, pd.ProductDeptName2) ", POSProductSQL.StringForProductDeptNameInSQLStatement(2))
         Assert.Equal("If ((pg.ProductGroupName3 = '' OR pg.ProductGroupName3 IS NULL), pg.ProductGroupName, pg.ProductGroupName3) ", POSProductSQL.StringForProductGroupNameInSQLStatement(3))
     End Sub

@@ -53,7 +53,7 @@ Public Class ReceiptNumberTests
         Assert.Equal("INV2403000045", Issue(23, 9))
         Assert.Equal("INV6703000001", Issue(24, 0, yearType:=1))
         Assert.Equal({"3|1|0|0|45", "3|1|2024|0|44", "3|1|2024|3|43", "3|1|2567|3|1"},
-                     F.Db.List("SELECT ComputerID, DocType, ReceiptYear, ReceiptMonth, MaxReceiptID FROM MaxTransactionReceiptID ORDER BY ReceiptYear, ReceiptMonth", F.Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).OrderBy(Function(s) s))
+                     F.Rows("SELECT ComputerID, DocType, ReceiptYear, ReceiptMonth, MaxReceiptID FROM MaxTransactionReceiptID ORDER BY ReceiptYear, ReceiptMonth").OrderBy(Function(s) s))
         ' Type 8 counts per closing computer when fSystemType is 1, with that computer's header.
         Assert.Equal("C5-2403000001", Issue(25, 0, 8, 0, 1))
         Assert.Equal(5, CInt(F.Scalar("SELECT ComputerID FROM MaxTransactionReceiptID WHERE DocType = 8")))
