@@ -48,6 +48,18 @@ Public Class OrderListingTests
     End Sub
 
     <Fact>
+    Public Sub EverySetParentTypeNestsItsChildren()
+        For Each od In {New With {.ID = 1, .P = 2, .T = 6}, New With {.ID = 2, .P = 3, .T = 14}, New With {.ID = 3, .P = 2, .T = 7}, New With {.ID = 4, .P = 3, .T = 14},
+                        New With {.ID = 5, .P = 0, .T = -3}, New With {.ID = 6, .P = 3, .T = 14}}
+            F.Insert("OrderDetailFront", "TransactionID", 12, "ComputerID", 1, "OrderDetailID", od.ID, "ProductID", od.P, "ProductSetType", od.T, "SaleMode", 1,
+                     "Amount", 1, "OrderStatusID", 1, "OtherFoodName", If(od.P = 0, "Own set", ""))
+            If od.T = 14 Then F.Insert("OrderProductSetLinkDetailFront", "TransactionID", 12, "ComputerID", 1, "OrderDetailID", od.ID, "OrderLinkID", od.ID - 1, "ProductID", 3)
+        Next
+        Assert.Equal({"12:5 Own set 10 0", "12:6 Size L 00 5", "12:3 Set A 10 0", "12:4 Size L 00 3", "12:1 Set A 10 0", "12:2 Size L 00 1"},
+                     Lines(POSManageTransaction.GetCurrentOrderDetail(F.Db, F.Cnn, 12, 1, 9)))
+    End Sub
+
+    <Fact>
     Public Sub DepositBillLines()
         For Each od In {New With {.ID = 1, .P = 1, .T = 0}, New With {.ID = 2, .P = 2, .T = 1}, New With {.ID = 3, .P = 3, .T = 14}}
             F.Insert("DepositOrderDetail", "TransactionID", 10, "ComputerID", 1, "DepositOrderID", od.ID, "ProductID", od.P, "ProductSetType", od.T, "Amount", 2, "Price", 5, "TotalRetailPrice", 10)
