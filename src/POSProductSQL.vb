@@ -151,7 +151,6 @@ Public Class POSProductSQL
                 I = I - 1
             End If
 
-            If I >= dtTable.Rows.Count Then Exit For
             previousProductID = dtTable.Rows(I)("ProductID")
         Next
         Return dtTable
@@ -692,7 +691,6 @@ Public Class POSProductSQL
                 I = I - 1
             End If
 
-            If I >= dtTable.Rows.Count Then Exit For
             previousProductID = dtTable.Rows(I)("ProductID")
         Next
         Return dtTable
@@ -788,7 +786,6 @@ Public Class POSProductSQL
                 I = I - 1
             End If
 
-            If I >= dtTable.Rows.Count Then Exit For
             previousProductID = dtTable.Rows(I)("ProductID")
         Next
         Return dtTable
@@ -876,7 +873,6 @@ Public Class POSProductSQL
                 I = I - 1
             End If
 
-            If I >= dtTable.Rows.Count Then Exit For
             previousProductID = dtTable.Rows(I)("ProductID")
         Next
         Return dtTable
