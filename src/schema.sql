@@ -691,7 +691,7 @@ CREATE TABLE OrderTransactionDeliveryDetailFront (
   DeliveryZipCode VARCHAR(255) NULL,
   MemberID INT NOT NULL DEFAULT 0,
   OrderDateTime DATETIME NULL,
-  QuoteTime DATETIME NULL,
+  QuoteTime INT NOT NULL DEFAULT 0,
   SaleMode INT NOT NULL DEFAULT 0,
   TransactionID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
@@ -883,6 +883,9 @@ CREATE TABLE ProductDept (
   ProductDeptCode VARCHAR(255) NULL,
   ProductDeptID INT NOT NULL DEFAULT 0,
   ProductDeptName VARCHAR(255) NULL,
+  ProductDeptName1 VARCHAR(255) NULL,
+  ProductDeptName2 VARCHAR(255) NULL,
+  ProductDeptName3 VARCHAR(255) NULL,
   ProductGroupID INT NOT NULL DEFAULT 0,
   ProductDeptTakeAway TINYINT NOT NULL DEFAULT 0,
   ProductDeptOrdering INT NOT NULL DEFAULT 0
@@ -895,6 +898,9 @@ CREATE TABLE ProductGroup (
   ProductGroupCode VARCHAR(255) NULL,
   ProductGroupID INT NOT NULL DEFAULT 0,
   ProductGroupName VARCHAR(255) NULL,
+  ProductGroupName1 VARCHAR(255) NULL,
+  ProductGroupName2 VARCHAR(255) NULL,
+  ProductGroupName3 VARCHAR(255) NULL,
   ProductLevelID INT NOT NULL DEFAULT 0,
   ProductGroupTakeAway TINYINT NOT NULL DEFAULT 0,
   ProductGroupOrdering INT NOT NULL DEFAULT 0
@@ -925,7 +931,7 @@ CREATE TABLE ProductLevelLinkProductGroup (
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE ProductNotOrderTogether (
-  NotTogetherProductID TINYINT NOT NULL DEFAULT 0,
+  NotTogetherProductID INT NOT NULL DEFAULT 0,
   ProductID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
@@ -1331,7 +1337,7 @@ CREATE TABLE OrderTransactionDeliveryDetail (
   DeliveryZipCode VARCHAR(255) NULL,
   MemberID INT NOT NULL DEFAULT 0,
   OrderDateTime DATETIME NULL,
-  QuoteTime DATETIME NULL,
+  QuoteTime INT NOT NULL DEFAULT 0,
   SaleMode INT NOT NULL DEFAULT 0,
   TransactionID INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;

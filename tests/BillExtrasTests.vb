@@ -140,20 +140,20 @@ Public Class BillExtrasTests
     <Fact>
     Public Sub ProductsThatMustNotBeOrderedTogether()
         F.Clear("ProductNotOrderTogether", "Products", "OrderDetailFront")
-        For Each p In {New With {.ID = 1, .D = 0}, New With {.ID = 2, .D = 0}, New With {.ID = 3, .D = 1}, New With {.ID = 4, .D = 0}}
+        For Each p In {New With {.ID = 1001, .D = 0}, New With {.ID = 1007, .D = 0}, New With {.ID = 1003, .D = 1}, New With {.ID = 1004, .D = 0}}
             F.Insert("Products", "ProductID", p.ID, "ProductCode", "P" & p.ID, "ProductName", "Product " & p.ID, "Deleted", p.D)
         Next
-        F.Insert("ProductNotOrderTogether", "ProductID", 1, "NotTogetherProductID", 2)
-        F.Insert("ProductNotOrderTogether", "ProductID", 1, "NotTogetherProductID", 3)
-        F.Insert("ProductNotOrderTogether", "ProductID", 1, "NotTogetherProductID", 1)
-        F.Insert("ProductNotOrderTogether", "ProductID", 4, "NotTogetherProductID", 2)
-        Assert.Equal({2}, UtilTests.Ids(POSManageTransaction.NotOrderTogether_GetProductCanNotOrderTogetherWithGroupOfProduct(F.Db, F.Cnn, "1", ""), "ProductID"))
-        Assert.Equal({2, 2}, UtilTests.Ids(POSManageTransaction.NotOrderTogether_GetProductCanNotOrderTogetherWithGroupOfProduct(F.Db, F.Cnn, "1, 4", "2"), "ProductID"))
-        Assert.Empty(POSManageTransaction.NotOrderTogether_GetProductCanNotOrderTogetherWithGroupOfProduct(F.Db, F.Cnn, "1", "4").Rows)
-        F.Insert("OrderDetailFront", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", 1, "ProductID", 2, "OrderStatusID", 1, "Amount", 1)
-        F.Insert("OrderDetailFront", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", 2, "ProductID", 2, "OrderStatusID", 3, "Amount", 1)
-        Dim onBill As DataTable = POSManageTransaction.NotOrderTogether_ListProductCanNotOrderTogetherWithThisProductFromOrderDetailFront(F.Db, F.Cnn, 10, 1, "1")
-        Assert.Equal({"1|P2|P1"}, onBill.AsEnumerable().Select(Function(r) CStr(r("OrderDetailID") & "|" & r("ProductCode") & "|" & r("NotOrderProductCode"))))
+        F.Insert("ProductNotOrderTogether", "ProductID", 1001, "NotTogetherProductID", 1007)
+        F.Insert("ProductNotOrderTogether", "ProductID", 1001, "NotTogetherProductID", 1003)
+        F.Insert("ProductNotOrderTogether", "ProductID", 1001, "NotTogetherProductID", 1001)
+        F.Insert("ProductNotOrderTogether", "ProductID", 1004, "NotTogetherProductID", 1007)
+        Assert.Equal({1007}, UtilTests.Ids(POSManageTransaction.NotOrderTogether_GetProductCanNotOrderTogetherWithGroupOfProduct(F.Db, F.Cnn, "1001", ""), "ProductID"))
+        Assert.Equal({1007, 1007}, UtilTests.Ids(POSManageTransaction.NotOrderTogether_GetProductCanNotOrderTogetherWithGroupOfProduct(F.Db, F.Cnn, "1001, 1004", "1007"), "ProductID"))
+        Assert.Empty(POSManageTransaction.NotOrderTogether_GetProductCanNotOrderTogetherWithGroupOfProduct(F.Db, F.Cnn, "1001", "1004").Rows)
+        F.Insert("OrderDetailFront", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", 1, "ProductID", 1007, "OrderStatusID", 1, "Amount", 1)
+        F.Insert("OrderDetailFront", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", 2, "ProductID", 1007, "OrderStatusID", 3, "Amount", 1)
+        Dim onBill As DataTable = POSManageTransaction.NotOrderTogether_ListProductCanNotOrderTogetherWithThisProductFromOrderDetailFront(F.Db, F.Cnn, 10, 1, "1001")
+        Assert.Equal({"1|P1007|P1001"}, onBill.AsEnumerable().Select(Function(r) CStr(r("OrderDetailID") & "|" & r("ProductCode") & "|" & r("NotOrderProductCode"))))
     End Sub
 
     <Fact>

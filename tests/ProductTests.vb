@@ -140,12 +140,13 @@ Public Class ProductTests
 
     <Fact>
     Public Sub LanguageAwareNameExpressions()
+        F.Db.sqlExecute("UPDATE ProductDept SET ProductDeptName1 = 'แผนก' WHERE ProductDeptID = 100", F.Cnn)
+        F.Db.sqlExecute("UPDATE ProductGroup SET ProductGroupName1 = 'กลุ่ม' WHERE ProductGroupID = 10", F.Cnn)
         Dim sql As String = "SELECT " & POSProductSQL.StringForProductNameInSQLStatement(0) & ", " & POSProductSQL.StringForProductNameInSQLStatement(1) &
-                            ", " & POSProductSQL.StringForProductDeptNameInSQLStatement(0) & ", " & POSProductSQL.StringForProductGroupNameInSQLStatement(0) &
-                            " FROM Products p, ProductDept pd, ProductGroup pg WHERE p.ProductDeptID = pd.ProductDeptID AND pd.ProductGroupID = pg.ProductGroupID AND p.ProductID IN (1, 2) ORDER BY p.ProductID"
-        Assert.Equal({"Tea|ชา|Dept 10|Group 10", "Coffee|Coffee|Dept 10|Group 10"}, F.Rows(sql))
-        Assert.Equal("If ((pd.ProductDeptName2 = '' OR pd.ProductDeptName2 IS NULL), pd.ProductDeptName, pd.ProductDeptName2) ", POSProductSQL.StringForProductDeptNameInSQLStatement(2))
-        Assert.Equal("If ((pg.ProductGroupName3 = '' OR pg.ProductGroupName3 IS NULL), pg.ProductGroupName, pg.ProductGroupName3) ", POSProductSQL.StringForProductGroupNameInSQLStatement(3))
+                            ", " & POSProductSQL.StringForProductDeptNameInSQLStatement(0) & ", " & POSProductSQL.StringForProductDeptNameInSQLStatement(1) &
+                            ", " & POSProductSQL.StringForProductGroupNameInSQLStatement(0) & ", " & POSProductSQL.StringForProductGroupNameInSQLStatement(1) &
+                            " FROM Products p, ProductDept pd, ProductGroup pg WHERE p.ProductDeptID = pd.ProductDeptID AND pd.ProductGroupID = pg.ProductGroupID AND p.ProductID IN (1, 6) ORDER BY p.ProductID"
+        Assert.Equal({"Tea|ชา|Dept 10|แผนก|Group 10|กลุ่ม", "Tea other|Tea other|Dept 11|Dept 11|Group 11|Group 11"}, F.Rows(sql))
     End Sub
 
     <Fact>

@@ -137,6 +137,9 @@ Public Class TransactionTests
         POSManageTransaction.UpdateDeliveryTransactionStatus(F.Db, F.Cnn, 10, 1, 4)
         POSManageTransaction.UpdateDeliveryTransaction(F.Db, F.Cnn, 11, 1, "Bob", 7, "2 Hill Rd", "", "Kata", 2, "83100", "076", "089", "gate", "'2024-03-15 12:00:00'")
         Assert.Equal("Ann B|8|4", Row("SELECT DeliveryName, MemberID, DeliveryStatus FROM OrderTransactionDeliveryDetailFront WHERE TransactionID = 10"))
+        POSManageTransaction.UpdateDeliveryTransaction(F.Db, F.Cnn, 10, 1, "Ann C", 8, 5, "Office", "B2", "3", "301", "Old Town", "12", "Soi 4", "Moo 1",
+                                                       "3 Sea Rd", "", "Phuket", "Mueang", 1, 66, "83000", "north gate", 1, 2, 3, "076", "081", "call", 30)
+        Assert.Equal("Ann C|5|301|66|3|30", Row("SELECT DeliveryName, DeliveryCustomerID, DeliveryRoomNumber, DeliveryCountry, AreaLV3ID, QuoteTime FROM OrderTransactionDeliveryDetailFront WHERE TransactionID = 10"))
         Assert.Equal("2 Hill Rd|Kata|2|gate|2024-03-15 12:00", Row("SELECT DeliveryAddress1, DeliveryCity, DeliveryProvince, DeliveryNote, DeliveryDate FROM OrderTransactionDeliveryDetailFront WHERE TransactionID = 11"))
         Assert.Empty(POSManageTransaction.GetOrderTransactionDeliveryDetail(F.Db, F.Cnn, 11, 1, False).Rows)
         F.Clear("Delivery_CustomerAddress")
