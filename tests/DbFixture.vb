@@ -60,6 +60,11 @@ Public Class DbFixture
         Return Db.List(sql, Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
     End Function
 
+    ''' <summary>The rows as Rows gives them, with dates as yyyy-MM-dd HH:mm and decimals without trailing zeros.</summary>
+    Public Function FormattedRows(ByVal sql As String) As String()
+        Return Db.List(sql, Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm"), If(TypeOf v Is Decimal, CDec(v).ToString("0.##"), v.ToString()))))).ToArray()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Cnn.Dispose()
     End Sub

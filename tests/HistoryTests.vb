@@ -7,10 +7,6 @@ Public Class HistoryTests
         F = fixture
     End Sub
 
-    Private Function Rows(ByVal sql As String) As String()
-        Return F.Db.List(sql, F.Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Decimal, CDec(v).ToString("0.##"), v.ToString())))).ToArray()
-    End Function
-
     Private Function Fields(ByVal table As String) As DataTable
         Return POSUtilSQL.GetTableInfo(F.Db, F.Cnn, table)
     End Function
@@ -50,7 +46,7 @@ Public Class HistoryTests
         POSManageTransactionHistory.InsertChangeOrderHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfChangeDetailSubmitOrder"), 10, 1, 7, "Tea", 20D, 3D, 1D, 2, 1, 5, T.AddHours(-1), T, 8, "n")
         POSManageTransactionHistory.InsertChangeOrderHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfChangeDetailSubmitOrder"), 10, 1, 7, "Tea", 20D, 3D, 1D, 2, 1, 5, Nothing, T, 8, "n")
         Assert.Equal({"Tea|20|3|1|09:00|", "Tea|20|3|1||", "Tea|20|3|1||"},
-                     Rows("SELECT ProductName, ProductPrice, OrderAmount, ChangeAmount, DATE_FORMAT(OrderDateTime, '%H:%i'), '' FROM HistoryOfChangeDetailSubmitOrder ORDER BY OrderDateTime IS NULL, ChangeDateTime"))
+                     F.FormattedRows("SELECT ProductName, ProductPrice, OrderAmount, ChangeAmount, DATE_FORMAT(OrderDateTime, '%H:%i'), '' FROM HistoryOfChangeDetailSubmitOrder ORDER BY OrderDateTime IS NULL, ChangeDateTime"))
     End Sub
 
     Private Sub FillDeletedLines()
@@ -71,11 +67,11 @@ Public Class HistoryTests
         FillDeletedLines()
         POSManageTransactionHistory.InsertDeleteOrderHistory(F.Db, F.Cnn, Nothing, 10, 1, {1, 2, 4}, 2, 1, 5, T, 6, "del")
         Dim sql As String = "SELECT ProductID, ProductName, OrderAmount, ChangeAmount, DATE_FORMAT(OrderDateTime, '%H:%i') FROM HistoryOfChangeDetailSubmitOrder ORDER BY ProductID"
-        Assert.Equal({"0|Fried rice|1|1|", "7|Tea|3|3|", "9|Less sugar|1|1|"}, Rows(sql))
+        Assert.Equal({"0|Fried rice|1|1|", "7|Tea|3|3|", "9|Less sugar|1|1|"}, F.FormattedRows(sql))
         F.Clear("HistoryOfChangeDetailSubmitOrder")
         POSManageTransactionHistory.InsertDeleteOrderHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfChangeDetailSubmitOrder"), 10, 1, {1, 2, 4}, 2, 1, 5, T, 6, "del")
         ' The amount ordered counts every submitted line of the product on the bill.
-        Assert.Equal({"0|Fried rice|1|1|09:00", "7|Tea|7|3|09:00", "9|Less sugar|1|1|09:00"}, Rows(sql))
+        Assert.Equal({"0|Fried rice|1|1|09:00", "7|Tea|7|3|09:00", "9|Less sugar|1|1|09:00"}, F.FormattedRows(sql))
     End Sub
 
     <Fact>
@@ -89,13 +85,13 @@ Public Class HistoryTests
             POSManageTransactionHistory.StringForMoveOrderHistory(moveFields, 10, 1, 4, 5, 0, "Rice", 1D, 50D, 11, 1, 7, 6, 0D, 1D, 2, 1, Nothing, T, 9, "d") & ", " &
             POSManageTransactionHistory.StringForMoveOrderHistory(moveFields, 10, 1, 5, 5, 7, "", 2D, 20D, 11, 1, 8, 6, 1D, 2D, 2, 1, T, T, 9, "e"))
         Assert.Equal({"1|4|0|||0", "2|5|0|||0", "3|6|20|09:00|2.0000|0", "4|7|50|||0", "5|8|20|10:00|1.0000|0"},
-                     Rows("SELECT OrderDetailID, ToOrderDetailID, ProductPrice, DATE_FORMAT(OrderDateTime, '%H:%i'), IF(ToTransactionOriginalAmount = 0, '', ToTransactionOriginalAmount), 0 FROM HistoryOfMoveOrderDetail ORDER BY 1"))
+                     F.FormattedRows("SELECT OrderDetailID, ToOrderDetailID, ProductPrice, DATE_FORMAT(OrderDateTime, '%H:%i'), IF(ToTransactionOriginalAmount = 0, '', ToTransactionOriginalAmount), 0 FROM HistoryOfMoveOrderDetail ORDER BY 1"))
         ' Moving a table onto another bill re-keys the change history to that bill.
         F.Insert("HistoryOfChangeDetailSubmitOrder", "TransactionID", 10, "ComputerID", 1, "ProductName", "Tea")
         POSManageTransactionHistory.InsertMoveTableHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfMoveTable"), 10, 1, 5, 11, 2, 6, 99.5D, 2, 1, T.AddHours(-2), T, 10, "m")
         POSManageTransactionHistory.InsertMoveTableHistory(F.Db, F.Cnn, 12, 1, 7, 12, 1, 8, 0D, 2, 1, T, 10, "same bill")
-        Assert.Equal({"11|2|6|99.5|08:00", "12|1|8|0|"}, Rows("SELECT ToTransactionID, ToComputerID, ToTableID, TotalPrice, DATE_FORMAT(OpenTime, '%H:%i') FROM HistoryOfMoveTable ORDER BY 1"))
-        Assert.Equal({"11|2"}, Rows("SELECT TransactionID, ComputerID FROM HistoryOfChangeDetailSubmitOrder"))
+        Assert.Equal({"11|2|6|99.5|08:00", "12|1|8|0|"}, F.FormattedRows("SELECT ToTransactionID, ToComputerID, ToTableID, TotalPrice, DATE_FORMAT(OpenTime, '%H:%i') FROM HistoryOfMoveTable ORDER BY 1"))
+        Assert.Equal({"11|2"}, F.FormattedRows("SELECT TransactionID, ComputerID FROM HistoryOfChangeDetailSubmitOrder"))
     End Sub
 
     <Fact>
@@ -103,15 +99,15 @@ Public Class HistoryTests
         F.Clear("HistoryOfFeatureOnComputer", "ReasonOrderDetail", "HistoryOfChangePromotionDetail", "HistoryOfManualSearchMember", "HistoryOfSkipCalculateSCDetail")
         POSManageTransactionHistory.InsertFeatureOnComputerHistory(F.Db, F.Cnn, 3, 2, 1, T, 20, "drawer")
         POSManageTransactionHistory.InsertFeatureOnComputerHistory(F.Db, F.Cnn, Nothing, 3, 6, 2, 1, T, 21, "table")
-        Assert.Equal({"3|0|20|drawer", "3|6|21|table"}, Rows("SELECT ProductLevelID, TableID, FrontFunctionID, HistoryNote FROM HistoryOfFeatureOnComputer ORDER BY 3"))
+        Assert.Equal({"3|0|20|drawer", "3|6|21|table"}, F.FormattedRows("SELECT ProductLevelID, TableID, FrontFunctionID, HistoryNote FROM HistoryOfFeatureOnComputer ORDER BY 3"))
         POSManageTransactionHistory.InsertReasonOrderDetail(F.Db, F.Cnn, 10, 1, 2, {4, 5}, 6, T)
-        Assert.Equal({"4|6", "5|6"}, Rows("SELECT ReasonID, FrontFunctionID FROM ReasonOrderDetail ORDER BY 1"))
+        Assert.Equal({"4|6", "5|6"}, F.FormattedRows("SELECT ReasonID, FrontFunctionID FROM ReasonOrderDetail ORDER BY 1"))
         POSManageTransactionHistory.InsertAppliedPromotionHistory(F.Db, F.Cnn, 10, 1, 7, 2, 3, 4, 5, 10D, 0D, 2, 1, T, "promo")
-        Assert.Equal({"2|5|10|promo"}, Rows("SELECT DiscountTypeID, PriceGroupID, OtherPercentDiscount, HistoryNote FROM HistoryOfChangePromotionDetail"))
+        Assert.Equal({"2|5|10|promo"}, F.FormattedRows("SELECT DiscountTypeID, PriceGroupID, OtherPercentDiscount, HistoryNote FROM HistoryOfChangePromotionDetail"))
         Assert.Equal(1, POSManageTransactionHistory.InsertManualKeyInputMemberHistory(F.Db, F.Cnn, 10, 1, 77, 2, 1, T, 3, 8, "typed"))
-        Assert.Equal({"3|77|typed"}, Rows("SELECT ProductLevelID, SearchForMemberID, HistoryNote FROM HistoryOfManualSearchMember"))
+        Assert.Equal({"3|77|typed"}, F.FormattedRows("SELECT ProductLevelID, SearchForMemberID, HistoryNote FROM HistoryOfManualSearchMember"))
         POSManageTransactionHistory.InsertSkipCalculateSCHistory(F.Db, F.Cnn, 10, 1, 110D, 100D, 1, 2, 1, T, 9, "skip")
-        Assert.Equal({"110|100|1"}, Rows("SELECT SalePriceBeforeSkip, SalePriceAfterSkip, IsSkipCalculate FROM HistoryOfSkipCalculateSCDetail"))
+        Assert.Equal({"110|100|1"}, F.FormattedRows("SELECT SalePriceBeforeSkip, SalePriceAfterSkip, IsSkipCalculate FROM HistoryOfSkipCalculateSCDetail"))
     End Sub
 
     <Fact>

@@ -10,7 +10,7 @@ Public Class TransactionTests
     End Sub
 
     Private Function Row(ByVal sql As String) As String
-        Return String.Join("|", F.Db.List(sql, F.Cnn).Rows(0).ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm"), If(TypeOf v Is Decimal, CDec(v).ToString("0.##"), v.ToString()))))
+        Return F.FormattedRows(sql)(0)
     End Function
 
     <Fact>
