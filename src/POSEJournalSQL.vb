@@ -445,6 +445,8 @@ Public Class POSEJournalSQL
 
         Dim Ret As Integer
         Dim sql As String
+        ' Amounts are written with the invariant culture, so the decimal point stays a point.
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         '(TransactionID, ComputerID, ShopID, SaleDate, PaidTime, ReceiptNumber, TotalItem, 
         ' TotalPrice, TotalDiscount, TransactionVAT, 
         ' TransactionExcludeVAT, ServiceCharge, ServiceChargeVAT, GrandTotalPrice, NoOfReprintBill, IsVoidReceipt,
@@ -461,13 +463,13 @@ Public Class POSEJournalSQL
               paidTime & ", " & _
               "'" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(receiptNo) & "', " & _
               totalItem & ", " & _
-              totalPrice & ", " & _
-              totalDiscount & ", " & _
-              transVAT & ", " & _
-              transExcludeVAT & ", " & _
-              serviceCharge & ", " & _
-              serviceChargeVAT & ", " & _
-              grandTotalPrice & ", " & _
+              totalPrice.ToString(ci) & ", " & _
+              totalDiscount.ToString(ci) & ", " & _
+              transVAT.ToString(ci) & ", " & _
+              transExcludeVAT.ToString(ci) & ", " & _
+              serviceCharge.ToString(ci) & ", " & _
+              serviceChargeVAT.ToString(ci) & ", " & _
+              grandTotalPrice.ToString(ci) & ", " & _
               "0, " & _
               "0, " & _
               "0, " & _
@@ -525,7 +527,8 @@ Public Class POSEJournalSQL
         Dim sql As String
 
         ' The receipt number is the only quoted value. Every other value is numeric or a
-        ' ready-made SQL expression.
+        ' ready-made SQL expression; amounts are written with the invariant culture.
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         sql = "Insert INTO EPrintFullTaxInvoiceDetail(FullTaxInvoiceID, FullTaxInvoiceComputerID, ShopID, InvoiceDate, FullTaxInvoiceReceiptNumber, TotalSalePrice, " & _
               "TotalDiscount, TransactionVAT, TransactionExcludeVAT, ServiceCharge, ServiceChargeVAT, PaymentAmount, PaymentVAT, " & _
               "NoOfReprintBill, FullTaxStatus, UpdateDate) VALUES(" & _
@@ -534,14 +537,14 @@ Public Class POSEJournalSQL
               shopID & ", " & _
               invoiceDate & ", " & _
               "'" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(fullTaxReceiptNo) & "', " & _
-              totalSalePrice & ", " & _
-              totalDiscount & ", " & _
-              transVAT & ", " & _
-              transExcludeVAT & ", " & _
-              serviceCharge & ", " & _
-              serviceChargeVAT & ", " & _
-              paymentAmount & ", " & _
-              paymentVAT & ", " & _
+              totalSalePrice.ToString(ci) & ", " & _
+              totalDiscount.ToString(ci) & ", " & _
+              transVAT.ToString(ci) & ", " & _
+              transExcludeVAT.ToString(ci) & ", " & _
+              serviceCharge.ToString(ci) & ", " & _
+              serviceChargeVAT.ToString(ci) & ", " & _
+              paymentAmount.ToString(ci) & ", " & _
+              paymentVAT.ToString(ci) & ", " & _
               "0" & ", " & _
               fullTaxStatus & ", " & _
               updateDate & ")"

@@ -134,7 +134,7 @@ Public Class POSGenerateDBSQL
                             stringBuilderCommand.Append(";")
                             dataTableStreamWriter.WriteLine(stringBuilderCommand.ToString)
                             stringBuilderCommand = New System.Text.StringBuilder(stringAddHeader)
-                            stringBuilderLen = Len(stringAddHeader)
+                            stringBuilderLen = Len(stringAddHeader) + Len(stringAdd)
                             addTransaction = True
                         End If
 
@@ -166,6 +166,8 @@ Public Class POSGenerateDBSQL
             dataTableStreamWriter.Close()
             dataTableFileStream.Close()
         Catch ex As System.Exception
+            If dataTableStreamWriter IsNot Nothing Then dataTableStreamWriter.Close()
+            If dataTableFileStream IsNot Nothing Then dataTableFileStream.Close()
             Return False
         End Try
 
@@ -287,9 +289,9 @@ Public Class POSGenerateDBSQL
         If (IsDBNull(UpdateData.Rows(RowIndex).Item(columnName))) Then
             dataString = "NULL"
         Else
-            ' This is an exact match on the Type text. Types such as "datetime(3)" or "timestamp"
-            ' take the quoted-string branch.
-            If TableStructure.Rows(columnIndex)("Type") = "datetime" Then
+            ' This is an exact match on the Type text. Types such as "datetime(3)" take the
+            ' quoted-string branch.
+            If TableStructure.Rows(columnIndex)("Type") = "datetime" OrElse TableStructure.Rows(columnIndex)("Type") = "timestamp" Then
                 dateValue = CDate(UpdateData.Rows(RowIndex).Item(TableStructure.Rows(columnIndex)("Field")))
                 ' The invariant culture keeps the ODBC timestamp literal the same on every machine
                 ' locale.
@@ -299,8 +301,10 @@ Public Class POSGenerateDBSQL
                 dataString = "{ d '" & dateValue.ToString("yyyy-MM-dd ", cultureInfo) & "' }"
             Else
                 Dim tValue As String
-                ' All other types are converted to text and written as a quoted literal.
-                tValue = UpdateData.Rows(RowIndex).Item(TableStructure.Rows(columnIndex)("Field"))
+                ' All other types are converted to invariant text, booleans as 1 or 0, and written
+                ' as a quoted literal.
+                tValue = Convert.ToString(UpdateData.Rows(RowIndex).Item(TableStructure.Rows(columnIndex)("Field")), cultureInfo)
+                If TypeOf UpdateData.Rows(RowIndex).Item(TableStructure.Rows(columnIndex)("Field")) Is Boolean Then tValue = If(CBool(tValue), "1", "0")
                 dataString = "'" & ReplaceSuitableStringForSQL(tValue) & "'"
             End If
         End If

@@ -351,14 +351,15 @@ Partial Public Class POSManageTransaction
             tableName = "OrderTransaction"
         End If
 
-        ' The LEFT OUTER JOIN keeps the transaction when no header row matches. Type 8 matches the
-        ' header by closing computer and other types by shop, the same split InsertReceiptHeader
-        ' uses. Only LangID 1 headers are used.
+        ' The LEFT OUTER JOIN keeps the transaction when no header row matches. Type 8 takes the
+        ' closing computer's header, or the shared row with ComputerID 0 when that computer has
+        ' none, as InsertReceiptHeader does with fSystemType 0. Other types take the shop's row
+        ' with ComputerID 0. Only LangID 1 headers are used.
         sqlStr = "Select dt.DocumentTypeHeader, ot.ReceiptYear, ot.ReceiptMonth, ot.ReceiptID, ot.TransactionID, ot.ComputerID From " & tableName _
                  & " ot LEFT OUTER JOIN DocumentType dt ON dt.DocumentTypeID = ot.DocType" & _
-                 " AND dt.LangID = 1 AND  ((ot.DocType = 8 AND dt.ComputerID = ot.CloseComputerID) OR (ot.DocType <> 8 AND dt.ShopID = ot.ShopID)) " & _
+                 " AND dt.LangID = 1 AND  ((ot.DocType = 8 AND dt.ShopID = 0 AND dt.ComputerID IN (0, ot.CloseComputerID)) OR (ot.DocType <> 8 AND dt.ComputerID = 0 AND dt.ShopID = ot.ShopID)) " & _
                  "Where  TransactionID = " & transID & _
-                 " AND ot.ComputerID = " & transComID
+                 " AND ot.ComputerID = " & transComID & " Order by dt.ComputerID DESC"
         objTbl = dbUtil.List(sqlStr, objCnn)
         If objTbl.Rows.Count = 0 Then
             Return ""

@@ -168,13 +168,13 @@ Partial Public Class POSManageTransaction
                           "Where od.ProductSetType IN (" & productNo & ") AND " &
                           " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & queryTempTableName &
                           " AND " &
-                          " od.ProductID = p.ProductID AND od.ProductID <> 0 AND s.SaleModeID = od.SaleMode " &
+                          " od.ProductID = p.ProductID AND od.ProductID <> 0 AND od.Deleted = 0 AND s.SaleModeID = od.SaleMode " &
                           " UNION " &
                           "Select od.TransactionID, od.ComputerID, od.OrderDetailID, od.ProductSetType, '' as ProductCode, od.OtherFoodName as ProductName, " &
                           " od.OtherFoodName as ProductScreenName, od.OtherFoodName as ProductName1, od.OtherFoodName as ProductName2, od.OtherFoodName as ProductName3, " &
                           " 0 as PositionPrefix, '' as PrefixText " &
                           "From " & orderTable & " od " &
-                          "Where od.ProductID = 0 AND " &
+                          "Where od.Deleted = 0 AND od.ProductID = 0 AND " &
                           " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & queryTempTableName &
                           " Order by TransactionID, ComputerID, OrderDetailID DESC "
             Else

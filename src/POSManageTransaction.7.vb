@@ -23,7 +23,7 @@ Partial Public Class POSManageTransaction
                                     amount & ", " & _
                                     salePrice & ")"
 
-        dbUtil.sqlExecute(sSQL, objCnn)
+        ret = dbUtil.sqlExecute(sSQL, objCnn)
 
         Return ret
     End Function

@@ -137,7 +137,7 @@ Partial Public Class POSManageTransaction
         sql = tableNameSql & " Set NoPrintBillDetail = " & noPrintBillDetail & ", CallForCheckBill = " & callForCheckBillStatus & anotherSql & _
          " Where TransactionID = " & transID & " AND ComputerID = " & transComID
 
-        dbUtil.sqlExecute(sql, objCnn)
+        result = dbUtil.sqlExecute(sql, objCnn)
 
         Return result
 
@@ -227,35 +227,38 @@ Partial Public Class POSManageTransaction
 
         sql = "Lock Table QueueItemPPC WRITE "
         dbUtil.sqlExecute(sql, objCnn)
+        ' The lock is released even when a statement below fails, so other terminals are not blocked.
+        Try
+            sql = "Select QueueIndex From QueueItemPPC Where ShopID = " & shopID & " AND QueueDate = " & saleDate & " AND SaleMode = " & saleMode & _
+                anotherConditionSql
 
-        sql = "Select QueueIndex From QueueItemPPC Where ShopID = " & shopID & " AND QueueDate = " & saleDate & " AND SaleMode = " & saleMode & _
-            anotherConditionSql
+            qdTable = dbUtil.List(sql, objCnn)
 
-        qdTable = dbUtil.List(sql, objCnn)
+            If qdTable.Rows.Count = 0 Then
+                queueNo = defaultStartQueueNo
 
-        If qdTable.Rows.Count = 0 Then
-            queueNo = defaultStartQueueNo
+                ' We set QueueNo for the first day
+                If hasUpdateQueueConfigID = True Then
+                    anotherFieldNameSql = ", QueueConfigID"
+                    anotherValueSql = ", " & queueConfigID & " "
+                Else
+                    anotherFieldNameSql = " "
+                    anotherValueSql = " "
+                End If
 
-            ' We set QueueNo for the first day
-            If hasUpdateQueueConfigID = True Then
-                anotherFieldNameSql = ", QueueConfigID"
-                anotherValueSql = ", " & queueConfigID & " "
+                sql = "Insert INTO QueueItemPPC(ShopID, QueueIndex, QueueDate, SaleMode" & anotherFieldNameSql & ") VALUES(" & shopID & ", " & queueNo & ", " & _
+                 saleDate & ", " & saleMode & anotherValueSql & ") "
+                dbUtil.sqlExecute(sql, objCnn)
             Else
-                anotherFieldNameSql = " "
-                anotherValueSql = " "
+                queueNo = qdTable.Rows(0).Item("QueueIndex") + 1
+
+                UpdateQueueNumberForFastFood(dbUtil, objCnn, shopID, saleDate, _
+                                                                   saleMode, queueNo, queueConfigID, hasUpdateQueueConfigID)
             End If
 
-            sql = "Insert INTO QueueItemPPC(ShopID, QueueIndex, QueueDate, SaleMode" & anotherFieldNameSql & ") VALUES(" & shopID & ", " & queueNo & ", " & _
-             saleDate & ", " & saleMode & anotherValueSql & ") "
-            dbUtil.sqlExecute(sql, objCnn)
-        Else
-            queueNo = qdTable.Rows(0).Item("QueueIndex") + 1
-
-            UpdateQueueNumberForFastFood(dbUtil, objCnn, shopID, saleDate, _
-                                                               saleMode, queueNo, queueConfigID, hasUpdateQueueConfigID)
-        End If
-
-        POSUtilSQL.UnLockAllTable(dbUtil, objCnn)
+        Finally
+            POSUtilSQL.UnLockAllTable(dbUtil, objCnn)
+        End Try
 
         Return queueNo
     End Function

@@ -10,13 +10,12 @@ Partial Public Class POSManageTransaction
 
 		Dim tableName As String
 
-		' Here isTempTable True reads OrderTransaction, and False reads OrderTransactionFront.
-		' GetOpenTableTime maps the same flag the other way round.
+		' Here isTempTable True reads OrderTransactionFront, as in GetOpenTableTime.
 		If isTempTable Then
 			' The trailing space keeps the alias "ot" apart from the table name in the query.
-			tableName = "OrderTransaction "
-		Else
 			tableName = "OrderTransactionFront "
+		Else
+			tableName = "OrderTransaction "
 		End If
 
 		sql = "Select s.StaffCode, s.StaffFirstName, s.StaffLastName From " & tableName & " ot, Staffs s Where ot.TransactionID = " & transID & " AND ot.ComputerID = " & comID & " AND  ot.PaidStaffID = s.StaffID "

@@ -262,9 +262,8 @@ Public Class POSMemberStaff
         ' contain memberID itself, because the update below does not reset Deleted and that record
         ' would stay deleted.
         If groupOfMemberIDForSetDelete <> "" Then
-            ' In MySQL, CONCAT returns NULL when an argument is NULL. A row whose MemberAdditional
-            ' is NULL therefore ends up NULL instead of holding the note.
-            strSQL = "Update Members Set Deleted = 1, MemberAdditional = CONCAT(MemberAdditional, ':(Delete This Record For ReNewMemberID = " & memberID & ")'), " & _
+            ' A NULL MemberAdditional counts as empty, so the note is kept.
+            strSQL = "Update Members Set Deleted = 1, MemberAdditional = CONCAT(IFNULL(MemberAdditional, ''), ':(Delete This Record For ReNewMemberID = " & memberID & ")'), " & _
                         "UpdateDate = " & updateDate & ", UpdateBy = " & updateBy & ", AlreadyExportToHQ = 0 " & _
                         "Where MemberID IN (" & ToIntegerList(groupOfMemberIDForSetDelete) & ") "
             dbUtil.sqlExecute(strSQL, objCnn)
@@ -436,7 +435,7 @@ Public Class POSMemberStaff
                  "Where MemberStaffID = " & memberID & " " & _
                  "AND MemberOrStaff = 1 " & _
                  "AND UDDID IN (" & ToIntegerList(UDDID) & ") "
-        dbUtil.sqlExecute(strSQL, objCnn)
+        Return dbUtil.sqlExecute(strSQL, objCnn)
 
     End Function
 
@@ -461,7 +460,7 @@ Public Class POSMemberStaff
                     " VALUES (" & memberID & "," & UDDID & ", " & optionID & ", " & _
                                strUDVText & ", " & UDVValue & ", " & UDVDate & ", 1, " & insertDate & ", " & insertStaffID & ") "
 
-        dbUtil.sqlExecute(strSQL, objCnn)
+        Return dbUtil.sqlExecute(strSQL, objCnn)
 
     End Function
 
@@ -616,14 +615,14 @@ Public Class POSMemberStaff
                 Dim dateForCompareStart As Date
                 Dim dateForCompareEnd As Date
                 ' The window is built around the sale and then tested against the birthday. A sale
-                ' therefore qualifies from DayAfterBirthDay days before the birthday up to
-                ' DayBeforeBirthDay days after it. With a 10 March birthday, DayBeforeBirthDay = 3
-                ' and DayAfterBirthDay = 2, sales from 8 to 13 March match.
-                dateForCompareStart = saleDate.AddDays(-oData.Rows(i)("DayBeforeBirthDay"))
-                dateForCompareEnd = saleDate.AddDays(oData.Rows(i)("DayAfterBirthDay"))
+                ' therefore qualifies from DayBeforeBirthDay days before the birthday up to
+                ' DayAfterBirthDay days after it. With a 10 March birthday, DayBeforeBirthDay = 3
+                ' and DayAfterBirthDay = 2, sales from 7 to 12 March match.
+                dateForCompareStart = saleDate.AddDays(-oData.Rows(i)("DayAfterBirthDay"))
+                dateForCompareEnd = saleDate.AddDays(oData.Rows(i)("DayBeforeBirthDay"))
 
                 ' saleDate keeps its time of day while saleDate_BirthDay is at midnight. A
-                ' birthday exactly DayBeforeBirthDay days before the sale therefore matches only
+                ' birthday exactly DayAfterBirthDay days before the sale therefore matches only
                 ' when saleDate is at midnight.
                 If saleDate_BirthDay >= dateForCompareStart And _
                     saleDate_BirthDay <= dateForCompareEnd Then

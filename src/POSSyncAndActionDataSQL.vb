@@ -68,7 +68,7 @@ Public Class POSSyncAndActionDataSQL
 
     Public Shared Function DeleteActionDataLog(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal actionUDID As String) As Integer
         Dim sqlString As String = "Delete From ActionDataLog Where ActionUDID = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(actionUDID) & "' "
-        dbUtil.sqlExecute(sqlString, objCnn, objTrans)
+        Return dbUtil.sqlExecute(sqlString, objCnn, objTrans)
     End Function
 
 

@@ -104,6 +104,9 @@ Public Class BillExtrasTests
         Assert.Equal(1, POSManageTransaction.CreateAndUpdateBillDetailReferenceNo(F.Db, F.Cnn, 10, 1, 3, day))
         Assert.Equal(2, POSManageTransaction.CreateAndUpdateBillDetailReferenceNo(F.Db, F.Cnn, 10, 1, 3, day))
         Assert.Equal(2, POSManageTransaction.GetBillDetailReferenceNo(F.Db, F.Cnn, 10, 1, True))
+        ' A statement that fails under the lock still releases it, so the bill can be read after.
+        Assert.ThrowsAny(Of MySqlException)(Function() POSManageTransaction.GetAndUpdateQueueNumberForFastFood(F.Db, F.Cnn, 3, "2024-03-15 00:00", 1, 100, 0, False))
+        Assert.Equal(2, POSManageTransaction.GetBillDetailReferenceNo(F.Db, F.Cnn, 10, 1, True))
         ' Without the QueueConfigID column every queue of a shop, day and sale mode is one.
         F.Db.sqlExecute("ALTER TABLE QueueItemPPC DROP COLUMN QueueConfigID", F.Cnn)
         Try

@@ -123,23 +123,28 @@ Public Class GenerateDBTests
     <InlineData(True)>
     <InlineData(False)>
     Public Sub DataSetScriptRestoresTheRows(ByVal multiRow As Boolean)
-        F.Clear("ErrorLog", "SessionEndDayDetail")
+        F.Clear("ErrorLog", "SessionEndDayDetail", "CompanyProfile")
         F.Insert("ErrorLog", "ErrorID", 1, "ErrorMessage", "it's a \ test", "ErrorTime", #3/15/2024 10:05:09 PM#)
         F.Insert("ErrorLog", "ErrorID", 2, "ErrorMessage", DBNull.Value, "ErrorTime", DBNull.Value)
-        F.Insert("SessionEndDayDetail", "ProductLevelID", 3, "SessionDate", #3/15/2024#, "IsEndDay", 1)
+        F.Insert("SessionEndDayDetail", "ProductLevelID", 3, "SessionDate", #3/15/2024#)
+        F.Insert("CompanyProfile", "CompanyID", 3, "CompanyVAT", 7.5D)
         Dim ds As New DataSet
-        For Each table As String In {"ErrorLog", "SessionEndDayDetail"}
+        For Each table As String In {"ErrorLog", "SessionEndDayDetail", "CompanyProfile"}
             Dim dt As DataTable = F.Db.List("SELECT * FROM " & table & " ORDER BY 1", F.Cnn)
             dt.TableName = table
             ds.Tables.Add(dt)
         Next
+        ' A caller's DataSet may hold a flag as a boolean.
+        ds.Tables("SessionEndDayDetail").Columns.Remove("IsEndDay")
+        ds.Tables("SessionEndDayDetail").Columns.Add("IsEndDay", GetType(Boolean)).DefaultValue = True
+        ds.Tables("SessionEndDayDetail").Rows(0)("IsEndDay") = True
         Dim file As String = IO.Path.GetTempFileName()
-        Assert.True(POSGenerateDBSQL.WriteDataSetToSQLScript(F.Db, F.Cnn, file, ds, multiRow))
-        Assert.True(POSGenerateDBSQL.WriteUpdateScriptArrayInventoryToSQLScript(file, {"UPDATE SessionEndDayDetail SET IsEndDay = 0;"}))
+        F.WithCommaDecimals(Sub() Assert.True(POSGenerateDBSQL.WriteDataSetToSQLScript(F.Db, F.Cnn, file, ds, multiRow)))
+        Assert.True(POSGenerateDBSQL.WriteUpdateScriptArrayInventoryToSQLScript(file, {"UPDATE SessionEndDayDetail SET ProductLevelID = 4;"}))
         Dim script As String = IO.File.ReadAllText(file)
         IO.File.Delete(file)
         Assert.Equal(Not multiRow, script.StartsWith("Set AutoCommit = 0;"))
-        F.Clear("ErrorLog", "SessionEndDayDetail")
+        F.Clear("ErrorLog", "SessionEndDayDetail", "CompanyProfile")
         Call New MySqlScript(F.Cnn, script).Execute()
         F.Db.sqlExecute("SET AutoCommit = 1", F.Cnn)
         Dim log As DataTable = F.Db.List("SELECT * FROM ErrorLog ORDER BY 1", F.Cnn)
@@ -148,7 +153,8 @@ Public Class GenerateDBTests
         Assert.True(IsDBNull(log.Rows(1)("ErrorMessage")) AndAlso IsDBNull(log.Rows(1)("ErrorTime")))
         Dim day As DataRow = F.Db.List("SELECT * FROM SessionEndDayDetail", F.Cnn).Rows(0)
         Assert.Equal(#3/15/2024#, CDate(day("SessionDate")))
-        Assert.Equal(0, CInt(day("IsEndDay")))
+        Assert.Equal("1|4", CInt(day("IsEndDay")) & "|" & CInt(day("ProductLevelID")))
+        Assert.Equal(7.5D, CDec(F.Scalar("SELECT CompanyVAT FROM CompanyProfile")))
     End Sub
 
     <Fact>

@@ -65,6 +65,17 @@ Public Class DbFixture
         Return Db.List(sql, Cnn).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm"), If(TypeOf v Is Decimal, CDec(v).ToString("0.##"), v.ToString()))))).ToArray()
     End Function
 
+    ''' <summary>Runs the action under a culture that writes decimals with a comma, as a caller's machine may.</summary>
+    Public Sub WithCommaDecimals(ByVal action As Action)
+        Dim saved As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            action()
+        Finally
+            Globalization.CultureInfo.CurrentCulture = saved
+        End Try
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Cnn.Dispose()
     End Sub

@@ -52,8 +52,8 @@ Public Class EJournalTests
     <Fact>
     Public Sub ReceiptHeaderIsSavedMarkedAndDeleted()
         F.Clear("EPrintReceiptTransactionDetail")
-        POSEJournalSQL.SaveReceiptInEReceiptTransactionDetail(F.Db, F.Cnn, 10, 1, 3, "'2024-03-15 12:00:00'", "'2024-03-15'", "R'01", 2,
-                                                              100.5D, 10D, 6.08D, 86.87D, 5D, 0.35D, 95.5D, 8, "NOW()")
+        F.WithCommaDecimals(Sub() POSEJournalSQL.SaveReceiptInEReceiptTransactionDetail(F.Db, F.Cnn, 10, 1, 3, "'2024-03-15 12:00:00'", "'2024-03-15'", "R'01", 2,
+                                                              100.5D, 10D, 6.08D, 86.87D, 5D, 0.35D, 95.5D, 8, "NOW()"))
         Dim sql As String = "SELECT ReceiptNumber, TotalItem, TotalPrice, GrandTotalPrice, ReceiptDocType, DATE_FORMAT(SaleDate, '%Y-%m-%d'), " &
                             "NoOfReprintBill, IsVoidReceipt, HasFullTaxInvoice, HasRedeemReceipt FROM EPrintReceiptTransactionDetail"
         Assert.Equal({"R'01|2.0000|100.5000|95.5000|8|2024-03-15|0|0|0|0"}, F.Rows(sql))
@@ -69,7 +69,7 @@ Public Class EJournalTests
     <Fact>
     Public Sub FullTaxCopyIsSavedMarkedAndDeleted()
         F.Clear("EPrintFullTaxInvoiceDetail")
-        POSEJournalSQL.SaveReceiptInEReceiptFullTaxDetail(F.Db, F.Cnn, 4, 1, 3, "'2024-03-15'", "FT01", 100D, 0D, 6.54D, 93.46D, 0D, 0D, 100D, 6.54D, 1, "NOW()")
+        F.WithCommaDecimals(Sub() POSEJournalSQL.SaveReceiptInEReceiptFullTaxDetail(F.Db, F.Cnn, 4, 1, 3, "'2024-03-15'", "FT01", 100D, 0D, 6.54D, 93.46D, 0D, 0D, 100D, 6.54D, 1, "NOW()"))
         Dim sql As String = "SELECT FullTaxInvoiceReceiptNumber, TotalSalePrice, PaymentVAT, NoOfReprintBill, FullTaxStatus FROM EPrintFullTaxInvoiceDetail"
         Assert.Equal({"FT01|100.0000|6.5400|0|1"}, F.Rows(sql))
         POSEJournalSQL.UpdateFullTaxStatusInEReceiptFullTaxDetail(F.Db, F.Cnn, 4, 1, 99, "NOW()")

@@ -33,6 +33,9 @@ Public Class OrderListingTests
     <Fact>
     Public Sub OneBillsLinesInDisplayOrder()
         FillBill("OrderDetailFront", "OrderProductSetLinkDetailFront")
+        ' Deleted lines, product and open food, are not listed.
+        F.Insert("OrderDetailFront", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", 7, "ProductID", 5, "SaleMode", 1, "Amount", 1, "OrderStatusID", 1, "Deleted", 1)
+        F.Insert("OrderDetailFront", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", 8, "ProductID", 0, "SaleMode", 1, "Amount", 1, "OrderStatusID", 1, "OtherFoodName", "Soup", "Deleted", 1)
         Dim normal As String() = {"10:6 (T)Tea 00 0", "10:5 Fried rice 00 0", "10:2 Set A 10 0", "10:3 Size L 00 2", "10:1 Tea 00 0", "10:4 Less sugar 01 1"}
         Assert.Equal(normal, Lines(POSManageTransaction.GetCurrentOrderDetail(F.Db, F.Cnn, 10, 1, 9)))
         Assert.Equal({"10:1 Tea 00 0", "10:4 Less sugar 01 1", "10:2 Set A 10 0", "10:3 Size L 00 2", "10:5 Fried rice 00 0", "10:6 (T)Tea 00 0"},

@@ -57,6 +57,12 @@ Public Class ReceiptNumberTests
         ' Type 8 counts per closing computer when fSystemType is 1, with that computer's header.
         Assert.Equal("C5-2403000001", Issue(25, 0, 8, 0, 1))
         Assert.Equal(5, CInt(F.Scalar("SELECT ComputerID FROM MaxTransactionReceiptID WHERE DocType = 8")))
+        Assert.Equal("C5-2403000001", POSManageTransaction.GetTransactionReceiptNo(F.Db, F.Cnn, 25, 1, True))
+        ' With fSystemType 0 it takes the shared header and counter, and the rebuilt number keeps the header.
+        F.Insert("DocumentType", "DocumentTypeID", 8, "ShopID", 0, "ComputerID", 0, "LangID", 1, "DocumentTypeHeader", "SH-")
+        Bill(26, #3/15/2024#, 6)
+        Assert.Equal("SH-2403000002", Issue(26, 0, 8, 0, 0))
+        Assert.Equal("SH-2403000002", POSManageTransaction.GetTransactionReceiptNo(F.Db, F.Cnn, 26, 1, True))
     End Sub
 
     <Fact>

@@ -49,7 +49,8 @@ Public Class TransactionTests
         Assert.Equal("Deposit", CStr(POSManageTransaction.GetDepositTransactionDetail(F.Db, F.Cnn, 5, 1).Rows(0)("TransactionName")))
         F.Insert("Staffs", "StaffID", 2, "StaffCode", "S2")
         F.Db.sqlExecute("UPDATE OrderTransactionFront SET PaidStaffID = 2", F.Cnn)
-        Assert.Equal("S2", CStr(POSManageTransaction.GetPaidStaffName(F.Db, F.Cnn, 10, 1, False).Rows(0)("StaffCode")))
+        Assert.Equal("S2", CStr(POSManageTransaction.GetPaidStaffName(F.Db, F.Cnn, 10, 1, True).Rows(0)("StaffCode")))
+        Assert.Equal(0, POSManageTransaction.GetPaidStaffName(F.Db, F.Cnn, 10, 1, False).Rows.Count)
 
         ' Status and times.
         POSManageTransaction.UpdateTransactionStatus(F.Db, F.Cnn, 10, 1, True, 2)
