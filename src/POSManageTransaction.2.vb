@@ -151,27 +151,31 @@ Partial Public Class POSManageTransaction
         Dim sqlStr As String
         Dim newOrderID As Integer
         LockTableForCopyOrderDetail(dbUtil, objCnn)
-        sqlStr = "Select Max(OrderDetailID) +1 as NewOrderID From OrderDetailFront Where TransactionID = " & toTransID & " AND ComputerID = " & toComID
-        dataTb = dbUtil.List(sqlStr, objCnn)
-        If Not IsDBNull(dataTb.Rows(0)("NewOrderID")) Then
-            newOrderID = CInt(dataTb.Rows(0)("NewOrderID"))
-        Else
-            newOrderID = 1
-        End If
+        ' The lock is released even when a statement below fails, as in GetAndUpdateQueueNumberForFastFood.
+        Try
+            sqlStr = "Select Max(OrderDetailID) +1 as NewOrderID From OrderDetailFront Where TransactionID = " & toTransID & " AND ComputerID = " & toComID
+            dataTb = dbUtil.List(sqlStr, objCnn)
+            If Not IsDBNull(dataTb.Rows(0)("NewOrderID")) Then
+                newOrderID = CInt(dataTb.Rows(0)("NewOrderID"))
+            Else
+                newOrderID = 1
+            End If
 
-        sqlStr = "Insert INTO OrderDetailFront(OrderDetailID, TransactionID, ComputerID, ProductID, ProductSetType,  " & _
-                 " OrderStatusID, SaleMode, Amount, Price, RetailPrice, MinimumPrice, Comment, OtherFoodName, OtherProductGroupID,  " & _
-                 " DiscountAllow, LastTransactionID, LastComputerID, Deleted, PrinterID, PrintGroup,  " & _
-                 " PromotionPriceID, PromotionNPriceID, OrderStaffID, OrderComputerID, OrderTableID,  " & _
-                 " SubmitOrderDateTime, VoidStaffID, VATType,  NoPrintBill, StaffID,   " & _
-                 " SubRoomID, StartTime, DurationTime, HasServiceCharge, PrintStatus) SELECT " & newOrderID & ", " & toTransID & ", " & toComID & ", ProductID, ProductSetType,  " & _
-                 " OrderStatusID, SaleMode, " & copyAmount & ", Price, RetailPrice, MinimumPrice, Comment, OtherFoodName,  " & _
-                 " OtherProductGroupID, DiscountAllow, " & fromTransID & "," & fromComID & ", Deleted, PrinterID,  " & _
-                 " PrintGroup, PromotionPriceID, PromotionNPriceID, " & copyStaffID & ", " & copyFromComID & ", OrderTableID, " & copyDateTime & ", VoidStaffID, VATType, NoPrintBill,  " & _
-                 " StaffID, SubRoomID, StartTime, DurationTime, HasServiceCharge, PrintStatus " & _
-                 "FROM OrderDetailFront od Where TransactionID = " & fromTransID & " AND ComputerID = " & fromComID & " AND OrderDetailID = " & fromOrderID
-        dbUtil.sqlExecute(sqlStr, objCnn)
-        POSUtilSQL.UnLockAllTable(dbUtil, objCnn)
+            sqlStr = "Insert INTO OrderDetailFront(OrderDetailID, TransactionID, ComputerID, ProductID, ProductSetType,  " & _
+                     " OrderStatusID, SaleMode, Amount, Price, RetailPrice, MinimumPrice, Comment, OtherFoodName, OtherProductGroupID,  " & _
+                     " DiscountAllow, LastTransactionID, LastComputerID, Deleted, PrinterID, PrintGroup,  " & _
+                     " PromotionPriceID, PromotionNPriceID, OrderStaffID, OrderComputerID, OrderTableID,  " & _
+                     " SubmitOrderDateTime, VoidStaffID, VATType,  NoPrintBill, StaffID,   " & _
+                     " SubRoomID, StartTime, DurationTime, HasServiceCharge, PrintStatus) SELECT " & newOrderID & ", " & toTransID & ", " & toComID & ", ProductID, ProductSetType,  " & _
+                     " OrderStatusID, SaleMode, " & copyAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", Price, RetailPrice, MinimumPrice, Comment, OtherFoodName,  " & _
+                     " OtherProductGroupID, DiscountAllow, " & fromTransID & "," & fromComID & ", Deleted, PrinterID,  " & _
+                     " PrintGroup, PromotionPriceID, PromotionNPriceID, " & copyStaffID & ", " & copyFromComID & ", OrderTableID, " & copyDateTime & ", VoidStaffID, VATType, NoPrintBill,  " & _
+                     " StaffID, SubRoomID, StartTime, DurationTime, HasServiceCharge, PrintStatus " & _
+                     "FROM OrderDetailFront od Where TransactionID = " & fromTransID & " AND ComputerID = " & fromComID & " AND OrderDetailID = " & fromOrderID
+            dbUtil.sqlExecute(sqlStr, objCnn)
+        Finally
+            POSUtilSQL.UnLockAllTable(dbUtil, objCnn)
+        End Try
         Return newOrderID
     End Function
 
@@ -197,7 +201,7 @@ Partial Public Class POSManageTransaction
                  " PromotionPriceID, PromotionNPriceID, OrderStaffID, OrderComputerID, OrderTableID,  " & _
                  " SubmitOrderDateTime, VoidStaffID, VATType, NoPrintBill, StaffID,   " & _
                  " SubRoomID, StartTime, DurationTime, HasServiceCharge, PrintStatus) SELECT " & newOrderID & ", " & toTransID & ", " & toComID & ", ProductID, ProductSetType,  " & _
-                 " OrderStatusID, SaleMode, " & copyAmount & ", Price, RetailPrice, MinimumPrice, Comment, OtherFoodName,  " & _
+                 " OrderStatusID, SaleMode, " & copyAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", Price, RetailPrice, MinimumPrice, Comment, OtherFoodName,  " & _
                  " OtherProductGroupID, DiscountAllow, LastTransactionID, LastComputerID, Deleted,  " & _
                  " PrinterID, PrintGroup, PromotionPriceID, PromotionNPriceID, " & copyStaffID & ", " & copyFromComID & ", OrderTableId, " & copyDateTime & ", VoidStaffID, VATType, NoPrintBill,  " & _
                  " StaffID, SubRoomID, StartTime, DurationTime, HasServiceCharge, PrintStatus " & _

@@ -210,7 +210,7 @@ Partial Public Class POSManageTransaction
             ' There is one UPDATE per source line. ReturnFromOrderDetailID is matched against
             ' OrderIDHasComment, so uncommented rows (0) are never touched here.
             For i = 0 To dtReturnOrderDetail.Rows.Count - 1
-                sqlStr = "Update ReturnOrderDetailTemp" & CStr(posComID) & " Set TotalAmount = TotalAmount + " & dtReturnOrderDetail.Rows(i)("ReturnAmount") & _
+                sqlStr = "Update ReturnOrderDetailTemp" & CStr(posComID) & " Set TotalAmount = TotalAmount + " & CDec(dtReturnOrderDetail.Rows(i)("ReturnAmount")).ToString(System.Globalization.CultureInfo.InvariantCulture) & _
                     " Where OrderIDHasComment = " & dtReturnOrderDetail.Rows(i)("ReturnFromOrderDetailID")
                 dbUtil.sqlExecute(sqlStr, objCnn)
             Next i
@@ -322,7 +322,7 @@ Partial Public Class POSManageTransaction
                                               ByVal transID As Integer, ByVal transComID As Integer, _
                                               ByVal newOrderAmount As Decimal) As Integer
         Dim sqlStr As String
-        sqlStr = "Update OrderDetailFront Set Amount = " & CStr(newOrderAmount) & _
+        sqlStr = "Update OrderDetailFront Set Amount = " & newOrderAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & _
                 " Where OrderDetailID = " & CStr(orderID) & _
                 " AND TransactionID = " & CStr(transID) & _
                 " AND ComputerID = " & CStr(transComID)
@@ -336,7 +336,7 @@ Partial Public Class POSManageTransaction
                                           ByVal transID As Integer, ByVal transComID As Integer, _
                                           ByVal newOrderAmount As Decimal) As Integer
         Dim sqlStr As String
-        sqlStr = "Update OrderDetailFront Set Amount = " & CStr(newOrderAmount) & _
+        sqlStr = "Update OrderDetailFront Set Amount = " & newOrderAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & _
                 " Where OrderDetailID = " & CStr(orderID) & _
                 " AND TransactionID = " & CStr(transID) & _
                 " AND ComputerID = " & CStr(transComID)

@@ -10,7 +10,7 @@ Partial Public Class POSManageTransaction
                                               ByVal productID As Integer, ByVal otherProductName As String, ByVal amount As Decimal, ByVal salePrice As Decimal) As Integer
         Dim ret As Integer
         Dim sSQL As String
-
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
         ' fromOrderID is a String but goes in unquoted, so it must hold numeric text.
         sSQL = "Insert INTO ChangeReturnOrderDetailLink(ChangeTransactionID, ChangeComputerID, ChangeOrderDetailID, FromTransactionID, FromComputerID, FromOrderDetailID, ProductID, OtherProductName, Amount, SalePrice) VALUES(" & transID & ", " & _
@@ -20,8 +20,8 @@ Partial Public Class POSManageTransaction
                                     fromTransComID & ", " & _
                                     fromOrderID & ", " & _
                                     productID & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(otherProductName) & "', " & _
-                                    amount & ", " & _
-                                    salePrice & ")"
+                                    amount.ToString(ci) & ", " & _
+                                    salePrice.ToString(ci) & ")"
 
         ret = dbUtil.sqlExecute(sSQL, objCnn)
 

@@ -326,6 +326,7 @@ Partial Public Class POSManageTransaction
         Dim result As Integer
         Dim anotherFieldNameSql As String
         Dim anotherValueSql As String
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
         sql = "Delete From OrderPrepaidTopupInfoFront Where TransactionID = " & transID & " AND ComputerID = " & transComID & " AND OrderDetailID = " & orderID
 
@@ -343,7 +344,7 @@ Partial Public Class POSManageTransaction
         sql = "Insert INTO OrderPrepaidTopupInfoFront(TransactionID, ComputerID, OrderDetailID, CardID, CardProductLevelID, CardNo, TopupAmount, SalePrice," & _
          " MemberID, ExpireDate" & anotherFieldNameSql & ")" & _
          " VALUES(" & transID & ", " & transComID & ", " & orderID & ", " & cardID & ", " & cardProductLevelID & ", '" & _
-       pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(cardNo) & "', " & topupAmount & ", " & salePrice & ", " & _
+       pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(cardNo) & "', " & topupAmount.ToString(ci) & ", " & salePrice.ToString(ci) & ", " & _
        memberID & ", " & expireDate & anotherValueSql & ")"
 
         result = dbUtil.sqlExecute(sql, objCnn, objTrans)

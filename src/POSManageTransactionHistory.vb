@@ -101,6 +101,7 @@ Public Class POSManageTransactionHistory
                                                  ByVal comID As Integer, ByVal productID As Integer, ByVal productName As String, ByVal productPrice As Decimal, ByVal orderAmount As Decimal, ByVal ChangeAmount As Decimal, ByVal changeStaffID As Integer, ByVal changeComID As Integer, ByVal tableID As Integer, ByVal orderDateTime As DateTime, ByVal changeDateTime As DateTime, ByVal frontFunctionID As Integer, _
                                                  ByVal historyNote As String) As Integer
         Dim sSQL, addedFieldNameString, addedFieldValueString As String
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         addedFieldNameString = "" : addedFieldValueString = ""
         ' dtChangeDetailField only switches the OrderDateTime column on. It needs at least one
         ' row, and IsFieldNameExist must report that field. The overload without a table passes an
@@ -122,8 +123,8 @@ Public Class POSManageTransactionHistory
         sSQL = "Insert INTO HistoryOfChangeDetailSubmitOrder(TransactionID, ComputerID, ProductID, " & _
                 " ProductName, ProductPrice, OrderAmount, ChangeAmount, StaffID, ChangeComputerID, TableID, " & _
                  " ChangeDateTime, FrontFunctionID, HistoryNote" & addedFieldNameString & _
-                ") VALUES(" & transID & ", " & comID & ", " & productID & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(productName) & "', " & productPrice & _
-                 ", " & orderAmount & ", " & ChangeAmount & ", " & changeStaffID & ", " & changeComID & ", " & tableID & ", " & _
+                ") VALUES(" & transID & ", " & comID & ", " & productID & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(productName) & "', " & productPrice.ToString(ci) & _
+                 ", " & orderAmount.ToString(ci) & ", " & ChangeAmount.ToString(ci) & ", " & changeStaffID & ", " & changeComID & ", " & tableID & ", " & _
                  pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(changeDateTime) & ", " & frontFunctionID & _
                  ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(historyNote) & "'" & addedFieldValueString & _
                  " ) "
@@ -655,10 +656,11 @@ Public Class POSManageTransactionHistory
                                                      ByVal productID As Integer, ByVal otherProductName As String, ByVal orderAmount As Decimal, ByVal productPrice As Decimal, ByVal toTransID As Integer, ByVal toComID As Integer, ByVal toOrderID As Integer, ByVal toTableID As Integer, ByVal toOriginalAmount As Decimal, ByVal moveAmount As Decimal, ByVal moveStaffID As Integer, ByVal moveComID As Integer, ByVal orderDateTime As DateTime, _
                                                      ByVal moveDateTime As DateTime, ByVal frontFunctionID As Integer, ByVal moveNote As String) As String
         Dim addedFieldValueString As String
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         addedFieldValueString = ""
         If dtMoveOrderField.Rows.Count > 0 AndAlso POSUtilSQL.IsFieldNameExist(dtMoveOrderField, "ProductPrice") = True Then
             'after modify code, ProductPrice is necessary, such as tranferProductPrice, but have many data dirty, so move out next field is necessary
-            addedFieldValueString = addedFieldValueString & ", " & productPrice
+            addedFieldValueString = addedFieldValueString & ", " & productPrice.ToString(ci)
             ' Nothing for a DateTime is DateTime.MinValue, so an unset orderDateTime becomes NULL.
             If orderDateTime = Nothing Then
                 addedFieldValueString = addedFieldValueString & ", NULL "
@@ -666,13 +668,13 @@ Public Class POSManageTransactionHistory
                 addedFieldValueString = addedFieldValueString & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(orderDateTime) & " "
             End If
             If POSUtilSQL.IsFieldNameExist(dtMoveOrderField, "ToTransactionOriginalAmount") = True Then
-                addedFieldValueString = addedFieldValueString & ", " & toOriginalAmount
+                addedFieldValueString = addedFieldValueString & ", " & toOriginalAmount.ToString(ci)
             End If
         End If
         Return "(" & transID & ", " & comID & ", " & orderID & ", " & fromTableID & ", " & _
-                 productID & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(otherProductName) & "', " & orderAmount & _
+                 productID & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(otherProductName) & "', " & orderAmount.ToString(ci) & _
                  ", " & toTransID & ", " & toComID & "," & toOrderID & ", " & toTableID & ", " & _
-                 moveAmount & ", " & moveStaffID & ", " & moveComID & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(moveDateTime) & _
+                 moveAmount.ToString(ci) & ", " & moveStaffID & ", " & moveComID & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(moveDateTime) & _
                  ", " & frontFunctionID & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(moveNote) & "'" & _
                  addedFieldValueString & ")"
     End Function
@@ -731,12 +733,13 @@ Public Class POSManageTransactionHistory
     Public Shared Function InsertMoveTableHistory(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal dtMoveTableField As DataTable, ByVal transID As Integer, ByVal comID As Integer, ByVal tableID As Integer, ByVal toTransID As Integer, ByVal toComID As Integer, _
                                    ByVal toTableID As Integer, ByVal totalPrice As Decimal, ByVal moveStaffID As Integer, ByVal moveComID As Integer, ByVal openTime As DateTime, ByVal moveDateTime As DateTime, ByVal frontFunctionID As Integer, ByVal moveNote As String) As Integer
         Dim sSQL, addedFieldNameString, addedFieldValueString As String
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         addedFieldNameString = "" : addedFieldValueString = ""
         ' TotalPrice and OpenTime are written only together, and only when dtMoveTableField has
         ' rows and reports a TotalPrice field. Names and values are appended in the same order.
         If dtMoveTableField.Rows.Count > 0 AndAlso POSUtilSQL.IsFieldNameExist(dtMoveTableField, "TotalPrice") = True Then
             addedFieldNameString = addedFieldNameString & ", TotalPrice, OpenTime "
-            addedFieldValueString = addedFieldValueString & ", " & totalPrice
+            addedFieldValueString = addedFieldValueString & ", " & totalPrice.ToString(ci)
             ' Nothing for a DateTime is DateTime.MinValue, so an unset openTime is stored as NULL.
             If openTime = Nothing Then
                 addedFieldValueString = addedFieldValueString & ", NULL "
@@ -814,10 +817,11 @@ Public Class POSManageTransactionHistory
     Public Shared Function InsertMoveTableHistory(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal dtMoveTableField As DataTable, ByVal transID As Integer, ByVal comID As Integer, ByVal tableID As Integer, ByVal toTransID As Integer, ByVal toComID As Integer, _
                                ByVal toTableID As Integer, ByVal totalPrice As Decimal, ByVal moveStaffID As Integer, ByVal moveComID As Integer, ByVal openTime As DateTime, ByVal moveDateTime As DateTime, ByVal frontFunctionID As Integer, ByVal moveNote As String) As Integer
         Dim sSQL, addedFieldNameString, addedFieldValueString As String
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         addedFieldNameString = "" : addedFieldValueString = ""
         If dtMoveTableField.Rows.Count > 0 AndAlso POSUtilSQL.IsFieldNameExist(dtMoveTableField, "TotalPrice") = True Then
             addedFieldNameString = addedFieldNameString & ", TotalPrice, OpenTime "
-            addedFieldValueString = addedFieldValueString & ", " & totalPrice
+            addedFieldValueString = addedFieldValueString & ", " & totalPrice.ToString(ci)
             If openTime = Nothing Then
                 addedFieldValueString = addedFieldValueString & ", NULL "
             Else
@@ -1094,6 +1098,7 @@ Public Class POSManageTransactionHistory
                                                            ByVal discountTypeID As Integer, ByVal linkID As Integer, ByVal voucherID As Integer, ByVal priceGroupID As Integer, ByVal otherpercentDiscount As Decimal, ByVal otherAmountDiscount As Decimal, _
                                                            ByVal changeStaffID As Integer, ByVal changeComputerID As Integer, ByVal changeDateTime As DateTime, ByVal promoNote As String) As Integer
         Dim sSQL As String
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
         ' Errors are logged and swallowed, so the caller never sees a failed promotion history
         ' insert. No transaction is used.
@@ -1101,7 +1106,7 @@ Public Class POSManageTransactionHistory
             sSQL = "Insert INTO HistoryOfChangePromotionDetail(TransactionID, ComputerID, FrontFunctionID, DiscountTypeID, " & _
                              " LinkID, VoucherID, PriceGroupID, OtherPercentDiscount, OtherAmountDiscount, ChangeStaffID, ChangeComputerID, " & _
                               " ChangeDateTime, HistoryNote) VALUES(" & transID & ", " & comID & ", " & frontFunctionID & ", " & _
-                              discountTypeID & ", " & linkID & ", " & voucherID & ", " & priceGroupID & ", " & otherpercentDiscount & ", " & otherAmountDiscount & ", " & changeStaffID & ", " & changeComputerID & ", " & _
+                              discountTypeID & ", " & linkID & ", " & voucherID & ", " & priceGroupID & ", " & otherpercentDiscount.ToString(ci) & ", " & otherAmountDiscount.ToString(ci) & ", " & changeStaffID & ", " & changeComputerID & ", " & _
                               pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(changeDateTime) & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(promoNote) & "' ) "
             dbUtil.sqlExecute(sSQL, objCnn)
         Catch ex As Exception
@@ -1155,9 +1160,10 @@ Public Class POSManageTransactionHistory
     ''' <remarks></remarks>
     Public Shared Function InsertSkipCalculateSCHistory(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal transID As Integer, ByVal transComID As Integer, ByVal salePriceBeforeSkip As Decimal, ByVal salePriceAfterSkip As Decimal, ByVal isSkipCalculate As Integer, ByVal staffID As Integer, ByVal computerID As Integer, ByVal historyDateTime As DateTime, ByVal frontFunctionID As Integer, ByVal historyNote As String) As Integer
         Dim sSQL As String
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         sSQL = "Insert INTO HistoryOfSkipCalculateSCDetail(TransactionID, ComputerID, SalePriceBeforeSkip, SalePriceAfterSkip, IsSkipCalculate, " & _
-                 " ChangeStaffID, ChangeComputerID, ChangeDateTime, FrontFunctionID, HistoryNote) VALUES(" & transID & ", " & transComID & ", " & salePriceBeforeSkip & _
-                  ", " & salePriceAfterSkip & ", " & isSkipCalculate & ", " & _
+                 " ChangeStaffID, ChangeComputerID, ChangeDateTime, FrontFunctionID, HistoryNote) VALUES(" & transID & ", " & transComID & ", " & salePriceBeforeSkip.ToString(ci) & _
+                  ", " & salePriceAfterSkip.ToString(ci) & ", " & isSkipCalculate & ", " & _
                   staffID & ", " & computerID & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(historyDateTime) & ", " & frontFunctionID & _
                   ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(historyNote) & "' ) "
         dbUtil.sqlExecute(sSQL, objCnn)
@@ -1187,12 +1193,13 @@ Public Class POSManageTransactionHistory
                                                          ByVal fromMemberCode As String, ByVal toMemberCode As String, ByVal memberExpireDate As String, ByVal changePrice As Decimal, _
                                                          ByVal changeStaffID As Integer, ByVal changeComputerID As Integer, ByVal historyDateTime As DateTime, ByVal frontFunctionID As Integer, ByVal historyNote As String) As Integer
         Dim sSQL As String
+        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         ' memberExpireDate goes in without quotes, so the caller must pass a complete SQL value,
         ' such as a quoted date or NULL. shopID, shopCode and shopName go to ProductLevelID,
         ' ChangeProductLevelCode and ChangeProductLevelName.
         sSQL = "Insert INTO HistoryOfChangeMemberCode(ProductLevelID, MemberID, ChangeFromMemberCode, ChangeToMemberCode, ChangePrice, MemberExpireDate, HistoryDateTime, " & _
                 "ChangeStaffID, ChangeFromComputerID, FrontFunctionID, ChangeNote, ChangeProductLevelCode, ChangeProductLevelName) VALUES(" & shopID & ", " & memberID & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(fromMemberCode) & _
-                  "', '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(toMemberCode) & "', " & changePrice & ", " & memberExpireDate & ", " & _
+                  "', '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(toMemberCode) & "', " & changePrice.ToString(ci) & ", " & memberExpireDate & ", " & _
                    pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(historyDateTime) & ", " & changeStaffID & ", " & _
                    changeComputerID & ", " & frontFunctionID & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(historyNote) & _
                    "', '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(shopCode) & "', '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(shopName) & "' ) "

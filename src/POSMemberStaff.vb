@@ -458,7 +458,7 @@ Public Class POSMemberStaff
         strSQL = "Insert INTO UserDefineValue(MemberStaffID, UDDID, OptionID, UDVText, UDVValue, UDVDate, " & _
                     " MemberOrStaff, InsertDate, InputStaff) " & _
                     " VALUES (" & memberID & "," & UDDID & ", " & optionID & ", " & _
-                               strUDVText & ", " & UDVValue & ", " & UDVDate & ", 1, " & insertDate & ", " & insertStaffID & ") "
+                               strUDVText & ", " & UDVValue.ToString(CultureInfo.InvariantCulture) & ", " & UDVDate & ", 1, " & insertDate & ", " & insertStaffID & ") "
 
         Return dbUtil.sqlExecute(strSQL, objCnn)
 

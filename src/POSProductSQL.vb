@@ -890,7 +890,7 @@ Public Class POSProductSQL
                                     ByVal currentAmount As Decimal, _
                                     ByVal updateDate As String, ByVal updateStaffID As Integer) As Integer
         Dim strSQL As String
-        strSQL = "Update OutOfStockProduct Set CurrentStock = " & currentAmount & ", UpdateDate = " & updateDate & _
+        strSQL = "Update OutOfStockProduct Set CurrentStock = " & currentAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", UpdateDate = " & updateDate & _
                 ", UpdateStaffID = " & updateStaffID & _
                 " Where ShopID = " & shopID & " AND ProductID = " & productID
         UpdateOutOfStockProduct = dbUtil.sqlExecute(strSQL, objCnn, objTrans)

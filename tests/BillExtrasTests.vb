@@ -12,10 +12,10 @@ Public Class BillExtrasTests
         POSManageTransaction.InsertChangeTransactionLink(F.Db, F.Cnn, 20, 1, 10, 1, "first", 3, "'2024-03-15'", #3/15/2024 10:00:00 AM#)
         POSManageTransaction.InsertChangeTransactionLink(F.Db, F.Cnn, 20, 1, 11, 1, "Tom's", 3, "'2024-03-16'", #3/16/2024 10:00:00 AM#)
         Assert.Equal({"11|Tom's|3"}, F.Rows("SELECT FromTransactionID, ChangeNote, ShopID FROM ChangeReturnTransactionLink"))
-        POSManageTransaction.InsertChangeTransactionOrderLink(F.Db, F.Cnn, 20, 1, 1, 11, 1, "4", 7, "", 2D, 40D)
+        F.WithCommaDecimals(Sub() POSManageTransaction.InsertChangeTransactionOrderLink(F.Db, F.Cnn, 20, 1, 1, 11, 1, "4", 7, "", 2.5D, 40.5D))
         POSManageTransaction.InsertChangeTransactionOrderLink(F.Db, F.Cnn, 20, 1, 2, 11, 1, "5", 0, "Rice", 1D, 50D)
         POSManageTransaction.InsertChangeTransactionOrderLink(F.Db, F.Cnn, 21, 1, 1, 11, 1, "6", 7, "", 1D, 20D)
-        Assert.Equal({"1|4|7||2.0000|40.0000", "2|5|0|Rice|1.0000|50.0000"}, F.Rows("SELECT ChangeOrderDetailID, FromOrderDetailID, ProductID, OtherProductName, Amount, SalePrice FROM ChangeReturnOrderDetailLink WHERE ChangeTransactionID = 20 ORDER BY 1"))
+        Assert.Equal({"1|4|7||2.5000|40.5000", "2|5|0|Rice|1.0000|50.0000"}, F.Rows("SELECT ChangeOrderDetailID, FromOrderDetailID, ProductID, OtherProductName, Amount, SalePrice FROM ChangeReturnOrderDetailLink WHERE ChangeTransactionID = 20 ORDER BY 1"))
         POSManageTransaction.DeleteChangeTransactionOrderLink(F.Db, F.Cnn, 20, 1)
         Assert.Equal({"21"}, F.Rows("SELECT ChangeTransactionID FROM ChangeReturnOrderDetailLink"))
     End Sub
@@ -123,10 +123,10 @@ Public Class BillExtrasTests
         F.Clear("OrderPrepaidTopupInfoFront", "OrderDetailFront", "ProductPrepaidSetting")
         Using trans As MySqlTransaction = F.Cnn.BeginTransaction()
             POSManageTransaction.InsertDataIntoOrderPrepaidTopupInfoFront(F.Db, F.Cnn, trans, 10, 1, 2, 5, 3, "CARD-1", 500D, 480D, 7, "'2025-03-15'", 2)
-            POSManageTransaction.InsertDataIntoOrderPrepaidTopupInfoFront(F.Db, F.Cnn, trans, 10, 1, 2, 5, 3, "CARD-1", 300D, 290D, 7, "NULL", 2)
+            F.WithCommaDecimals(Sub() POSManageTransaction.InsertDataIntoOrderPrepaidTopupInfoFront(F.Db, F.Cnn, trans, 10, 1, 2, 5, 3, "CARD-1", 300.5D, 290D, 7, "NULL", 2))
             trans.Commit()
         End Using
-        Assert.Equal({"300.0000|2|"}, F.Rows("SELECT TopupAmount, ForSystemType, ExpireDate FROM OrderPrepaidTopupInfoFront"))
+        Assert.Equal({"300.5000|2|"}, F.Rows("SELECT TopupAmount, ForSystemType, ExpireDate FROM OrderPrepaidTopupInfoFront"))
         F.Db.sqlExecute("ALTER TABLE OrderPrepaidTopupInfoFront DROP COLUMN ForSystemType", F.Cnn)
         Try
             POSManageTransaction.InsertDataIntoOrderPrepaidTopupInfoFront(F.Db, F.Cnn, Nothing, 10, 1, 3, 5, 3, "CARD-2", 100D, 100D, 7, "NULL", 2)

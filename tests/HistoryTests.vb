@@ -43,9 +43,9 @@ Public Class HistoryTests
     Public Sub ChangedOrderLinesWriteOrderTimeOnlyWhereTheTableHasIt()
         F.Clear("HistoryOfChangeDetailSubmitOrder")
         POSManageTransactionHistory.InsertChangeOrderHistory(F.Db, F.Cnn, Nothing, 10, 1, 7, "Tea", 20D, 3D, 1D, 2, 1, 5, T, 8, "n")
-        POSManageTransactionHistory.InsertChangeOrderHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfChangeDetailSubmitOrder"), 10, 1, 7, "Tea", 20D, 3D, 1D, 2, 1, 5, T.AddHours(-1), T, 8, "n")
+        F.WithCommaDecimals(Sub() POSManageTransactionHistory.InsertChangeOrderHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfChangeDetailSubmitOrder"), 10, 1, 7, "Tea", 20.5D, 3D, 1D, 2, 1, 5, T.AddHours(-1), T, 8, "n"))
         POSManageTransactionHistory.InsertChangeOrderHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfChangeDetailSubmitOrder"), 10, 1, 7, "Tea", 20D, 3D, 1D, 2, 1, 5, Nothing, T, 8, "n")
-        Assert.Equal({"Tea|20|3|1|09:00|", "Tea|20|3|1||", "Tea|20|3|1||"},
+        Assert.Equal({"Tea|20.5|3|1|09:00|", "Tea|20|3|1||", "Tea|20|3|1||"},
                      F.FormattedRows("SELECT ProductName, ProductPrice, OrderAmount, ChangeAmount, DATE_FORMAT(OrderDateTime, '%H:%i'), '' FROM HistoryOfChangeDetailSubmitOrder ORDER BY OrderDateTime IS NULL, ChangeDateTime"))
     End Sub
 
@@ -81,14 +81,14 @@ Public Class HistoryTests
         POSManageTransactionHistory.InsertMoveOrderHistory(F.Db, F.Cnn, Nothing, 10, 1, 1, 5, 7, "", 3D, 20D, 11, 1, 4, 6, 1D, 2, 1, T, 9, "a")
         POSManageTransactionHistory.InsertMoveOrderHistory(F.Db, F.Cnn, 10, 1, 2, 5, 7, "", 3D, 20D, 11, 1, 5, 6, 1D, 2, 1, T, 9, "b")
         POSManageTransactionHistory.InsertMoveOrderHistory(F.Db, F.Cnn, Nothing, moveFields, 10, 1, 3, 5, 7, "", 3D, 20D, 11, 1, 6, 6, 2D, 1D, 2, 1, T.AddHours(-1), T, 9, "c")
-        POSManageTransactionHistory.InsertGroupOfMoveOrderHistory(F.Db, F.Cnn, moveFields,
+        F.WithCommaDecimals(Sub() POSManageTransactionHistory.InsertGroupOfMoveOrderHistory(F.Db, F.Cnn, moveFields,
             POSManageTransactionHistory.StringForMoveOrderHistory(moveFields, 10, 1, 4, 5, 0, "Rice", 1D, 50D, 11, 1, 7, 6, 0D, 1D, 2, 1, Nothing, T, 9, "d") & ", " &
-            POSManageTransactionHistory.StringForMoveOrderHistory(moveFields, 10, 1, 5, 5, 7, "", 2D, 20D, 11, 1, 8, 6, 1D, 2D, 2, 1, T, T, 9, "e"))
-        Assert.Equal({"1|4|0|||0", "2|5|0|||0", "3|6|20|09:00|2.0000|0", "4|7|50|||0", "5|8|20|10:00|1.0000|0"},
+            POSManageTransactionHistory.StringForMoveOrderHistory(moveFields, 10, 1, 5, 5, 7, "", 2.5D, 20.5D, 11, 1, 8, 6, 1.5D, 2.5D, 2, 1, T, T, 9, "e")))
+        Assert.Equal({"1|4|0|||0", "2|5|0|||0", "3|6|20|09:00|2.0000|0", "4|7|50|||0", "5|8|20.5|10:00|1.5000|0"},
                      F.FormattedRows("SELECT OrderDetailID, ToOrderDetailID, ProductPrice, DATE_FORMAT(OrderDateTime, '%H:%i'), IF(ToTransactionOriginalAmount = 0, '', ToTransactionOriginalAmount), 0 FROM HistoryOfMoveOrderDetail ORDER BY 1"))
         ' Moving a table onto another bill re-keys the change history to that bill.
         F.Insert("HistoryOfChangeDetailSubmitOrder", "TransactionID", 10, "ComputerID", 1, "ProductName", "Tea")
-        POSManageTransactionHistory.InsertMoveTableHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfMoveTable"), 10, 1, 5, 11, 2, 6, 99.5D, 2, 1, T.AddHours(-2), T, 10, "m")
+        F.WithCommaDecimals(Sub() POSManageTransactionHistory.InsertMoveTableHistory(F.Db, F.Cnn, Nothing, Fields("HistoryOfMoveTable"), 10, 1, 5, 11, 2, 6, 99.5D, 2, 1, T.AddHours(-2), T, 10, "m"))
         POSManageTransactionHistory.InsertMoveTableHistory(F.Db, F.Cnn, 12, 1, 7, 12, 1, 8, 0D, 2, 1, T, 10, "same bill")
         Assert.Equal({"11|2|6|99.5|08:00", "12|1|8|0|"}, F.FormattedRows("SELECT ToTransactionID, ToComputerID, ToTableID, TotalPrice, DATE_FORMAT(OpenTime, '%H:%i') FROM HistoryOfMoveTable ORDER BY 1"))
         Assert.Equal({"11|2"}, F.FormattedRows("SELECT TransactionID, ComputerID FROM HistoryOfChangeDetailSubmitOrder"))
@@ -102,12 +102,12 @@ Public Class HistoryTests
         Assert.Equal({"3|0|20|drawer", "3|6|21|table"}, F.FormattedRows("SELECT ProductLevelID, TableID, FrontFunctionID, HistoryNote FROM HistoryOfFeatureOnComputer ORDER BY 3"))
         POSManageTransactionHistory.InsertReasonOrderDetail(F.Db, F.Cnn, 10, 1, 2, {4, 5}, 6, T)
         Assert.Equal({"4|6", "5|6"}, F.FormattedRows("SELECT ReasonID, FrontFunctionID FROM ReasonOrderDetail ORDER BY 1"))
-        POSManageTransactionHistory.InsertAppliedPromotionHistory(F.Db, F.Cnn, 10, 1, 7, 2, 3, 4, 5, 10D, 0D, 2, 1, T, "promo")
-        Assert.Equal({"2|5|10|promo"}, F.FormattedRows("SELECT DiscountTypeID, PriceGroupID, OtherPercentDiscount, HistoryNote FROM HistoryOfChangePromotionDetail"))
+        F.WithCommaDecimals(Sub() POSManageTransactionHistory.InsertAppliedPromotionHistory(F.Db, F.Cnn, 10, 1, 7, 2, 3, 4, 5, 10.5D, 0D, 2, 1, T, "promo"))
+        Assert.Equal({"2|5|10.5|promo"}, F.FormattedRows("SELECT DiscountTypeID, PriceGroupID, OtherPercentDiscount, HistoryNote FROM HistoryOfChangePromotionDetail"))
         Assert.Equal(1, POSManageTransactionHistory.InsertManualKeyInputMemberHistory(F.Db, F.Cnn, 10, 1, 77, 2, 1, T, 3, 8, "typed"))
         Assert.Equal({"3|77|typed"}, F.FormattedRows("SELECT ProductLevelID, SearchForMemberID, HistoryNote FROM HistoryOfManualSearchMember"))
-        POSManageTransactionHistory.InsertSkipCalculateSCHistory(F.Db, F.Cnn, 10, 1, 110D, 100D, 1, 2, 1, T, 9, "skip")
-        Assert.Equal({"110|100|1"}, F.FormattedRows("SELECT SalePriceBeforeSkip, SalePriceAfterSkip, IsSkipCalculate FROM HistoryOfSkipCalculateSCDetail"))
+        F.WithCommaDecimals(Sub() POSManageTransactionHistory.InsertSkipCalculateSCHistory(F.Db, F.Cnn, 10, 1, 110.5D, 100D, 1, 2, 1, T, 9, "skip"))
+        Assert.Equal({"110.5|100|1"}, F.FormattedRows("SELECT SalePriceBeforeSkip, SalePriceAfterSkip, IsSkipCalculate FROM HistoryOfSkipCalculateSCDetail"))
     End Sub
 
     <Fact>
@@ -126,7 +126,7 @@ Public Class HistoryTests
     Public Sub MemberCodeInUseWhenABillWasPaid()
         F.Clear("HistoryOfChangeMemberCode")
         POSManageTransactionHistory.InsertChangeMemberCodeHistory(F.Db, F.Cnn, 3, "B", "Beach", 7, "B1", "C1", "NULL", 0D, 2, 1, T.AddHours(4), 50, "")
-        POSManageTransactionHistory.InsertChangeMemberCodeHistory(F.Db, F.Cnn, 3, "B", "Beach", 7, "A1", "B1", "'2025-01-01'", 100D, 2, 1, T, 49, "")
+        F.WithCommaDecimals(Sub() POSManageTransactionHistory.InsertChangeMemberCodeHistory(F.Db, F.Cnn, 3, "B", "Beach", 7, "A1", "B1", "'2025-01-01'", 100.5D, 2, 1, T, 49, ""))
         POSManageTransactionHistory.InsertChangeMemberCodeHistory(F.Db, F.Cnn, 3, "B", "Beach", 7, "X", "Y", "NULL", 0D, 2, 1, T, 51, "")
         Dim history As DataTable = POSManageTransactionHistory.ListChangeMemberCodeHistoryForMember(F.Db, F.Cnn, "7")
         Assert.Equal({"A1", "B1"}, history.AsEnumerable().Select(Function(r) CStr(r("ChangeFromMemberCode"))))

@@ -133,7 +133,7 @@ Public Class MemberStaffTests
         F.Insert("MemberFrontUDD", "UDDID", 11, "Ordering", 1)
         F.Insert("MemberFrontUDD", "UDDID", 10, "Ordering", 2)
         POSMemberStaff.AddMemberUDDData(F.Db, F.Cnn, 7, 10, 2, "  ", 0D, "NULL", "NOW()", 3)
-        POSMemberStaff.AddMemberUDDData(F.Db, F.Cnn, 7, 11, 0, "likes tea", 1.5D, "'2024-03-15'", "NOW()", 3)
+        F.WithCommaDecimals(Sub() POSMemberStaff.AddMemberUDDData(F.Db, F.Cnn, 7, 11, 0, "likes tea", 1.5D, "'2024-03-15'", "NOW()", 3))
         POSMemberStaff.AddMemberUDDData(F.Db, F.Cnn, 8, 11, 0, "other", 0D, "NULL", "NOW()", 3)
         Assert.Equal({11, 10}, UtilTests.Ids(POSMemberStaff.GetMemberUDDValue(F.Db, F.Cnn, 7), "UDDID"))
         Dim full As DataTable = POSMemberStaff.GetMemberUDDFullDetail(F.Db, F.Cnn, 7)

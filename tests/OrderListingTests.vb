@@ -90,8 +90,8 @@ Public Class OrderListingTests
     <Fact>
     Public Sub WhatCanStillBeReturned()
         F.Clear("OrderCommentLinkFront")
-        For Each od In {New With {.ID = 1, .P = 1, .A = 3, .S = 1}, New With {.ID = 2, .P = 1, .A = -1, .S = 1}, New With {.ID = 3, .P = 0, .A = 2, .S = 1},
-                        New With {.ID = 4, .P = 5, .A = 2, .S = 1}, New With {.ID = 5, .P = 5, .A = -2, .S = 3}}
+        For Each od In {New With {.ID = 1, .P = 1, .A = 3D, .S = 1}, New With {.ID = 2, .P = 1, .A = -1D, .S = 1}, New With {.ID = 3, .P = 0, .A = 2D, .S = 1},
+                        New With {.ID = 4, .P = 5, .A = 2.5D, .S = 1}, New With {.ID = 5, .P = 5, .A = -2.5D, .S = 3}}
             F.Insert("OrderDetail", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", od.ID, "ProductID", od.P, "Amount", od.A, "SaleMode", 1,
                      "OrderStatusID", od.S, "OtherFoodName", If(od.P = 0, "Fried rice", ""))
         Next
@@ -99,10 +99,11 @@ Public Class OrderListingTests
         F.Insert("OrderCommentLinkFront", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", 9, "CommentForOrderID", 4, "ProductSetType", 15)
         F.Insert("OrderReturnProductLinkTemp", "TransactionID", 10, "ComputerID", 1, "OrderDetailID", 5, "ReturnFromOrderDetailID", 4)
         Dim returns As DataTable = Nothing
-        Dim offered As DataTable = POSManageTransaction.GetOrderForReturn(F.Db, F.Cnn, 10, 1, 9, False, returns)
+        Dim offered As DataTable = Nothing
+        F.WithCommaDecimals(Sub() offered = POSManageTransaction.GetOrderForReturn(F.Db, F.Cnn, 10, 1, 9, False, returns))
         Assert.Equal({"Coffee|0.0000|4", "Fried rice|2.0000|0", "Tea|2.0000|0"},
                      offered.AsEnumerable().Select(Function(r) CStr(r("ProductName") & "|" & r("TotalAmount") & "|" & r("OrderIDHasComment"))))
-        Assert.Equal({"5|-2.0000|4", "2|-1.0000|0"}, returns.AsEnumerable().Select(Function(r) CStr(r("OrderDetailID") & "|" & r("ReturnAmount") & "|" & r("ReturnFromOrderDetailID"))))
+        Assert.Equal({"5|-2.5000|4", "2|-1.0000|0"}, returns.AsEnumerable().Select(Function(r) CStr(r("OrderDetailID") & "|" & r("ReturnAmount") & "|" & r("ReturnFromOrderDetailID"))))
         Assert.False(POSUtilSQL.IsTableExist(F.Db, F.Cnn, "ReturnOrderDetailTemp9"))
     End Sub
 

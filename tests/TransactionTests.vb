@@ -107,17 +107,20 @@ Public Class TransactionTests
         Assert.Equal(6, POSManageTransaction.GetNewOrderID(F.Db, F.Cnn, Nothing, 10, 1))
         ' Copies take the next line number of the target bill, with and without a transaction.
         F.Insert("OrderDetailFront", "TransactionID", 11, "ComputerID", 2, "OrderDetailID", 4, "ProductID", 9)
-        Assert.Equal(5, POSManageTransaction.CopyOrderDetailToNewOrderDetailFront(F.Db, F.Cnn, 10, 1, 1, 11, 2, 2D, 6, 3, OpenTime))
+        F.WithCommaDecimals(Sub() Assert.Equal(5, POSManageTransaction.CopyOrderDetailToNewOrderDetailFront(F.Db, F.Cnn, 10, 1, 1, 11, 2, 2.5D, 6, 3, OpenTime)))
         Using trans As MySqlTransaction = F.Cnn.BeginTransaction()
             Assert.Equal(6, POSManageTransaction.CopyOrderDetailToNewOrderDetailFront(F.Db, F.Cnn, trans, 10, 1, 2, 11, 2, 1D, 6, 3, OpenTime))
             trans.Commit()
         End Using
         Assert.Equal(1, POSManageTransaction.CopyOrderDetailToNewOrderDetailFront(F.Db, F.Cnn, 10, 1, 2, 12, 2, 1D, 6, 3, OpenTime))
-        Assert.Equal("5|7|2|20|6|3|10|1", Row("SELECT OrderDetailID, ProductID, Amount, Price, OrderStaffID, OrderComputerID, LastTransactionID, LastComputerID FROM OrderDetailFront WHERE TransactionID = 11 AND OrderDetailID = 5"))
+        Assert.Equal("5|7|2.5|20|6|3|10|1", Row("SELECT OrderDetailID, ProductID, Amount, Price, OrderStaffID, OrderComputerID, LastTransactionID, LastComputerID FROM OrderDetailFront WHERE TransactionID = 11 AND OrderDetailID = 5"))
         Assert.Equal("6|8|1|50", Row("SELECT OrderDetailID, ProductID, Amount, Price FROM OrderDetailFront WHERE TransactionID = 11 AND OrderDetailID = 6"))
-        POSManageTransaction.UpdateAmountInOrderDetail(F.Db, F.Cnn, 6, 11, 2, 4.5D)
+        F.WithCommaDecimals(Sub() POSManageTransaction.UpdateAmountInOrderDetail(F.Db, F.Cnn, 6, 11, 2, 4.5D))
         POSManageTransaction.UpdateAmountInOrderDetail(F.Db, F.Cnn, Nothing, 5, 11, 2, 0D)
         Assert.Equal("0.0000|4.5000", Row("SELECT GROUP_CONCAT(Amount + 0 ORDER BY OrderDetailID SEPARATOR '|') FROM OrderDetailFront WHERE TransactionID = 11 AND OrderDetailID IN (5, 6)"))
+        ' A copy that fails under the table lock still releases it, so other tables can be read after.
+        Assert.ThrowsAny(Of MySqlException)(Function() POSManageTransaction.CopyOrderDetailToNewOrderDetailFront(F.Db, F.Cnn, 10, 1, 1, 11, 2, 1D, 6, 3, "10:00"))
+        Assert.Equal(1L, F.Scalar("SELECT COUNT(*) FROM KDS_OrderProcessDetailFront"))
     End Sub
 
     <Fact>
