@@ -136,7 +136,7 @@ Public Class GenerateDBTests
         Next
         ' A caller's DataSet may hold a flag as a boolean.
         ds.Tables("SessionEndDayDetail").Columns.Remove("IsEndDay")
-        ds.Tables("SessionEndDayDetail").Columns.Add("IsEndDay", GetType(Boolean)).DefaultValue = True
+        ds.Tables("SessionEndDayDetail").Columns.Add("IsEndDay", GetType(Boolean))
         ds.Tables("SessionEndDayDetail").Rows(0)("IsEndDay") = True
         Dim file As String = IO.Path.GetTempFileName()
         F.WithCommaDecimals(Sub() Assert.True(POSGenerateDBSQL.WriteDataSetToSQLScript(F.Db, F.Cnn, file, ds, multiRow)))
