@@ -73,8 +73,8 @@ Public Class POSManagePriceAndDiscountSQL
                 sql = sql & " UNION "
             End If
             ' Only lines whose OrderStatusID is 1 or 5 contribute to the N-price discount total.
-            sql = sql & "Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & condition & " od, " & calculateTempTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & otherCondition & " AND  od.OrderStatusID IN (" & _
-                        1 & "," & 5 & ") AND od.PromotionNPriceID = pp.PriceGroupID AND od.PromotionNPriceID <> 0 Group by pp.PromotionPriceName, pp.TypeID "
+            sql = sql & "Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & condition & " od, " & calculateTempTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & otherCondition & " AND  od.OrderStatusID IN (1,5)" & _
+                        " AND od.PromotionNPriceID = pp.PriceGroupID AND od.PromotionNPriceID <> 0 Group by pp.PromotionPriceName, pp.TypeID "
         End If
 
         ' OrderingNo sets the display order: vouchers 1, N-price 2, member 3, staff 4, coupons 5,
@@ -177,8 +177,8 @@ Public Class POSManagePriceAndDiscountSQL
 		sql = sql & " UNION Select 5 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(UsedAmount) as DiscountPrice From VoucherDetail vd, " & voucherTableName & " pv, PromotionPriceGroup pp Where pv.PriceGroupID = pp.PriceGroupID AND pv.VoucherTypeID = vd.VoucherTypeID AND vd.TypeID = 4 AND  pv.TransactionID = " & splitTransID & " AND pv.ComputerID = " & splitTransComID & " Group by pp.PromotionPriceName, pp.TypeID "
         'Gift Card And Voucher
 		sql = sql & " UNION Select 1 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(UsedAmount) as DiscountPrice From VoucherDetail vd, " & voucherTableName & " pv, PromotionPriceGroup pp Where pv.PriceGroupID = pp.PriceGroupID AND pv.VoucherTypeID = vd.VoucherTypeID AND vd.TypeID = 5 AND  pv.TransactionID = " & splitTransID & " AND pv.ComputerID = " & splitTransComID & " Group by pp.PromotionPriceName, pp.TypeID "
-		sql = sql & " UNION Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & condition & " od, " & calculateTempTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & otherCondition & " AND  od.OrderStatusID IN (" & _
-					1 & "," & 5 & ") AND od.PromotionNPriceID = pp.PriceGroupID AND od.PromotionNPriceID <> 0 Group by pp.PromotionPriceName, pp.TypeID "
+		sql = sql & " UNION Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & condition & " od, " & calculateTempTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & otherCondition & " AND  od.OrderStatusID IN (1,5)" & _
+					" AND od.PromotionNPriceID = pp.PriceGroupID AND od.PromotionNPriceID <> 0 Group by pp.PromotionPriceName, pp.TypeID "
 		sql = sql & " Order by OrderingNo, TypeID "
         Return dbUtil.List(sql, objCnn)
     End Function

@@ -194,7 +194,7 @@ Partial Public Class POSManageTransaction
 
         ' If the query filtered on RedeemStatus throws, the second block falls back to any redeem
         ' row for the sale. If it succeeds, the same filtered query runs again below.
-        sSQL = "Select * From VSmart_RedeemInfo Where TransactionID = " & transID & " AND ComputerID = " & transComID & " AND RedeemStatus = " & 2
+        sSQL = "Select * From VSmart_RedeemInfo Where TransactionID = " & transID & " AND ComputerID = " & transComID & " AND RedeemStatus = 2"
         Try
             dtRedeemInfo = dbUtil.List(sSQL, objCnn)
         Catch ex As Exception

@@ -189,8 +189,8 @@ Partial Public Class POSManageTransaction
                           "Where od.ProductSetType IN (" & productNo & ") AND " &
                           " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & queryTempTableName &
                           " AND " &
-                          " od.ProductID = p.ProductID AND od.ProductID <> 0 AND s.SaleModeID = " & 4 &
-                          " " & " UNION " &
+                          " od.ProductID = p.ProductID AND od.ProductID <> 0 AND s.SaleModeID = 4 " &
+                          " UNION " &
                           "Select od.TransactionID, od.ComputerID, od.DepositOrderID as OrderDetailID, od.ProductSetType, '' as ProductCode, od.OtherProductName as ProductName, " &
                           " od.OtherFoodName as ProductScreenName, od.OtherFoodName as ProductName1, od.OtherFoodName as ProductName2, od.OtherFoodName as ProductName3, " &
                           " 0 as PositionPrefix, '' as PrefixText " &
@@ -229,7 +229,7 @@ Partial Public Class POSManageTransaction
                           " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID &
                           " AND " &
                           " od.ProductID = p.ProductID AND oc.CommentForOrderID <> 0 AND " &
-                          " s.SaleModeID = " & 4 &
+                          " s.SaleModeID = 4" &
                           " Order by od.TransactionID, od.ComputerID, oc.CommentForOrderID DESC "
             End If
             dtSelectComment = dbUtil.List(strSQL, objCnn)
@@ -260,8 +260,8 @@ Partial Public Class POSManageTransaction
                         "From SelectTransactionForOrder" & posComID & " ot, " & orderTable & " od, Products p, SaleMode s " &
                         "Where od.ProductSetType IN (" & productNo & ") AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID AND " &
-                        " od.ProductID = p.ProductID AND od.ProductID <> 0 AND s.SaleModeID = " & 4 &
-                        " " & " UNION " &
+                        " od.ProductID = p.ProductID AND od.ProductID <> 0 AND s.SaleModeID = 4 " &
+                        " UNION " &
                         "Select od.TransactionID, od.ComputerID, od.DepositOrderID as OrderDetailID, od.ProductSetType, '' as ProductCode, od.OtherProductName as ProductName, " &
                         " od.OtherFoodName as ProductScreenName, od.OtherFoodName as ProductName1, od.OtherFoodName as ProductName2, od.OtherFoodName as ProductName3, " &
                         " 0 as PositionPrefix, '' as PrefixText " &
@@ -295,7 +295,7 @@ Partial Public Class POSManageTransaction
                         " od.TransactionID = oc.TransactionID AND od.ComputerID = oc.ComputerID AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID AND " &
                         " od.ProductID = p.ProductID AND oc.CommentForOrderID <> 0 AND " &
-                        " s.SaleModeID = " & 4 & " Order by od.TransactionID, od.ComputerID, oc.CommentForOrderID DESC "
+                        " s.SaleModeID = 4 Order by od.TransactionID, od.ComputerID, oc.CommentForOrderID DESC "
             End If
             dtSelectComment = dbUtil.List(strSQL, objCnn)
         End If
@@ -368,7 +368,7 @@ Partial Public Class POSManageTransaction
                                       " osp.OrderLinkID = " & dtSelect.Rows(i).Item("OrderDetailID") &
                                       " AND osp.ProductID = p.ProductID AND " &
                                       " osp.TransactionID = od.TransactionID AND osp.ComputerID = od.ComputerID AND osp.OrderDetailID = od.DepositOrderID AND " &
-                                      " s.SaleModeID = " & 4 & " " &
+                                      " s.SaleModeID = 4 " &
                                       "Order by osp.TransactionID, osp.ComputerID, osp.OrderDetailID ASC "
                     End If
                 Else
@@ -398,7 +398,7 @@ Partial Public Class POSManageTransaction
                                   " AND osp.TransactionID = " & dtSelect.Rows(i).Item("TransactionID") & " AND osp.ComputerID = " & dtSelect.Rows(i).Item("ComputerID") &
                                   " AND osp.ProductID = p.ProductID AND " &
                                   " osp.TransactionID = od.TransactionID AND osp.ComputerID = od.ComputerID AND osp.OrderDetailID = od.DepositOrderID AND " &
-                                  " s.SaleModeID = " & 4 & " " &
+                                  " s.SaleModeID = 4 " &
                                   "Order by osp.TransactionID, osp.ComputerID, osp.OrderDetailID ASC "
                     End If
                 End If
@@ -478,7 +478,7 @@ Partial Public Class POSManageTransaction
             strSQL = "Select od.TransactionID, od.ComputerID, od.DepositOrderID as OrderID, od.ProductID, co.ProductCode, co.ProductName, " &
             " co.ProductScreenName, co.ProductName1, co.ProductName2, co.ProductName3, " &
             " od.Amount as Amount, od.Price as Price, (od.Amount * od.Price) as TotalPrice, " &
-            " od.TotalRetailPrice/ od.Amount as RetailPrice, od.OrderStatusID, " & 4 & " as SaleMode, od.HasServiceCharge, " &
+            " od.TotalRetailPrice/ od.Amount as RetailPrice, od.OrderStatusID, 4 as SaleMode, od.HasServiceCharge, " &
             " '' as Comment, od.DiscountAllow as DiscountAllow, od.VATType, od.SubmitOrderDateTime, " &
             " ppg.PriceGroupID as PromotionNPriceID, ppg.AmountType, od.PromotionPriceID, co.ProductSetType, " &
             " co.OrderingNo, co.SubOrderingNo, 0 as NoPrintBill, 0 as ProductTotalPriceRoundingType, co.SplitNo, " &
@@ -490,7 +490,7 @@ Partial Public Class POSManageTransaction
             "Select od.TransactionID, od.ComputerID, od.DepositOrderID as OrderID, od.ProductID, co.ProductCode, co.ProductName, " &
             " co.ProductScreenName, co.ProductName1, co.ProductName2, co.ProductName3, " &
             " od.Amount as Amount, od.Price as Price, (od.Amount * od.Price) as TotalPrice, " &
-            " od.TotalRetailPrice/ od.Amount as RetailPrice, od.OrderStatusID, " & 4 & " as SaleMode, od.HasServiceCharge, " &
+            " od.TotalRetailPrice/ od.Amount as RetailPrice, od.OrderStatusID, 4 as SaleMode, od.HasServiceCharge, " &
             " '' as Comment, od.DiscountAllow as DiscountAllow, od.VATType, od.SubmitOrderDateTime, " &
             " 0 As PromotionNPriceID, 0 As AmountType, od.PromotionPriceID, co.ProductSetType, " &
             " co.OrderingNo, co.SubOrderingNo, 0 NoPrintBill, 0 ProductTotalPriceRoundingType, co.SplitNo, " &

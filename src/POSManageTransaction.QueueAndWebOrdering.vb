@@ -19,9 +19,8 @@ Partial Public Class POSManageTransaction
 
         sql = "Select ProductSetType, ProductID, OtherFoodName, Sum(Amount) as TotalAmount, Min(OrderDetailID) as MinOrderDetailID, " & _
          " Min(SubmitOrderDateTime) as SubmitOrderDateTime, Max(Price) as Price, 0 as AlreadyProcess From OrderDetailFront Where TransactionID = " & transID & _
-         " AND ComputerID = " & comID & " AND  OrderStatusID IN (" & _
-         2 & ", " & 1 & ", " & 5 & _
-         ") Group By ProductID, OtherFoodName, ProductSetType "
+         " AND ComputerID = " & comID & " AND  OrderStatusID IN (2, 1, 5)" & _
+         " Group By ProductID, OtherFoodName, ProductSetType "
 
         Return dbUtil.List(sql, objCnn)
     End Function
@@ -100,7 +99,7 @@ Partial Public Class POSManageTransaction
         Dim sql As String
         Dim pptTable As DataTable
 
-        sql = "Select PropertyValue  From ProgramPropertyValue Where ProgramTypeID = 1 AND PropertyID = " & 128 & _
+        sql = "Select PropertyValue  From ProgramPropertyValue Where ProgramTypeID = 1 AND PropertyID = 128" & _
          " AND KeyID = " & shopID
 
         pptTable = dbUtil.List(sql, objCnn)
@@ -386,9 +385,7 @@ Partial Public Class POSManageTransaction
 
         ' WE NOT INCLUDE STATUS = Bill is kOrderStatusPrintBill because's the product that has bill already can re-order again.
 
-        orderStatusList = 2 & ", " & _
-                          1 & ", " & _
-                          5
+        orderStatusList = "2, 1, 5"
 
         sql = "Select od.OrderDetailID, od.Amount, od.OrderStatusID, p.ProductID, p.ProductCode, p.ProductName, " & _
         " p2.ProductCode as NotOrderProductCode, p2.ProductName as NotOrderProductName From OrderDetailFront od, ProductNotOrderTogether pd, Products p, Products p2 " & _
@@ -458,9 +455,7 @@ Partial Public Class POSManageTransaction
 
         ' WE NOT INCLUDE STATUS = Bill is kOrderStatusPrintBill because's the product that has bill already can re-order again.
 
-        orderStatusList = 2 & ", " & _
-                          1 & ", " & _
-                          5
+        orderStatusList = "2, 1, 5"
 
 
         sql = "Select od.ProductID, " & pdFieldName & " as ProductName, Sum(od.Amount) as Amount, s.PositionPrefix, s.PrefixText From " & tableName & " od, ProductBuffetSetting pb, Products p, SaleMode s Where od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & " AND od.ProductID = p.ProductID AND " & _

@@ -206,7 +206,7 @@ Public Class POSManageTransactionHistory
 
         sSQL = "Select OrderDetailID From OrderCommentLinkFront " & _
                 " Where CommentForOrderID IN (" & sOrderDetailList & ")" & _
-                " AND ProductSetType = " & 15 & _
+                " AND ProductSetType = " & ProductSetType.CommentForReturnProduct & _
                 " AND TransactionID = " & transID & _
                 " AND  ComputerID = " & comID
         dtComment = dbUtil.List(sSQL, objCnn, objTrans)
@@ -265,7 +265,7 @@ Public Class POSManageTransactionHistory
                     " Where od.TransactionID = " & transID & _
                     " AND od.ComputerID = " & comID & _
                     " AND  od.ProductID IN (" & sOrderDetailList & ")" & _
-                    " AND od.OrderStatusID IN (" & 2 & ", " & 1 & ", " & 5 & ")" & _
+                    " AND od.OrderStatusID IN (2, 1, 5)" & _
                     " Group By od.ProductID, od.ProductSetType "
             End If
             ' UNION is added only when both halves exist, so either half can stand alone.
@@ -277,7 +277,7 @@ Public Class POSManageTransactionHistory
                 " AND od.ComputerID = " & comID & _
                 " AND  od.OtherFoodName IN (" & sOtherProductNameList & ")" & _
                  " AND od.ProductID = 0" & _
-                " AND od.OrderStatusID IN (" & 2 & ", " & 1 & ", " & 5 & ")" & _
+                " AND od.OrderStatusID IN (2, 1, 5)" & _
                 " Group By od.OtherFoodName, od.ProductSetType "
             End If
             dtComment = dbUtil.List(sSQL, objCnn, objTrans)
@@ -341,7 +341,7 @@ Public Class POSManageTransactionHistory
         Dim sSQL As String
         sSQL = "Select Count(*) as NoPrintBill From HistoryOfPrintBillDetail Where TransactionID = " & transID & _
                 " AND ComputerID = " & comID & _
-                " AND  FrontFunctionID = " & 5
+                " AND  FrontFunctionID = 5"
         ' FrontFunctionID 5 rows are the ones this class reads as reprints, here and in
         ' GetLastRePrintBill. Count(*) always returns exactly one row, with 0 when nothing
         ' matches.
@@ -371,7 +371,7 @@ Public Class POSManageTransactionHistory
         Dim sSQL As String
         sSQL = "Select Max(HistoryID) as MaxHistoryID From HistoryOfPrintBillDetail Where TransactionID = " & transID & _
                 " AND ComputerID = " & comID & _
-                " AND  FrontFunctionID = " & 5
+                " AND  FrontFunctionID = 5"
         dt = dbUtil.List(sSQL, objCnn)
         If dt.Rows.Count = 0 Then
             Return New DataTable
@@ -406,7 +406,7 @@ Public Class POSManageTransactionHistory
                 " From HistoryOfPrintBillDetail hp, Staffs s" & _
                 " Where hp.TransactionID = " & transID & _
                 " AND hp.ComputerID = " & comID & _
-                " AND  hp.FrontFunctionID = " & 3 & _
+                " AND  hp.FrontFunctionID = 3" & _
                 " AND hp.PrintStaffID = s.StaffID" & _
                 " Group by s.StaffID, s.StaffCode, s.StaffFirstName "
         ' This query uses FrontFunctionID 3, unlike the 5 used by the reprint queries. It returns
@@ -430,7 +430,7 @@ Public Class POSManageTransactionHistory
         Dim sSQL As String
         sSQL = "Select * From HistoryOfPrintBillDetail Where TransactionID = " & transID & _
                 " AND ComputerID = " & transComID & _
-                " AND FrontFunctionID = " & 4
+                " AND FrontFunctionID = 4"
         ' Uses FrontFunctionID 4. Any matching row makes the result True, and no columns are read.
         dt = dbUtil.List(sSQL, objCnn)
         If dt.Rows.Count = 0 Then
@@ -1215,7 +1215,7 @@ Public Class POSManageTransactionHistory
     Public Shared Function ListChangeMemberCodeHistoryForMember(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal groupOfMemberID As String) As DataTable
         Dim sSQL As String
         Dim strChangeMemberFuncList As String
-        strChangeMemberFuncList = 49 & ", " & 50
+        strChangeMemberFuncList = "49, 50"
         sSQL = "Select * From HistoryOfChangeMemberCode Where MemberID IN (" & groupOfMemberID & _
             ") AND FrontFunctionID IN (" & strChangeMemberFuncList & ") Order By MemberID, HistoryDateTime "
         Return dbUtil.List(sSQL, objCnn)

@@ -577,8 +577,8 @@ Public Class POSMemberStaff
         Dim strSQL As String
         Dim oData As DataTable
 
-        ' #12:00:00 AM# is Date.MinValue, which is taken to mean no birthday is on record.
-        If birthDay = #12:00:00 AM# Then Return False
+        ' Date.MinValue is taken to mean no birthday is on record.
+        If birthDay = Date.MinValue Then Return False
         ' An exact day-and-month match counts even when no birthday package is active, which is
         ' why it is checked before the query.
         If birthDay.Month = saleDate.Month And birthDay.Day = saleDate.Day Then Return True

@@ -114,7 +114,7 @@ Public Class POSProductSQL
 
         'New Query with Set group
         'ProductSet = 2
-        productSet = CStr(2)
+        productSet = "2"
         strSQL = "SELECT p.* " & _
                 "FROM Products p, ProductDept pd, ProductGroup pg " & _
                 "Where ((ProductCode = '" & productCode & "') OR (ProductBarCode = '" & productCode & "')) AND  " & _
@@ -351,8 +351,8 @@ Public Class POSProductSQL
                     " pcg.StartDate <= " & saleDate & " AND (pcg.EndDate IS null OR pcg.EndDate >= " & saleDate & ") AND  " & _
                     " (p.ProductExpireDateTime >= " & saleDate & " OR p.ProductExpireDateTime IS NULL) AND " & _
                         " pg.ProductGroupActivate = 1 AND pd.ProductDeptActivate = 1 AND p.ProductActivate = 1 AND p2.ProductActivate = 0 AND " & _
-                            " p.ProductSet = " & CStr(2) & _
-                            " AND p2.ProductSet <> " & CStr(2) & " AND  p2.Deleted = 0 " & _
+                            " p.ProductSet = 2" & _
+                            " AND p2.ProductSet <> 2 AND  p2.Deleted = 0 " & _
                 "Order by p2.ProductOrdering, p2.ProductCode ASC, p2.ProductName ASC "
 
         Return dbUtil.List(strSQL, objCnn)
@@ -583,7 +583,7 @@ Public Class POSProductSQL
         Dim strColName As String
 
         pCode = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(pCode)
-        cValue = CStr(2)
+        cValue = "2"
         If selProductSet <> "" Then
             strProductSet = " AND p.ProductSet IN (" & selProductSet & ") "
         Else
@@ -712,7 +712,7 @@ Public Class POSProductSQL
         Dim cValue As String
 
         pCode = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(pCode)
-        cValue = CStr(2)
+        cValue = "2"
         If selProductSet <> "" Then
             strProductSet = " AND p.ProductSet IN (" & selProductSet & ") "
         Else
@@ -805,7 +805,7 @@ Public Class POSProductSQL
         Dim cValue As String
 
         pName = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(pName)
-        cValue = CStr(2)
+        cValue = "2"
         If selProductSet <> "" Then
             strProductSet = " AND p.ProductSet IN (" & selProductSet & ") "
         Else

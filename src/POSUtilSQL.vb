@@ -292,7 +292,7 @@ Public Class POSUtilSQL
         Dim dtResult As DataTable
 
         szQuery = "Select * From ProgramPropertyValue " & _
-            "Where ProgramTypeID = 1 AND PropertyID = " & 30 & " AND KeyID = " & shopID
+            "Where ProgramTypeID = 1 AND PropertyID = 30 AND KeyID = " & shopID
 
         dtResult = dbUtil.List(szQuery, objCnn)
 
