@@ -27,7 +27,7 @@ Public Class POSCreateIDSQL
     Private Shared Function GetNewIDByComputer(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, _
                                               ByVal comID As Integer, ByVal forIDType As Integer) As Integer
 
-        Dim foundFlag As Boolean
+        Dim needRebuild As Boolean
         Dim doNormalTask As Boolean
         Dim rstSet As DataTable
         Dim strSQL As String
@@ -47,12 +47,12 @@ Public Class POSCreateIDSQL
 
         If rstSet.Rows.Count <> 0 Then ' there are records;
             newID = rstSet.Rows(0)("MaxID") + 1
-            foundFlag = False
+            needRebuild = False
         Else  ' there are no records;
-            foundFlag = True
+            needRebuild = True
         End If
 
-        If foundFlag = True Then
+        If needRebuild = True Then
             Select Case forIDType
                 Case IDTYPE_CASHINOUT
                     ' Only positive IDs count, and with none numbering starts at 1. If the highest

@@ -33,7 +33,7 @@ Public Class POSDocumentIDSQL
         Dim newID As Integer
         'Head office IDs start from this value, branch IDs stay below it.
         Const BASE_ORDER_ID As Integer = 500000
-        Dim foundFlag As Boolean
+        Dim needRebuild As Boolean
         Dim rstSet As DataTable
         Dim strSQL As String
 
@@ -52,33 +52,33 @@ Public Class POSDocumentIDSQL
                 ' kept, while a stored 499 gives 500 and is rebuilt. Branch keeps 1 to 500000.
                 If headOrBranch = 0 Then '0 = headOffice, 1 = branch office 
                     If newID > BASE_ORDER_ID Then
-                        foundFlag = False
+                        needRebuild = False
                     Else
-                        foundFlag = True 'True = need to reset the ID from the template table maximum ID.
+                        needRebuild = True 'True = need to reset the ID from the template table maximum ID.
                     End If
                 Else
                     If (newID > 0 And newID <= BASE_ORDER_ID) Then
-                        foundFlag = False
+                        needRebuild = False
                     Else
-                        foundFlag = True
+                        needRebuild = True
                     End If
                 End If
 
                 ' The row is deleted here so the rebuild below can insert a fresh one without
                 ' leaving two rows for the same shop and kind.
-                If foundFlag = True Then
+                If needRebuild = True Then
                     'Delete this record from the table.
                     strSQL = " Delete From MaxDocumentID Where ShopID = " & docShopID & " AND IsDocumentOrBatch = " & isDocOrBatch
                     dbUtil.sqlExecute(strSQL, objCnn, objTrans)
                 End If
             Else
-                foundFlag = False
+                needRebuild = False
             End If
         Else
-            foundFlag = True
+            needRebuild = True
         End If
 
-        If foundFlag = True Then
+        If needRebuild = True Then
             '  1. need go to template table to find the max id for this shop.
             '  2. check if there is any maximum for that shop with number less then 499999.
             '  3. if there is get the max id +1 for the next id.

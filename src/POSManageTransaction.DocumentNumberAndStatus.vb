@@ -99,18 +99,18 @@ Partial Public Class POSManageTransaction
     , ByVal objTrans As MySqlTransaction, ByVal resetReceiptType As Integer, ByVal invoiceDate As Date, ByVal fullTaxComputerID As Integer, _
    ByVal yearType As Integer, ByVal fSystemType As Integer, ByVal fullTaxDocType As Integer, ByVal isUpdateInMaxTable As Boolean, _
     ByRef receiptHeader As String, ByRef receiptYear As Integer, ByRef receiptMonth As Integer, ByRef receiptID As Integer) As String
-        Dim fullTaxShopID As Integer
+        Dim counterComID As Integer
         ' fSystemType 1 gives each computer its own counter and header. Any other value uses 0 for
         ' both.
         If fSystemType = 1 Then
-            fullTaxShopID = fullTaxComputerID
+            counterComID = fullTaxComputerID
         Else
-            fullTaxShopID = 0
+            counterComID = 0
         End If
         Dim transInfo As DataTable
         Dim receiptFullYear As Integer
         Dim receiptMonthNumber As Integer
-        Dim receiptFullYearForTransaction As Integer
+        Dim counterYear As Integer
         Dim headerDateFormatInfo As IFormatProvider = CultureInfo.InvariantCulture
         receiptMonthNumber = invoiceDate.Month
         receiptFullYear = CInt(invoiceDate.ToString("yyyy", headerDateFormatInfo))
@@ -119,7 +119,7 @@ Partial Public Class POSManageTransaction
         End If
         Dim strSQL As String
         Dim newID As Integer
-        Dim numRowNum As Integer
+        Dim counterMonth As Integer
 
         ' The reset type sets the counter key in ReceiptYear and ReceiptMonth. Type 1 resets daily
         ' and uses month*100+day as the month key, e.g. 15 March gives 315. Type 2 resets yearly
@@ -127,24 +127,24 @@ Partial Public Class POSManageTransaction
         ' including 0, resets monthly.
         Select Case resetReceiptType
             Case 1
-                numRowNum = receiptMonthNumber * 100 + invoiceDate.Day
-                receiptFullYearForTransaction = receiptFullYear
+                counterMonth = receiptMonthNumber * 100 + invoiceDate.Day
+                counterYear = receiptFullYear
                 newID = invoiceDate.Day * 10000
             Case 2
-                numRowNum = 0
-                receiptFullYearForTransaction = receiptFullYear
+                counterMonth = 0
+                counterYear = receiptFullYear
                 newID = 0
             Case Is > 5
-                numRowNum = 0
-                receiptFullYearForTransaction = 0
+                counterMonth = 0
+                counterYear = 0
                 newID = 0
             Case Else
-                numRowNum = receiptMonthNumber
-                receiptFullYearForTransaction = receiptFullYear
+                counterMonth = receiptMonthNumber
+                counterYear = receiptFullYear
                 newID = 0
         End Select
-        strSQL = "Select MaxReceiptID From MaxTransactionReceiptID Where ReceiptYear = " & receiptFullYearForTransaction & " AND ReceiptMonth = " & numRowNum & " AND " & _
-        " DocType = " & fullTaxDocType & " AND ComputerID = " & fullTaxShopID
+        strSQL = "Select MaxReceiptID From MaxTransactionReceiptID Where ReceiptYear = " & counterYear & " AND ReceiptMonth = " & counterMonth & " AND " & _
+        " DocType = " & fullTaxDocType & " AND ComputerID = " & counterComID
         transInfo = dbUtil.List(strSQL, objCnn, objTrans)
         If transInfo.Rows.Count = 0 Then
             Select Case resetReceiptType
@@ -168,7 +168,7 @@ Partial Public Class POSManageTransaction
             ' Only fSystemType 1 numbers invoices per computer. Otherwise all invoices share one
             ' sequence under key 0.
             If fSystemType = 1 Then
-                strSQL = strSQL & " AND CloseComputerID = " & fullTaxShopID
+                strSQL = strSQL & " AND CloseComputerID = " & counterComID
             End If
             transInfo = dbUtil.List(strSQL, objCnn, objTrans)
             ' NewID is NULL when nothing matches, so the count is checked first and the first
@@ -181,18 +181,18 @@ Partial Public Class POSManageTransaction
             ' With isUpdateInMaxTable False the number is only computed and not stored, so
             ' repeated calls return the same number until the counter row is written.
             If isUpdateInMaxTable Then
-                InsertOrUpdateMaxReceiptID(dbUtil, objCnn, objTrans, fullTaxShopID, fullTaxDocType, receiptFullYearForTransaction, numRowNum, newID, True)
+                InsertOrUpdateMaxReceiptID(dbUtil, objCnn, objTrans, counterComID, fullTaxDocType, counterYear, counterMonth, newID, True)
             End If
         Else
             newID = transInfo.Rows(0).Item("MaxReceiptID") + 1
             If isUpdateInMaxTable Then
-                InsertOrUpdateMaxReceiptID(dbUtil, objCnn, objTrans, fullTaxShopID, fullTaxDocType, receiptFullYearForTransaction, numRowNum, newID, False)
+                InsertOrUpdateMaxReceiptID(dbUtil, objCnn, objTrans, counterComID, fullTaxDocType, counterYear, counterMonth, newID, False)
             End If
         End If
 
         ' The header is keyed by ComputerID with ShopID 0, the reverse of the per-shop lookup.
         strSQL = "Select DocumentTypeHeader From DocumentType Where DocumentTypeID = " & fullTaxDocType & _
-        " AND ComputerID = " & fullTaxShopID & " AND   ShopID = 0 "
+        " AND ComputerID = " & counterComID & " AND   ShopID = 0 "
         transInfo = dbUtil.List(strSQL, objCnn, objTrans)
 
         receiptHeader = ""

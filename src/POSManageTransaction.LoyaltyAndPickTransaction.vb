@@ -145,7 +145,7 @@ Partial Public Class POSManageTransaction
 
     Public Shared Function TELROMEX_GetVSmartLoyaltyCardDetail(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySqlConnection, ByVal transID As Integer, ByVal transComID As Integer, ByVal isFrontTable As Boolean) As DataTable
         Dim sSQL As String
-        Dim dtOrderVroyaltyCardDetail As DataTable
+        Dim dtVSmartLoyaltyCardDetail As DataTable
         Dim TableName As String
 
         If isFrontTable Then
@@ -158,8 +158,8 @@ Partial Public Class POSManageTransaction
         ' space. There is no Try here, so query errors reach the caller.
         sSQL = "Select * From " & TableName & "Where POS_TransactionID = " & transID & " AND POS_ComputerID = " & transComID
 
-        dtOrderVroyaltyCardDetail = dbUtil.List(sSQL, objCnn)
-        Return dtOrderVroyaltyCardDetail
+        dtVSmartLoyaltyCardDetail = dbUtil.List(sSQL, objCnn)
+        Return dtVSmartLoyaltyCardDetail
 
     End Function
 
@@ -247,7 +247,7 @@ Partial Public Class POSManageTransaction
         Dim sSQL As String
         Dim dtTable As DataTable
         Dim newReceiptID As Integer
-        Dim receiptYearX, receiptMonthX, resetFactor As Integer
+        Dim receiptFullYear, counterMonth, resetFactor As Integer
         Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
         If fSystemType = 0 Then
@@ -256,24 +256,24 @@ Partial Public Class POSManageTransaction
         ' Counter rows are keyed by year, ReceiptMonth, DocType and ComputerID. When fSystemType
         ' is 0, closeComID was forced to 0 above, so every computer shares one counter per
         ' document type.
-        receiptYearX = CInt(saleDate.ToString("yyyy", ci))
+        receiptFullYear = CInt(saleDate.ToString("yyyy", ci))
 
         If yearType = 1 Then
             'Thai Year
-            receiptYearX = (receiptYearX + 543)
+            receiptFullYear = (receiptFullYear + 543)
         End If
 
         ' Under daily reset the day goes into both the counter key and the first number. For month
-        ' 3, day 15: receiptMonthX is 315 and resetFactor is 150000, so the first receipt of that
+        ' 3, day 15: counterMonth is 315 and resetFactor is 150000, so the first receipt of that
         ' day gets ID 150001. In any other mode the key is the plain month and numbering starts at
         ' 1.
         Select Case resetReceiptType
             Case 1
                 'Reset By Day
-                receiptMonthX = (saleDate.Month * 100) + saleDate.Day
+                counterMonth = (saleDate.Month * 100) + saleDate.Day
                 resetFactor = saleDate.Day * 10000
             Case Else
-                receiptMonthX = saleDate.Month
+                counterMonth = saleDate.Month
                 resetFactor = 0
         End Select
 
@@ -284,14 +284,14 @@ Partial Public Class POSManageTransaction
         Select Case receiptHeaderID
             Case 4, 8
                 'Pick Return Cash, Pick Check Return Money
-                sSQL = "Select MaxReceiptID From PickTransactionMaxReceiptID Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & receiptMonthX & " AND  DocType = " & receiptHeaderID & " AND ComputerID = " & closeComID
+                sSQL = "Select MaxReceiptID From PickTransactionMaxReceiptID Where ReceiptYear = " & receiptFullYear & " AND ReceiptMonth = " & counterMonth & " AND  DocType = " & receiptHeaderID & " AND ComputerID = " & closeComID
                 dtTable = dbUtil.List(sSQL, objCnn, objTrans)
                 If dtTable.Rows.Count = 0 Then
                     If fSystemType = 0 Then
                         ' PickTransactionDetail keeps the plain month, so this filter uses
-                        ' saleDate.Month rather than receiptMonthX. The day is narrowed separately
+                        ' saleDate.Month rather than counterMonth. The day is narrowed separately
                         ' by SaleDate.
-                        sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID
+                        sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptFullYear & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID
                         If resetReceiptType = 1 Then
                             'Reset By Day
                             sSQL = sSQL & " AND SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(saleDate)
@@ -302,7 +302,7 @@ Partial Public Class POSManageTransaction
                         End If
                         dtTable = dbUtil.List(sSQL, objCnn, objTrans)
                     ElseIf fSystemType = 1 Then
-                        sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & saleDate.Month & " AND CloseComputerID = " & closeComID & " AND DocType = " & receiptHeaderID
+                        sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptFullYear & " AND ReceiptMonth = " & saleDate.Month & " AND CloseComputerID = " & closeComID & " AND DocType = " & receiptHeaderID
                         If resetReceiptType = 1 Then
                             'Reset By Day
                             sSQL = sSQL & " AND SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(saleDate)
@@ -321,11 +321,11 @@ Partial Public Class POSManageTransaction
                         newReceiptID = dtTable.Rows(0).Item("NewID")
                     End If
                     'Insert New
-                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, closeComID, receiptHeaderID, receiptYearX, receiptMonthX, newReceiptID, True)
+                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, closeComID, receiptHeaderID, receiptFullYear, counterMonth, newReceiptID, True)
                 Else
                     'Update
                     newReceiptID = dtTable.Rows(0).Item("MaxReceiptID") + 1
-                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, closeComID, receiptHeaderID, receiptYearX, receiptMonthX, newReceiptID, False)
+                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, closeComID, receiptHeaderID, receiptFullYear, counterMonth, newReceiptID, False)
                 End If
 
             ' These document types keep their counter per shop. productLevelID is stored in the
@@ -333,10 +333,10 @@ Partial Public Class POSManageTransaction
             ' ProductLevelID, where TransactionToReportedDB_InsertNewPickTransactionDetail keeps the shop.
             Case 5, 7
                 'Pick Desn, Pick Trans, Purchase Person Return
-                sSQL = "Select MaxReceiptID From PickTransactionMaxReceiptID Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & receiptMonthX & " AND  DocType = " & receiptHeaderID & " AND ComputerID = " & productLevelID
+                sSQL = "Select MaxReceiptID From PickTransactionMaxReceiptID Where ReceiptYear = " & receiptFullYear & " AND ReceiptMonth = " & counterMonth & " AND  DocType = " & receiptHeaderID & " AND ComputerID = " & productLevelID
                 dtTable = dbUtil.List(sSQL, objCnn, objTrans)
                 If dtTable.Rows.Count = 0 Then
-                    sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID & " AND ProductLevelID = " & productLevelID
+                    sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptFullYear & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID & " AND ProductLevelID = " & productLevelID
                     If resetReceiptType = 1 Then
                         'Reset By Day
                         sSQL = sSQL & " AND SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(saleDate)
@@ -349,18 +349,18 @@ Partial Public Class POSManageTransaction
                         newReceiptID = dtTable.Rows(0).Item("NewID")
                     End If
                     'Insert New
-                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, productLevelID, receiptHeaderID, receiptYearX, receiptMonthX, newReceiptID, True)
+                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, productLevelID, receiptHeaderID, receiptFullYear, counterMonth, newReceiptID, True)
                 Else
                     newReceiptID = dtTable.Rows(0).Item("MaxReceiptID") + 1
-                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, productLevelID, receiptHeaderID, receiptYearX, receiptMonthX, newReceiptID, False)
+                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, productLevelID, receiptHeaderID, receiptFullYear, counterMonth, newReceiptID, False)
                 End If
 
             Case Else
                 'Pick Return Money
-                sSQL = "Select MaxReceiptID From PickTransactionMaxReceiptID Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & receiptMonthX & " AND  DocType = " & receiptHeaderID & " AND ComputerID = " & productLevelID
+                sSQL = "Select MaxReceiptID From PickTransactionMaxReceiptID Where ReceiptYear = " & receiptFullYear & " AND ReceiptMonth = " & counterMonth & " AND  DocType = " & receiptHeaderID & " AND ComputerID = " & productLevelID
                 dtTable = dbUtil.List(sSQL, objCnn, objTrans)
                 If dtTable.Rows.Count = 0 Then
-                    sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptYearX & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID & " AND ProductLevelID = " & productLevelID
+                    sSQL = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From PickTransactionDetail Where ReceiptYear = " & receiptFullYear & " AND ReceiptMonth = " & saleDate.Month & " AND  DocType = " & receiptHeaderID & " AND ProductLevelID = " & productLevelID
                     If resetReceiptType = 1 Then
                         'Reset By Day
                         sSQL = sSQL & " AND SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(saleDate)
@@ -373,10 +373,10 @@ Partial Public Class POSManageTransaction
                         newReceiptID = dtTable.Rows(0).Item("NewID")
                     End If
                     'Insert New
-                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, productLevelID, receiptHeaderID, receiptYearX, receiptMonthX, newReceiptID, True)
+                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, productLevelID, receiptHeaderID, receiptFullYear, counterMonth, newReceiptID, True)
                 Else
                     newReceiptID = dtTable.Rows(0).Item("MaxReceiptID") + 1
-                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, productLevelID, receiptHeaderID, receiptYearX, receiptMonthX, newReceiptID, False)
+                    InsertOrUpdatePickTransactionMaxReceiptID(dbUtil, objCnn, objTrans, productLevelID, receiptHeaderID, receiptFullYear, counterMonth, newReceiptID, False)
                 End If
         End Select
 
@@ -403,7 +403,7 @@ Partial Public Class POSManageTransaction
         End If
         ' Results come back through the ByRef arguments. receiptMonth is always the plain sale
         ' month, even under daily reset, because the day is already carried in receiptID.
-        receiptYear = receiptYearX
+        receiptYear = receiptFullYear
         receiptMonth = saleDate.Month
         receiptID = newReceiptID
         Return Ret
@@ -477,8 +477,8 @@ Partial Public Class POSManageTransaction
     ''' length of 0.
     ''' </summary>
     Public Shared Function TransactionToReportedDB_CheckTransactionToReportedDB(ByVal transactionPayTypeID() As Integer, ByVal transactionOriginalPayTypeID() As Integer, ByVal transactionPayPrice() As Decimal, ByVal dtPickTransactionPaymentSetting As DataTable) As Boolean
-        Dim dblCheckAmount As Decimal
-        Dim intCheckType As Integer
+        Dim pickAmount As Decimal
+        Dim pickAmountType As Integer
         Dim count As Integer = 0
         Dim rowsPick() As DataRow
 
@@ -494,25 +494,25 @@ Partial Public Class POSManageTransaction
                 ' A missing PickAmount column counts as 0, and a missing PickAmountType column
                 ' counts as type 0.
                 If dtPickTransactionPaymentSetting.Columns.Contains("PickAmount") = False Then
-                    dblCheckAmount = 0
+                    pickAmount = 0
                 Else
-                    dblCheckAmount = rowsPick(0).Item("PickAmount")
+                    pickAmount = rowsPick(0).Item("PickAmount")
                 End If
                 If dtPickTransactionPaymentSetting.Columns.Contains("PickAmountType") = False Then
-                    intCheckType = 0
+                    pickAmountType = 0
                 Else
-                    intCheckType = rowsPick(0).Item("PickAmountType")
+                    pickAmountType = rowsPick(0).Item("PickAmountType")
                 End If
-                Select Case intCheckType
+                Select Case pickAmountType
                     ' Type 0 needs a positive price of at least PickAmount. With PickAmount 100, a
                     ' price of 100 passes and a price of 0 fails.
                     Case 0
-                        If transactionPayPrice(i) >= dblCheckAmount And transactionPayPrice(i) > 0 Then
+                        If transactionPayPrice(i) >= pickAmount And transactionPayPrice(i) > 0 Then
                             count = count + 1
                         End If
                     Case Else
                         ' Any other type needs a price from 0 up to PickAmount inclusive.
-                        If transactionPayPrice(i) <= dblCheckAmount And transactionPayPrice(i) >= 0 Then
+                        If transactionPayPrice(i) <= pickAmount And transactionPayPrice(i) >= 0 Then
                             count = count + 1
 
                         End If

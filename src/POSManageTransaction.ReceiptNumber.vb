@@ -27,7 +27,7 @@ Partial Public Class POSManageTransaction
                                                  ByVal receiptHeaderID As Integer, _
                                                  ByVal resetReceiptType As Integer, _
                                                  ByVal isInTempTable As Boolean) As String
-        Dim c_ID As Integer
+        Dim counterComID As Integer
         Dim objTbl As DataTable
         Dim month As Integer
         Dim year As Integer
@@ -56,9 +56,9 @@ Partial Public Class POSManageTransaction
 
 
         If fSystemType = 1 Then
-            c_ID = CInt(objTbl.Rows(0).Item("CloseComputerID"))
+            counterComID = CInt(objTbl.Rows(0).Item("CloseComputerID"))
         Else
-            c_ID = 0
+            counterComID = 0
         End If
 
         ' The year is read with the invariant culture so the current thread culture's calendar
@@ -106,7 +106,7 @@ Partial Public Class POSManageTransaction
                     receiptYear = year
                     receiptIDReset = 0
             End Select
-            ' Document types 4 and 8 are counted per computer. c_ID is the closing computer when
+            ' Document types 4 and 8 are counted per computer. counterComID is the closing computer when
             ' fSystemType is 1, and 0 otherwise, which gives one shared counter. Every other type
             ' is counted per productLevelID, which is kept in the ComputerID column of
             ' MaxTransactionReceiptID.
@@ -114,7 +114,7 @@ Partial Public Class POSManageTransaction
                 Case 4, 8
                     sqlStr = "Select MaxReceiptID From MaxTransactionReceiptID Where ReceiptYear = " & receiptYear & _
                                 " AND ReceiptMonth = " & receiptMonth & " AND  DocType = " & receiptHeaderID & _
-                                " AND ComputerID = " & c_ID
+                                " AND ComputerID = " & counterComID
                     objTbl = dbUtil.List(sqlStr, objCnn, objTrans)
                     ' No counter row exists yet for this key. The start is taken from the highest
                     ' ReceiptID already stored in OrderTransaction under the same scope and reset
@@ -143,13 +143,13 @@ Partial Public Class POSManageTransaction
                             Select Case resetReceiptType
                                 Case 2
                                     sqlStr = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From OrderTransaction Where ReceiptYear = " & _
-                                             year & " AND  CloseComputerID = " & c_ID & " AND DocType = " & receiptHeaderID
+                                             year & " AND  CloseComputerID = " & counterComID & " AND DocType = " & receiptHeaderID
                                 Case 5 To 20
                                     sqlStr = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From OrderTransaction Where CloseComputerID = " & _
-                                          c_ID & " AND DocType = " & receiptHeaderID
+                                          counterComID & " AND DocType = " & receiptHeaderID
                                 Case Else
                                     sqlStr = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From OrderTransaction Where ReceiptYear = " & _
-                                             year & " AND ReceiptMonth = " & month & " AND CloseComputerID = " & c_ID & " AND DocType = " & receiptHeaderID
+                                             year & " AND ReceiptMonth = " & month & " AND CloseComputerID = " & counterComID & " AND DocType = " & receiptHeaderID
                                     If resetReceiptType = 1 Then
                                         sqlStr += " AND SaleDate = " & FormatDateForMySQL(saleDate)
                                     End If
@@ -190,13 +190,13 @@ Partial Public Class POSManageTransaction
                                 Select Case resetReceiptType
                                     Case 2
                                         sqlStr = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From OrderTransactionFront Where ReceiptYear = " & _
-                                                 year & " AND CloseComputerID = " & c_ID & " AND DocType = " & receiptHeaderID
+                                                 year & " AND CloseComputerID = " & counterComID & " AND DocType = " & receiptHeaderID
                                     Case 5 To 20
                                         sqlStr = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From OrderTransactionFront Where CloseComputerID = " & _
-                                                 c_ID & " AND DocType = " & receiptHeaderID
+                                                 counterComID & " AND DocType = " & receiptHeaderID
                                     Case Else
                                         sqlStr = "Select Count(*) as NumRow, Max(ReceiptID) + 1 as NewID From OrderTransactionFront Where ReceiptYear = " & _
-                                                 year & " AND ReceiptMonth = " & month & " AND CloseComputerID = " & c_ID & " AND DocType = " & receiptHeaderID
+                                                 year & " AND ReceiptMonth = " & month & " AND CloseComputerID = " & counterComID & " AND DocType = " & receiptHeaderID
                                         If resetReceiptType = 1 Then
                                             sqlStr += " AND SaleDate = " & FormatDateForMySQL(saleDate)
                                         End If
@@ -212,12 +212,12 @@ Partial Public Class POSManageTransaction
                         End If
                         ' This is the first number for this counter key, so it is stored as a new
                         ' row. Later calls only add one to it.
-                        InsertOrUpdateMaxReceiptID(dbUtil, objCnn, objTrans, c_ID, receiptHeaderID, receiptYear, receiptMonth, receiptID, True)
+                        InsertOrUpdateMaxReceiptID(dbUtil, objCnn, objTrans, counterComID, receiptHeaderID, receiptYear, receiptMonth, receiptID, True)
                     Else
                         ' Once a counter row exists, the transaction tables are not read again.
                         ' The next number is always the stored maximum plus one.
                         receiptID = objTbl.Rows(0).Item("MaxReceiptID") + 1
-                        InsertOrUpdateMaxReceiptID(dbUtil, objCnn, objTrans, c_ID, receiptHeaderID, receiptYear, receiptMonth, receiptID, False)
+                        InsertOrUpdateMaxReceiptID(dbUtil, objCnn, objTrans, counterComID, receiptHeaderID, receiptYear, receiptMonth, receiptID, False)
                     End If
 
                 Case Else
