@@ -73,9 +73,9 @@ Public Class POSGenerateDBSQL
             Dim commandString As String
             dtTableInfo = New DataTable
 
-            Dim transactionFile As Boolean
+            Dim isFlushNeeded As Boolean
             Dim allowByteLength As Integer
-            Dim addTransaction As Boolean
+            Dim isFirstTuple As Boolean
             If optOption = True Then
                 commandString = "Show Variables "
                 tempTable = dbUtil.List(commandString, objCnn)
@@ -99,7 +99,7 @@ Public Class POSGenerateDBSQL
             End If
 
 
-            Dim loop2 As Integer
+            Dim rowIndex As Integer
             For countLoop = 0 To dsData.Tables.Count - 1
                 ' Columns and their order come from the server table, not the DataSet. Each
                 ' DataSet table must have a column for every server field, or the lookup throws
@@ -115,33 +115,33 @@ Public Class POSGenerateDBSQL
                     Dim stringBuilderCommand As New System.Text.StringBuilder(stringAddHeader)
                     Dim stringBuilderLen As Integer
                     stringBuilderLen = Len(stringAddHeader)
-                    addTransaction = True
-                    For loop2 = 0 To dsData.Tables(countLoop).Rows.Count - 1
+                    isFirstTuple = True
+                    For rowIndex = 0 To dsData.Tables(countLoop).Rows.Count - 1
 
 
-                        stringAdd = "(" & GenerateAddSQL(dtTableInfo, dsData.Tables(countLoop), loop2) & ")"
+                        stringAdd = "(" & GenerateAddSQL(dtTableInfo, dsData.Tables(countLoop), rowIndex) & ")"
 
                         ' The extra 2 covers the ", " written between row tuples.
                         stringBuilderLen = stringBuilderLen + Len(stringAdd) + 2
                         ' The pending statement is flushed before adding the row that would reach
                         ' the limit, and that row starts a fresh statement.
                         If stringBuilderLen >= allowByteLength Then
-                            transactionFile = True
+                            isFlushNeeded = True
                         Else
-                            transactionFile = False
+                            isFlushNeeded = False
                         End If
-                        If transactionFile = True Then
+                        If isFlushNeeded = True Then
                             stringBuilderCommand.Append(";")
                             dataTableStreamWriter.WriteLine(stringBuilderCommand.ToString)
                             stringBuilderCommand = New System.Text.StringBuilder(stringAddHeader)
                             stringBuilderLen = Len(stringAddHeader) + Len(stringAdd)
-                            addTransaction = True
+                            isFirstTuple = True
                         End If
 
                         ' The first tuple after a header gets no leading comma.
-                        If addTransaction = True Then
+                        If isFirstTuple = True Then
                             stringBuilderCommand.Append(stringAdd)
-                            addTransaction = False
+                            isFirstTuple = False
                         Else
                             stringBuilderCommand.Append(", " & stringAdd)
                         End If
@@ -154,8 +154,8 @@ Public Class POSGenerateDBSQL
                         dataTableStreamWriter.WriteLine(stringBuilderCommand.ToString)
                     End If
                 Else
-                    For loop2 = 0 To dsData.Tables(countLoop).Rows.Count - 1
-                        dataTableStreamWriter.WriteLine(stringAddHeader & "(" & GenerateAddSQL(dtTableInfo, dsData.Tables(countLoop), loop2) & "); ")
+                    For rowIndex = 0 To dsData.Tables(countLoop).Rows.Count - 1
+                        dataTableStreamWriter.WriteLine(stringAddHeader & "(" & GenerateAddSQL(dtTableInfo, dsData.Tables(countLoop), rowIndex) & "); ")
                     Next
                 End If
 

@@ -5,34 +5,34 @@ Public Class POSManagePriceAndDiscountSQL
         ' With no discount kind requested the query would be only the ORDER BY clause, so an empty
         ' table is returned instead.
         If hasMemberDiscount = False And hasStaffDiscount = False And hasCouponDiscount = False And hasVoucherDiscount = False And hasNPriceDiscount = False Then Return New DataTable
-        Dim condition As String
-        Dim otherTableName As String
-        Dim calculateTempTableName As String
+        Dim orderDetailTableName As String
+        Dim transTableName As String
+        Dim discountDetailTableName As String
         Dim voucherTableName As String
         Dim orderDetailForeignKeyName As String
         ' Temp mode reads the working Front tables. Their price-calculation table links to the
         ' order line by OrderID, while the final OrderDiscountDetail uses OrderDetailID.
         If isTempTable = True Then
-            otherTableName = "OrderTransactionFront"
-            condition = "OrderDetailFront"
-            calculateTempTableName = "OrderDetailPriceCalculateTemp"
+            transTableName = "OrderTransactionFront"
+            orderDetailTableName = "OrderDetailFront"
+            discountDetailTableName = "OrderDetailPriceCalculateTemp"
             voucherTableName = "PayByVoucherFront"
             orderDetailForeignKeyName = "OrderID"
         Else
-            otherTableName = "OrderTransaction"
-            condition = "OrderDetail"
-            calculateTempTableName = "OrderDiscountDetail"
+            transTableName = "OrderTransaction"
+            orderDetailTableName = "OrderDetail"
+            discountDetailTableName = "OrderDiscountDetail"
             voucherTableName = "PayByVoucher"
             orderDetailForeignKeyName = "OrderDetailID"
         End If
-        Dim otherCondition As String
+        Dim orderIDCondition As String
         ' An empty list means every line of the original transaction counts. Otherwise the text
         ' goes inside IN (...) as is, so it must be a comma-separated list of numeric
         ' OrderDetailIDs.
         If groupOfOriginalOrderID = "" Then
-            otherCondition = " "
+            orderIDCondition = " "
         Else
-            otherCondition = " AND od.OrderDetailID IN (" & groupOfOriginalOrderID & ") "
+            orderIDCondition = " AND od.OrderDetailID IN (" & groupOfOriginalOrderID & ") "
         End If
         Dim sql As String = ""
         ' Member and staff rows only list the promotion name, so their DiscountPrice is fixed at
@@ -40,14 +40,14 @@ Public Class POSManagePriceAndDiscountSQL
         If hasMemberDiscount = True Then
             ' Member, staff, coupon and voucher rows are read from the split transaction. Only the
             ' N-price rows use the original transaction and line list.
-            sql = "Select 3 as OrderingNo, pp.PromotionPriceName, pp.TypeID, 0.0 as DiscountPrice From " & otherTableName & " ot, PromotionPriceGroup pp Where ot.MemberPriceGroupID = pp.PriceGroupID AND ot.MemberPriceGroupID <> 0 AND  ot.TransactionID = " & splitTransID & " AND ot.ComputerID = " & splitTransComID
+            sql = "Select 3 as OrderingNo, pp.PromotionPriceName, pp.TypeID, 0.0 as DiscountPrice From " & transTableName & " ot, PromotionPriceGroup pp Where ot.MemberPriceGroupID = pp.PriceGroupID AND ot.MemberPriceGroupID <> 0 AND  ot.TransactionID = " & splitTransID & " AND ot.ComputerID = " & splitTransComID
         End If
 
         If hasStaffDiscount = True Then
             If sql <> "" Then
                 sql = sql & " UNION "
             End If
-            sql = sql & "Select 4 as OrderingNo, pp.PromotionPriceName, pp.TypeID, 0.0 as DiscountPrice From " & otherTableName & " ot, PromotionPriceGroup pp Where ot.StaffPriceGroupID = pp.PriceGroupID AND ot.StaffPriceGroupID <> 0 AND  ot.TransactionID = " & splitTransID & " AND ot.ComputerID = " & splitTransComID
+            sql = sql & "Select 4 as OrderingNo, pp.PromotionPriceName, pp.TypeID, 0.0 as DiscountPrice From " & transTableName & " ot, PromotionPriceGroup pp Where ot.StaffPriceGroupID = pp.PriceGroupID AND ot.StaffPriceGroupID <> 0 AND  ot.TransactionID = " & splitTransID & " AND ot.ComputerID = " & splitTransComID
         End If
         'Discount by Voucher ---> 3 cases (Coupon, Gift Card, and Voucher)
         'Coupon
@@ -73,7 +73,7 @@ Public Class POSManagePriceAndDiscountSQL
                 sql = sql & " UNION "
             End If
             ' Only lines whose OrderStatusID is 1 or 5 contribute to the N-price discount total.
-            sql = sql & "Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & condition & " od, " & calculateTempTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & otherCondition & " AND  od.OrderStatusID IN (1,5)" & _
+            sql = sql & "Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & orderDetailTableName & " od, " & discountDetailTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & orderIDCondition & " AND  od.OrderStatusID IN (1,5)" & _
                         " AND od.PromotionNPriceID = pp.PriceGroupID AND od.PromotionNPriceID <> 0 Group by pp.PromotionPriceName, pp.TypeID "
         End If
 
@@ -87,39 +87,39 @@ Public Class POSManagePriceAndDiscountSQL
     ''' Deposit orders keep their promotion lines in their own table and have no temp variant.
     ''' </summary>
     Public Shared Function GetPromotionNameInDepositOrderPromotionDetailForDisplaySummary(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal transID As Integer, ByVal transComID As Integer, ByVal groupOfOrderID As String) As System.Data.DataTable
-        Dim otherCondition As String
+        Dim orderIDCondition As String
         If groupOfOrderID = "" Then
-            otherCondition = " "
+            orderIDCondition = " "
         Else
-            otherCondition = " AND opd.OrderDetailID IN (" & groupOfOrderID & ") "
+            orderIDCondition = " AND opd.OrderDetailID IN (" & groupOfOrderID & ") "
         End If
         Dim sql As String = ""
 
         ' The LEFT OUTER JOIN keeps discount rows whose PriceGroupID has no PromotionPriceGroup
         ' entry; their name and AmountType come back NULL.
         sql = "Select pp.PromotionPriceName, opd.PriceGroupID, opd.TypeID, opd.OtherPercentDiscount, opd.CalculateOrder, pp.AmountType, Sum(DiscountPrice) as DiscountPrice, pp.TypeID as PromoTypeID From DepositOrderPromotionDiscountDetail opd LEFT OUTER JOIN PromotionPriceGroup pp ON  opd.PriceGroupID = pp.PriceGroupID " & _
-        "Where opd.TransactionID = " & transID & " AND opd.ComputerID = " & transComID & otherCondition & " Group By pp.PromotionPriceName, opd.TypeID, opd.OtherPercentDiscount, opd.CalculateOrder, pp.PriceGroupID, pp.AmountType, pp.TypeID Order by opd.CalculateOrder, opd.OtherPercentDiscount "
+        "Where opd.TransactionID = " & transID & " AND opd.ComputerID = " & transComID & orderIDCondition & " Group By pp.PromotionPriceName, opd.TypeID, opd.OtherPercentDiscount, opd.CalculateOrder, pp.PriceGroupID, pp.AmountType, pp.TypeID Order by opd.CalculateOrder, opd.OtherPercentDiscount "
         Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function GetPromotionNameInOrderPromotionDetailForDisplaySummary(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal transID As Integer, ByVal transComID As Integer, ByVal groupOfOrderID As String, ByVal isTempTable As Boolean) As System.Data.DataTable
-        Dim condition As String
+        Dim promotionDetailTableName As String
         If isTempTable = True Then
-            condition = "OrderPromotionDiscountDetailFront"
+            promotionDetailTableName = "OrderPromotionDiscountDetailFront"
         Else
-            condition = "OrderPromotionDiscountDetail"
+            promotionDetailTableName = "OrderPromotionDiscountDetail"
         End If
-        Dim otherCondition As String
+        Dim orderIDCondition As String
         If groupOfOrderID = "" Then
-            otherCondition = " "
+            orderIDCondition = " "
         Else
-            otherCondition = " AND opd.OrderDetailID IN (" & groupOfOrderID & ") "
+            orderIDCondition = " AND opd.OrderDetailID IN (" & groupOfOrderID & ") "
         End If
         Dim sql As String = ""
 
-        sql = "Select pp.PromotionPriceName, opd.PriceGroupID, opd.TypeID, opd.OtherPercentDiscount, opd.CalculateOrder, pp.AmountType, Sum(DiscountPrice) as DiscountPrice, pp.TypeID as PromoTypeID From " & condition & " opd LEFT OUTER JOIN PromotionPriceGroup pp ON  opd.PriceGroupID = pp.PriceGroupID " & _
+        sql = "Select pp.PromotionPriceName, opd.PriceGroupID, opd.TypeID, opd.OtherPercentDiscount, opd.CalculateOrder, pp.AmountType, Sum(DiscountPrice) as DiscountPrice, pp.TypeID as PromoTypeID From " & promotionDetailTableName & " opd LEFT OUTER JOIN PromotionPriceGroup pp ON  opd.PriceGroupID = pp.PriceGroupID " & _
         " LEFT OUTER JOIN PromotionLevels pl ON pl.SubPriceGroupID = pp.PriceGroupID " & _
-        "Where opd.TransactionID = " & transID & " AND opd.ComputerID = " & transComID & otherCondition & " Group By pp.PromotionPriceName, opd.TypeID, opd.OtherPercentDiscount, opd.CalculateOrder, pp.PriceGroupID, pp.AmountType, pp.TypeID Order by opd.CalculateOrder, opd.OtherPercentDiscount "
+        "Where opd.TransactionID = " & transID & " AND opd.ComputerID = " & transComID & orderIDCondition & " Group By pp.PromotionPriceName, opd.TypeID, opd.OtherPercentDiscount, opd.CalculateOrder, pp.PriceGroupID, pp.AmountType, pp.TypeID Order by opd.CalculateOrder, opd.OtherPercentDiscount "
         Return dbUtil.List(sql, objCnn)
     End Function
     ''' <summary>
@@ -143,41 +143,41 @@ Public Class POSManagePriceAndDiscountSQL
     ''' matching rows simply add nothing.
     ''' </summary>
     Private Shared Function ListPromotionNameInOrderTransaction(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal originalTransID As Integer, ByVal originalTransComID As Integer, ByVal splitTransID As Integer, ByVal splitTransComID As Integer, ByVal groupOfOriginalOrderID As String, ByVal isTempTable As Boolean) As System.Data.DataTable
-        Dim condition As String
-        Dim otherTableName As String
-        Dim calculateTempTableName As String
+        Dim orderDetailTableName As String
+        Dim transTableName As String
+        Dim discountDetailTableName As String
         Dim voucherTableName As String
         Dim orderDetailForeignKeyName As String
         If isTempTable = True Then
-            otherTableName = "OrderTransactionFront"
-            condition = "OrderDetailFront"
-            calculateTempTableName = "OrderDetailPriceCalculateTemp"
+            transTableName = "OrderTransactionFront"
+            orderDetailTableName = "OrderDetailFront"
+            discountDetailTableName = "OrderDetailPriceCalculateTemp"
             voucherTableName = "PayByVoucherFront"
             orderDetailForeignKeyName = "OrderID"
         Else
-            otherTableName = "OrderTransaction"
-            condition = "OrderDetail"
-            calculateTempTableName = "OrderDiscountDetail"
+            transTableName = "OrderTransaction"
+            orderDetailTableName = "OrderDetail"
+            discountDetailTableName = "OrderDiscountDetail"
             voucherTableName = "PayByVoucher"
             orderDetailForeignKeyName = "OrderDetailID"
         End If
 
-		Dim otherCondition As String
+		Dim orderIDCondition As String
 		If groupOfOriginalOrderID = "" Then
-			otherCondition = " "
+			orderIDCondition = " "
 		Else
-			otherCondition = " AND od.OrderDetailID IN (" & groupOfOriginalOrderID & ") "
+			orderIDCondition = " AND od.OrderDetailID IN (" & groupOfOriginalOrderID & ") "
 		End If
 
 		Dim sql As String
-		sql = "Select 3 as OrderingNo, pp.PromotionPriceName, pp.TypeID, 0.0000 as DiscountPrice From " & otherTableName & " ot, PromotionPriceGroup pp Where ot.MemberPriceGroupID = pp.PriceGroupID AND ot.MemberPriceGroupID <> 0 AND  ot.TransactionID = " & splitTransID & " AND ot.ComputerID = " & splitTransComID
-		sql = sql & " UNION Select 4 as OrderingNo, pp.PromotionPriceName, pp.TypeID, 0.0000 as DiscountPrice From " & otherTableName & " ot, PromotionPriceGroup pp Where ot.StaffPriceGroupID = pp.PriceGroupID AND ot.StaffPriceGroupID <> 0 AND  ot.TransactionID = " & splitTransID & " AND ot.ComputerID = " & splitTransComID
+		sql = "Select 3 as OrderingNo, pp.PromotionPriceName, pp.TypeID, 0.0000 as DiscountPrice From " & transTableName & " ot, PromotionPriceGroup pp Where ot.MemberPriceGroupID = pp.PriceGroupID AND ot.MemberPriceGroupID <> 0 AND  ot.TransactionID = " & splitTransID & " AND ot.ComputerID = " & splitTransComID
+		sql = sql & " UNION Select 4 as OrderingNo, pp.PromotionPriceName, pp.TypeID, 0.0000 as DiscountPrice From " & transTableName & " ot, PromotionPriceGroup pp Where ot.StaffPriceGroupID = pp.PriceGroupID AND ot.StaffPriceGroupID <> 0 AND  ot.TransactionID = " & splitTransID & " AND ot.ComputerID = " & splitTransComID
         'Discount by Voucher ---> 3 cases (Coupon, Gift Card, and Voucher)
         'Coupon
 		sql = sql & " UNION Select 5 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(UsedAmount) as DiscountPrice From VoucherDetail vd, " & voucherTableName & " pv, PromotionPriceGroup pp Where pv.PriceGroupID = pp.PriceGroupID AND pv.VoucherTypeID = vd.VoucherTypeID AND vd.TypeID = 4 AND  pv.TransactionID = " & splitTransID & " AND pv.ComputerID = " & splitTransComID & " Group by pp.PromotionPriceName, pp.TypeID "
         'Gift Card And Voucher
 		sql = sql & " UNION Select 1 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(UsedAmount) as DiscountPrice From VoucherDetail vd, " & voucherTableName & " pv, PromotionPriceGroup pp Where pv.PriceGroupID = pp.PriceGroupID AND pv.VoucherTypeID = vd.VoucherTypeID AND vd.TypeID = 5 AND  pv.TransactionID = " & splitTransID & " AND pv.ComputerID = " & splitTransComID & " Group by pp.PromotionPriceName, pp.TypeID "
-		sql = sql & " UNION Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & condition & " od, " & calculateTempTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & otherCondition & " AND  od.OrderStatusID IN (1,5)" & _
+		sql = sql & " UNION Select 2 as OrderingNo, pp.PromotionPriceName, pp.TypeID, Sum(PricePromotionDiscount) as DiscountPrice From " & orderDetailTableName & " od, " & discountDetailTableName & " odd, PromotionPriceGroup pp Where od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND  od.OrderDetailID = odd." & orderDetailForeignKeyName & " AND od.TransactionID = " & originalTransID & " AND  od.ComputerID = " & originalTransComID & orderIDCondition & " AND  od.OrderStatusID IN (1,5)" & _
 					" AND od.PromotionNPriceID = pp.PriceGroupID AND od.PromotionNPriceID <> 0 Group by pp.PromotionPriceName, pp.TypeID "
 		sql = sql & " Order by OrderingNo, TypeID "
         Return dbUtil.List(sql, objCnn)

@@ -25,22 +25,22 @@ Partial Public Class POSManageTransaction
         Dim serialNo As Integer = 0
 
         Dim strSQL As String
-        Dim strCurrentOrder As String
+        Dim orderGroupIDField As String
 
-        Dim queryTempTableName As String
+        Dim orderIDCondition As String
         Dim orderTable As String
         Dim comboOrderTable As String
         Dim commentTable As String
         Dim productNameField As String
         Dim productScreenNameField As String
-        Dim productNo As String
+        Dim topLevelSetTypes As String
 
-        Dim prefixPosition As Integer
+        Dim isParent As Integer
         ' The suffix is the POS computer id plus the time to the millisecond. For example,
         ' computer 3 at 14:05:09.123 gives "3_140509123" and the table CurrentOrder3_140509123.
         ' Group queries join SelectTransactionForOrder<posComID>, the table the group callers
         ' create, which lists the TransactionID and ComputerID pairs to read.
-        Dim tableName As String = posComID & "_" & Format(Now, "HHmmssfff")
+        Dim tableNameSuffix As String = posComID & "_" & Format(Now, "HHmmssfff")
 
         ' Check whether OrderDetailFront has an OrderGroupID column. If it has none, or the source
         ' is deposit orders, a constant 0 is selected instead, so the result always has an
@@ -49,12 +49,12 @@ Partial Public Class POSManageTransaction
             strSQL = "Show Fields From " + "OrderDetailFront" + " Where Field = 'OrderGroupID' "
             dtProductTemp = dbUtil.List(strSQL, objCnn)
             If dtProductTemp.Rows.Count = 0 Then
-                strCurrentOrder = ", 0 as OrderGroupID "
+                orderGroupIDField = ", 0 as OrderGroupID "
             Else
-                strCurrentOrder = ", od.OrderGroupID "
+                orderGroupIDField = ", od.OrderGroupID "
             End If
         Else
-            strCurrentOrder = ", 0 as OrderGroupID "
+            orderGroupIDField = ", 0 as OrderGroupID "
         End If
 
         ' Languages 0 and 2 read ProductName directly. Any other id reads ProductName followed by
@@ -100,12 +100,12 @@ Partial Public Class POSManageTransaction
         End If
 
         ' These are the ProductSetType values listed as top-level lines.
-        productNo = "-4,-2, 0, 1, 3, 4, 6, 7, 16"
+        topLevelSetTypes = "-4,-2, 0, 1, 3, 4, 6, 7, 16"
         ' Drop first so that a leftover table with the same name is not reused with stale rows.
-        strSQL = "Drop Table If Exists CurrentOrder" & tableName & ";"
+        strSQL = "Drop Table If Exists CurrentOrder" & tableNameSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn)
 
-        strSQL = "Create Table If Not Exists CurrentOrder" & tableName & " (" &
+        strSQL = "Create Table If Not Exists CurrentOrder" & tableNameSuffix & " (" &
                                           "TransactionID int NOT NULL, " &
                                           " ComputerID int NOT NULL, " &
                                           "OrderDetailID int NOT NULL, " &
@@ -129,12 +129,12 @@ Partial Public Class POSManageTransaction
         ' An empty groupOfOrderID applies no filter. The filter is added only in the
         ' single-transaction branch, and the group branch ignores it.
         If groupOfOrderID = "" Then
-            queryTempTableName = " "
+            orderIDCondition = " "
         Else
             If fromDepositOrderTable = False Then
-                queryTempTableName = " AND od.OrderDetailID IN (" + ToOrderIDListForInClause(groupOfOrderID) + ") "
+                orderIDCondition = " AND od.OrderDetailID IN (" + ToOrderIDListForInClause(groupOfOrderID) + ") "
             Else
-                queryTempTableName = " AND od.DepositOrderID IN (" + ToOrderIDListForInClause(groupOfOrderID) + ") "
+                orderIDCondition = " AND od.DepositOrderID IN (" + ToOrderIDListForInClause(groupOfOrderID) + ") "
             End If
         End If
 
@@ -165,8 +165,8 @@ Partial Public Class POSManageTransaction
                           productScreenNameField &
                           " s.PositionPrefix, s.PrefixText " &
                           "From " & orderTable & " od, Products p, SaleMode s " &
-                          "Where od.ProductSetType IN (" & productNo & ") AND " &
-                          " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & queryTempTableName &
+                          "Where od.ProductSetType IN (" & topLevelSetTypes & ") AND " &
+                          " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & orderIDCondition &
                           " AND " &
                           " od.ProductID = p.ProductID AND od.ProductID <> 0 AND od.Deleted = 0 AND s.SaleModeID = od.SaleMode " &
                           " UNION " &
@@ -175,7 +175,7 @@ Partial Public Class POSManageTransaction
                           " 0 as PositionPrefix, '' as PrefixText " &
                           "From " & orderTable & " od " &
                           "Where od.Deleted = 0 AND od.ProductID = 0 AND " &
-                          " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & queryTempTableName &
+                          " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & orderIDCondition &
                           " Order by TransactionID, ComputerID, OrderDetailID DESC "
             Else
                 ' Deposit lines alias DepositOrderID as OrderDetailID so the loop, the comment
@@ -186,8 +186,8 @@ Partial Public Class POSManageTransaction
                           productScreenNameField &
                           " s.PositionPrefix, s.PrefixText " &
                           "From " & orderTable & " od, Products p, SaleMode s " &
-                          "Where od.ProductSetType IN (" & productNo & ") AND " &
-                          " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & queryTempTableName &
+                          "Where od.ProductSetType IN (" & topLevelSetTypes & ") AND " &
+                          " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & orderIDCondition &
                           " AND " &
                           " od.ProductID = p.ProductID AND od.ProductID <> 0 AND s.SaleModeID = 4 " &
                           " UNION " &
@@ -196,7 +196,7 @@ Partial Public Class POSManageTransaction
                           " 0 as PositionPrefix, '' as PrefixText " &
                           "From " & orderTable & " od " &
                           "Where od.ProductID = 0 AND " &
-                          " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & queryTempTableName &
+                          " od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & orderIDCondition &
                           " Order by TransactionID, ComputerID, OrderDetailID DESC "
             End If
             dtSelect = dbUtil.List(strSQL, objCnn)
@@ -240,7 +240,7 @@ Partial Public Class POSManageTransaction
                         productScreenNameField &
                         " s.PositionPrefix, s.PrefixText " &
                         "From SelectTransactionForOrder" & posComID & " ot, " & orderTable & " od, Products p, SaleMode s " &
-                        "Where od.ProductSetType IN (" & productNo & ") AND " &
+                        "Where od.ProductSetType IN (" & topLevelSetTypes & ") AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID AND " &
                         " od.ProductID = p.ProductID AND od.ProductID <> 0 AND od.Deleted = 0 AND s.SaleModeID = od.SaleMode " &
                         " UNION " &
@@ -258,7 +258,7 @@ Partial Public Class POSManageTransaction
                         productScreenNameField &
                         " s.PositionPrefix, s.PrefixText " &
                         "From SelectTransactionForOrder" & posComID & " ot, " & orderTable & " od, Products p, SaleMode s " &
-                        "Where od.ProductSetType IN (" & productNo & ") AND " &
+                        "Where od.ProductSetType IN (" & topLevelSetTypes & ") AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID AND " &
                         " od.ProductID = p.ProductID AND od.ProductID <> 0 AND s.SaleModeID = 4 " &
                         " UNION " &
@@ -318,18 +318,18 @@ Partial Public Class POSManageTransaction
         For i = 0 To dtSelect.Rows.Count - 1
             productsSetType = dtSelect.Rows(i).Item("ProductSetType")
             ' Types -3, 1, 7 and 6 are treated as set parents whose children are read from
-            ' comboOrderTable by OrderLinkID. -3 is not in productNo, so such a row arrives only
+            ' comboOrderTable by OrderLinkID. -3 is not in topLevelSetTypes, so such a row arrives only
             ' through the ProductID = 0 half of the union, which has no set-type filter.
             If productsSetType = -3 OrElse productsSetType = 1 OrElse productsSetType = 7 OrElse productsSetType = 6 Then
-                prefixPosition = 1
+                isParent = 1
             Else
-                prefixPosition = 0
+                isParent = 0
             End If
             ' A top-level line passes sub-order 0 and link 0. Comments pass 1 after
-            ' prefixPosition, together with their RequireAddAmountForProduct and their
+            ' isParent, together with their RequireAddAmountForProduct and their
             ' CommentForOrderID as the link. Set children pass the parent's OrderDetailID as the
             ' link.
-            Call StringForCurrentOrderDetail(dtSelect.Rows(i), serialNo, 0, -1, prefixPosition, 0, 0, 0, j, sbSQL)
+            Call StringForCurrentOrderDetail(dtSelect.Rows(i), serialNo, 0, -1, isParent, 0, 0, 0, j, sbSQL)
 
             ' The lookup is skipped when no comments were found at all.
             If dtSelectComment.Rows.Count > 0 Then
@@ -341,7 +341,7 @@ Partial Public Class POSManageTransaction
                     k += 1
                 Next
             End If
-            If prefixPosition = 1 Then
+            If isParent = 1 Then
                 If isFromGroupTransaction = False Then
                     If fromDepositOrderTable = False Then
                         ' Set children are the rows whose OrderLinkID equals the parent's
@@ -436,7 +436,7 @@ Partial Public Class POSManageTransaction
         For i = 0 To sbSQL.Length - 1
             strSQL = sbSQL(i).ToString
             If strSQL <> "" Then
-                strSQL = "Insert INTO CurrentOrder" + tableName + "(TransactionID, ComputerID, OrderDetailID, ProductSetType, OrderingNo, " &
+                strSQL = "Insert INTO CurrentOrder" + tableNameSuffix + "(TransactionID, ComputerID, OrderDetailID, ProductSetType, OrderingNo, " &
                 " SubOrderingNo, SplitNo, ProductCode, ProductName, ProductScreenName, ProductName1, ProductName2, ProductName3, " &
                 " IsParent, IsComment, IsCommentRequireAmount, OrderLinkID) VALUES" +
                 Mid(strSQL, 1, Len(strSQL) - 2)
@@ -455,8 +455,8 @@ Partial Public Class POSManageTransaction
               " od.Comment as Comment, od.DiscountAllow as DiscountAllow, od.VATType, od.SubmitOrderDateTime, " &
               " ppg.PriceGroupID as PromotionNPriceID, ppg.AmountType, od.PromotionPriceID, co.ProductSetType, " &
               " co.OrderingNo, co.SubOrderingNo, od.NoPrintBill, od.ProductTotalPriceRoundingType, co.SplitNo, " &
-              " co.IsParent, co.IsComment, co.IsCommentRequireAmount, co.OrderLinkID, od.SubRoomID, od.StaffID " & strCurrentOrder &
-              "From " & orderTable & " od, PromotionPriceGroup ppg, CurrentOrder" + tableName + " co " &
+              " co.IsParent, co.IsComment, co.IsCommentRequireAmount, co.OrderLinkID, od.SubRoomID, od.StaffID " & orderGroupIDField &
+              "From " & orderTable & " od, PromotionPriceGroup ppg, CurrentOrder" + tableNameSuffix + " co " &
               "Where ppg.PriceGroupID = od.PromotionNPriceID AND od.OrderDetailID = co.OrderDetailID AND " &
               " od.TransactionID = co.TransactionID AND od.ComputerID = co.ComputerID " &
               " UNION " &
@@ -467,8 +467,8 @@ Partial Public Class POSManageTransaction
               " od.Comment as Comment, od.DiscountAllow as DiscountAllow, od.VATType, od.SubmitOrderDateTime, " &
               " 0 As PromotionNPriceID, 0 As AmountType, od.PromotionPriceID, co.ProductSetType, " &
               " co.OrderingNo, co.SubOrderingNo, od.NoPrintBill, od.ProductTotalPriceRoundingType, co.SplitNo, " &
-              " co.IsParent, co.IsComment, co.IsCommentRequireAmount, co.OrderLinkID, od.SubRoomID, od.StaffID " & strCurrentOrder &
-              "From " & orderTable & " od, CurrentOrder" + tableName + " co " &
+              " co.IsParent, co.IsComment, co.IsCommentRequireAmount, co.OrderLinkID, od.SubRoomID, od.StaffID " & orderGroupIDField &
+              "From " & orderTable & " od, CurrentOrder" + tableNameSuffix + " co " &
               "Where od.OrderDetailID = co.OrderDetailID AND od.PromotionNPriceID = 0 AND " &
               " od.TransactionID = co.TransactionID AND od.ComputerID = co.ComputerID "
         Else
@@ -482,8 +482,8 @@ Partial Public Class POSManageTransaction
             " '' as Comment, od.DiscountAllow as DiscountAllow, od.VATType, od.SubmitOrderDateTime, " &
             " ppg.PriceGroupID as PromotionNPriceID, ppg.AmountType, od.PromotionPriceID, co.ProductSetType, " &
             " co.OrderingNo, co.SubOrderingNo, 0 as NoPrintBill, 0 as ProductTotalPriceRoundingType, co.SplitNo, " &
-            " co.IsParent, co.IsComment, co.IsCommentRequireAmount, co.OrderLinkID, 0 as SubRoomID, 0 as StaffID " & strCurrentOrder &
-            "From " & orderTable & " od, PromotionPriceGroup ppg, CurrentOrder" + tableName + " co " &
+            " co.IsParent, co.IsComment, co.IsCommentRequireAmount, co.OrderLinkID, 0 as SubRoomID, 0 as StaffID " & orderGroupIDField &
+            "From " & orderTable & " od, PromotionPriceGroup ppg, CurrentOrder" + tableNameSuffix + " co " &
             "Where ppg.PriceGroupID = od.PromotionNPriceID AND od.DepositOrderID = co.OrderDetailID AND " &
             " od.TransactionID = co.TransactionID AND od.ComputerID = co.ComputerID " &
             " UNION " &
@@ -494,8 +494,8 @@ Partial Public Class POSManageTransaction
             " '' as Comment, od.DiscountAllow as DiscountAllow, od.VATType, od.SubmitOrderDateTime, " &
             " 0 As PromotionNPriceID, 0 As AmountType, od.PromotionPriceID, co.ProductSetType, " &
             " co.OrderingNo, co.SubOrderingNo, 0 NoPrintBill, 0 ProductTotalPriceRoundingType, co.SplitNo, " &
-            " co.IsParent, co.IsComment, co.IsCommentRequireAmount, co.OrderLinkID, 0 as SubRoomID, 0 as StaffID " & strCurrentOrder &
-            "From " & orderTable & " od, CurrentOrder" + tableName + " co " &
+            " co.IsParent, co.IsComment, co.IsCommentRequireAmount, co.OrderLinkID, 0 as SubRoomID, 0 as StaffID " & orderGroupIDField &
+            "From " & orderTable & " od, CurrentOrder" + tableNameSuffix + " co " &
             "Where od.DepositOrderID = co.OrderDetailID AND od.PromotionNPriceID = 0 AND " &
             " od.TransactionID = co.TransactionID AND od.ComputerID = co.ComputerID "
         End If
@@ -519,7 +519,7 @@ Partial Public Class POSManageTransaction
         ' The temp table is read in full here and dropped only after this.
         dtSelect = dbUtil.List(strSQL, objCnn)
 
-        strSQL = "Drop Table If Exists CurrentOrder" & tableName & ";"
+        strSQL = "Drop Table If Exists CurrentOrder" & tableNameSuffix & ";"
         dbUtil.sqlExecute(strSQL, objCnn)
         Return dtSelect
     End Function

@@ -397,16 +397,16 @@ Partial Public Class POSManageTransaction
                                                            ByVal defaultBuffetTime As Integer, _
                                                            ByVal isFrontTable As Boolean) As Integer
         Dim dtOrderInfo As DataTable
-        Dim sqlStr, productTableName As String
+        Dim sqlStr, orderDetailTableName As String
         If isFrontTable Then
-            productTableName = "OrderDetailFront"
+            orderDetailTableName = "OrderDetailFront"
         Else
-            productTableName = "OrderDetail"
+            orderDetailTableName = "OrderDetail"
         End If
 
         ' A buffet time of 0 is skipped, so Min returns the shortest non-zero time, e.g. 90 and
         ' 120 give 90.
-        sqlStr = "Select Min(pb.ProductBuffetTime) as BuffetTime From " & productTableName & " od, ProductBuffetSetting pb Where od.TransactionID = " & _
+        sqlStr = "Select Min(pb.ProductBuffetTime) as BuffetTime From " & orderDetailTableName & " od, ProductBuffetSetting pb Where od.TransactionID = " & _
                     CStr(transID) & " AND od.ComputerID = " & CStr(transComID) & " AND  od.OrderStatusID IN (" & _
                     orderStatusID & ") " & _
                     "AND pb.ProductBuffetID = od.ProductID AND pb.ProductBuffetTime <> 0 "

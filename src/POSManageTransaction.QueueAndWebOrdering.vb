@@ -97,17 +97,17 @@ Partial Public Class POSManageTransaction
     ''' <remarks></remarks>
     Public Shared Function IsShopCanAddOrderAfterPaidTransaction(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal shopID As Integer) As Boolean
         Dim sql As String
-        Dim pptTable As DataTable
+        Dim propertyTable As DataTable
 
         sql = "Select PropertyValue  From ProgramPropertyValue Where ProgramTypeID = 1 AND PropertyID = 128" & _
          " AND KeyID = " & shopID
 
-        pptTable = dbUtil.List(sql, objCnn)
+        propertyTable = dbUtil.List(sql, objCnn)
 
-        If pptTable.Rows.Count = 0 Then
+        If propertyTable.Rows.Count = 0 Then
             Return False
         Else
-            If pptTable.Rows(0).Item("PropertyValue") = 1 Then
+            If propertyTable.Rows(0).Item("PropertyValue") = 1 Then
                 Return True
             Else
                 Return False
@@ -155,19 +155,19 @@ Partial Public Class POSManageTransaction
                                                         ByVal transComID As Integer) As DataTable
         Dim sql As String
         Dim maxHist As Integer
-        Dim customerTable As DataTable
+        Dim maxHistTable As DataTable
 
         sql = "Select Max(HistoryTrack) as MaxHist From TableNoForOrder Where TransactionID = " & transID & " AND ComputerID = " & transComID
 
-        customerTable = dbUtil.List(sql, objCnn)
+        maxHistTable = dbUtil.List(sql, objCnn)
 
-        If customerTable.Rows.Count = 0 Then
+        If maxHistTable.Rows.Count = 0 Then
             maxHist = 0
         Else
-            If IsDBNull(customerTable.Rows(0).Item("MaxHist")) Then
+            If IsDBNull(maxHistTable.Rows(0).Item("MaxHist")) Then
                 maxHist = 0
             Else
-                maxHist = customerTable.Rows(0).Item("MaxHist")
+                maxHist = maxHistTable.Rows(0).Item("MaxHist")
             End If
         End If
 
@@ -213,7 +213,7 @@ Partial Public Class POSManageTransaction
                                                               ByVal saleMode As Integer, ByVal defaultStartQueueNo As Integer, _
                                                               ByVal queueConfigID As Integer, ByVal hasUpdateQueueConfigID As Boolean) As Integer
         Dim sql As String
-        Dim qdTable As DataTable
+        Dim queueTable As DataTable
         Dim queueNo As Integer
         Dim anotherFieldNameSql, anotherValueSql, anotherConditionSql As String
 
@@ -231,9 +231,9 @@ Partial Public Class POSManageTransaction
             sql = "Select QueueIndex From QueueItemPPC Where ShopID = " & shopID & " AND QueueDate = " & saleDate & " AND SaleMode = " & saleMode & _
                 anotherConditionSql
 
-            qdTable = dbUtil.List(sql, objCnn)
+            queueTable = dbUtil.List(sql, objCnn)
 
-            If qdTable.Rows.Count = 0 Then
+            If queueTable.Rows.Count = 0 Then
                 queueNo = defaultStartQueueNo
 
                 ' We set QueueNo for the first day
@@ -249,7 +249,7 @@ Partial Public Class POSManageTransaction
                  saleDate & ", " & saleMode & anotherValueSql & ") "
                 dbUtil.sqlExecute(sql, objCnn)
             Else
-                queueNo = qdTable.Rows(0).Item("QueueIndex") + 1
+                queueNo = queueTable.Rows(0).Item("QueueIndex") + 1
 
                 UpdateQueueNumberForFastFood(dbUtil, objCnn, shopID, saleDate, _
                                                                    saleMode, queueNo, queueConfigID, hasUpdateQueueConfigID)
@@ -433,9 +433,9 @@ Partial Public Class POSManageTransaction
     Public Shared Function ListBuffetProductNameInOrderDetail(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
                                                            ByVal transID As Integer, ByVal transComID As Integer, ByVal isFrontTable As Boolean, ByVal langIDForProductName As Integer) As DataTable
 
-        Dim sql, orderStatusList, pdFieldName As String
+        Dim sql, orderStatusList, productNameField As String
         Dim tableName As String
-        Dim proTable As DataTable
+        Dim buffetProductTable As DataTable
 
         If isFrontTable = True Then
             tableName = "OrderDetailFront"
@@ -446,11 +446,11 @@ Partial Public Class POSManageTransaction
 
         Select Case langIDForProductName
             Case 0, 2
-                pdFieldName = "p.ProductName"
+                productNameField = "p.ProductName"
             Case 1
-                pdFieldName = "p.ProductName1"
+                productNameField = "p.ProductName1"
             Case Else
-                pdFieldName = "p.ProductName" & langIDForProductName
+                productNameField = "p.ProductName" & langIDForProductName
         End Select
 
         ' WE NOT INCLUDE STATUS = Bill is kOrderStatusPrintBill because's the product that has bill already can re-order again.
@@ -458,15 +458,15 @@ Partial Public Class POSManageTransaction
         orderStatusList = "2, 1, 5"
 
 
-        sql = "Select od.ProductID, " & pdFieldName & " as ProductName, Sum(od.Amount) as Amount, s.PositionPrefix, s.PrefixText From " & tableName & " od, ProductBuffetSetting pb, Products p, SaleMode s Where od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & " AND od.ProductID = p.ProductID AND " & _
+        sql = "Select od.ProductID, " & productNameField & " as ProductName, Sum(od.Amount) as Amount, s.PositionPrefix, s.PrefixText From " & tableName & " od, ProductBuffetSetting pb, Products p, SaleMode s Where od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & " AND od.ProductID = p.ProductID AND " & _
       " pb.ProductBuffetID = od.ProductID AND s.SaleModeID = od.SaleMode AND od.OrderStatusID IN (" & _
-      orderStatusList & ") Group By od.ProductID, " & pdFieldName & ", s.PositionPrefix, s.PrefixText Order By ProductName "
+      orderStatusList & ") Group By od.ProductID, " & productNameField & ", s.PositionPrefix, s.PrefixText Order By ProductName "
 
-        proTable = dbUtil.List(sql, objCnn)
+        buffetProductTable = dbUtil.List(sql, objCnn)
 
-        pRoMiSeUtil.pRoMiSeUtil.SetProductNameBySaleMode(proTable, "ProductName", "PrefixText")
+        pRoMiSeUtil.pRoMiSeUtil.SetProductNameBySaleMode(buffetProductTable, "ProductName", "PrefixText")
 
-        Return proTable
+        Return buffetProductTable
     End Function
 
     Public Shared Function OrderFromWebAPI_InsertOrderingCodeForQROrdering(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _

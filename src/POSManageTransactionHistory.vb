@@ -178,7 +178,7 @@ Public Class POSManageTransactionHistory
     ''' <remarks></remarks>
     Public Shared Function InsertDeleteOrderHistory(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal dtChangeDetailField As DataTable, ByVal transID As Integer, ByVal comID As Integer, ByVal orderDetailID() As Integer, ByVal delStaffID As Integer, _
                                             ByVal delComID As Integer, ByVal delTableID As Integer, ByVal delDateTime As Date, ByVal deleteFunction As Integer, ByVal delNote As String) As Integer
-        Dim orderPrice As Decimal
+        Dim orderAmount As Decimal
         Dim sSQL, sOrderDetailList, sProductName As String
         Dim sOtherProductNameList As String
         Dim dt, dtComment As DataTable
@@ -300,9 +300,9 @@ Public Class POSManageTransactionHistory
                 orderDateTime = Nothing
             End If
 
-            'orderPrice = Query OrderDetailFront < include MasterOrder, commentOrder> 
-            ' if orderPrice > dt.price then dt.price else orderPrice
-            orderPrice = dt.Rows(i).Item("Amount")
+            'orderAmount = Query OrderDetailFront < include MasterOrder, commentOrder> 
+            ' if orderAmount > dt.price then dt.price else orderAmount
+            orderAmount = dt.Rows(i).Item("Amount")
             If dtComment.Rows.Count <> 0 Then
                 'filter row if productID=0 then search by productName
                 ' but may has two or more productName Like "Cà Phê " and "Cà Phê"
@@ -315,14 +315,14 @@ Public Class POSManageTransactionHistory
                     dr = dtComment.Select("ProductID = " & dt.Rows(i).Item("ProductID") & " AND ProductSetType = " & dt.Rows(i).Item("ProductSetType"))
                 End If
                 If dr.Length > 0 Then
-                    orderPrice = dr(0).Item("Amount")
+                    orderAmount = dr(0).Item("Amount")
                 End If
             End If
             ' Each grouped row of dt becomes one history row, stamped with delDateTime, delStaffID
             ' and deleteFunction. The caller's objTrans is passed through and never committed
             ' here.
             InsertChangeOrderHistory(dbUtil, objCnn, objTrans, dtChangeDetailField, transID, comID, _
-                        dt.Rows(i).Item("ProductID"), sProductName, dt.Rows(i).Item("Price"), orderPrice, dt.Rows(i).Item("Amount"), delStaffID, delComID, delTableID, orderDateTime, delDateTime, _
+                        dt.Rows(i).Item("ProductID"), sProductName, dt.Rows(i).Item("Price"), orderAmount, dt.Rows(i).Item("Amount"), delStaffID, delComID, delTableID, orderDateTime, delDateTime, _
                         deleteFunction, delNote)
         Next
     End Function

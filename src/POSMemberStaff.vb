@@ -594,14 +594,14 @@ Public Class POSMemberStaff
         If oData.Rows.Count = 0 Then Return False
 
         Dim saleDate_BirthDay As Date
-        Dim birthDayInSaleYear As Integer
+        Dim birthDayDayOfMonth As Integer
         ' This clamps the day for a 29 February birthday in a year without one. A birthday of 29
         ' Feb 1992 with a sale in 2023 gives DaysInMonth(2023, 2) = 28, so 28 Feb 2023 is used.
-        birthDayInSaleYear = Math.Min(birthDay.Day, Date.DaysInMonth(saleDate.Year, birthDay.Month))
+        birthDayDayOfMonth = Math.Min(birthDay.Day, Date.DaysInMonth(saleDate.Year, birthDay.Month))
         ' The birthday is placed only in the sale's own year, so a window never reaches across New
         ' Year. A 31 Dec sale with a 1 Jan birthday is compared against 1 January of that same
         ' year, not the next one.
-        saleDate_BirthDay = New Date(saleDate.Year, birthDay.Month, birthDayInSaleYear)
+        saleDate_BirthDay = New Date(saleDate.Year, birthDay.Month, birthDayDayOfMonth)
 
         Dim i As Integer
         For i = 0 To oData.Rows.Count - 1

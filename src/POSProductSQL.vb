@@ -363,7 +363,7 @@ Public Class POSProductSQL
                             ByVal isTakeAway As Integer, ByVal orderBy As String) As DataTable
         Dim strSQL As String
         Dim strTakeAway As String
-        Dim strPorductGroupID As String
+        Dim strProductGroupID As String
         Dim dtTable As DataTable
 
 
@@ -376,9 +376,9 @@ Public Class POSProductSQL
         End If
 
         If groupOfProductGroupID <> "" Then
-            strPorductGroupID = " AND pg.ProductGroupID IN (" & groupOfProductGroupID & ") "
+            strProductGroupID = " AND pg.ProductGroupID IN (" & groupOfProductGroupID & ") "
         Else
-            strPorductGroupID = " "
+            strProductGroupID = " "
         End If
 
         Try
@@ -386,7 +386,7 @@ Public Class POSProductSQL
                     "FROM ProductLevelLinkProductGroup pgl, ProductGroup pg " & _
                     "Where pgl.ProductLevelID = " & shopID & _
                     " And pgl.ProductGroupID = pg.ProductGroupID AND " & _
-                        " pg.Deleted = 0 AND pg.ProductGroupActivate = 1 AND IsComment = 0 " & strTakeAway & strPorductGroupID & _
+                        " pg.Deleted = 0 AND pg.ProductGroupActivate = 1 AND IsComment = 0 " & strTakeAway & strProductGroupID & _
                     "Order by " & orderBy
 
             dtTable = dbUtil.List(strSQL, objCnn)
@@ -398,7 +398,7 @@ Public Class POSProductSQL
             strSQL = "SELECT ProductGroupID as GroupID, ProductGroupCode as GroupCode, ProductGroupName as GroupName " & _
                     "FROM ProductGroup pg " & _
                     "Where ProductLevelID = " & shopID & _
-                    " And Deleted = 0 AND ProductGroupActivate = 1 AND  IsComment = 0 " & strTakeAway & strPorductGroupID & _
+                    " And Deleted = 0 AND ProductGroupActivate = 1 AND  IsComment = 0 " & strTakeAway & strProductGroupID & _
                     "Order by " & orderBy
 
             Return dbUtil.List(strSQL, objCnn)
@@ -576,14 +576,14 @@ Public Class POSProductSQL
         Dim strProductSet, strProductGroupInProductLevelLinkGroup As String
         Dim strSQLQuery1, strSQLQuery2 As String
         Dim strProductActivateCondition As String
-        Dim cValue As String
+        Dim productSet As String
         Dim arrColumnSearch() As String
         Dim strColumnSearch As String
         Dim J As Integer
         Dim strColName As String
 
         pCode = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(pCode)
-        cValue = "2"
+        productSet = "2"
         If selProductSet <> "" Then
             strProductSet = " AND p.ProductSet IN (" & selProductSet & ") "
         Else
@@ -644,7 +644,7 @@ Public Class POSProductSQL
                     " INNER JOIN ProductGroup pg ON pd.ProductGroupID = pg.ProductGroupID " & _
                     " INNER JOIN ProductComponent pc ON p.ProductID = pc.MaterialID " & _
                     " INNER JOIN Products p2 ON pc.ProductID = p2.ProductID AND p2.ProductSet = " & _
-                        cValue & _
+                        productSet & _
                     " LEFT OUTER JOIN ProductPrice pp ON p.ProductID = pp.ProductID AND pp.MainPrice = 1 AND pp.SaleMode = " & saleMode & " AND  pp.FromDate <= " & saleDate & " AND pp.ToDate >= " & saleDate & " " & _
                     "Where p.Deleted = 0 AND p.ProductActivate = 0 AND pd.Deleted = 0 AND pg.Deleted = 0 AND p2.Deleted = 0 AND " & _
                     " (p.ProductExpireDateTime >= " & saleDate & " OR p.ProductExpireDateTime IS NULL) " & _
@@ -662,7 +662,7 @@ Public Class POSProductSQL
                     "Where p.Deleted = 0 AND p.ProductActivate = 0 AND pd.Deleted = 0 AND pg.Deleted = 0 AND " & _
                     " p.ProductDeptID = pd.ProductDeptID AND pd.ProductGroupID = pg.ProductGroupID AND " & _
                     " p.ProductID = pc.MaterialID AND pc.ProductID = p2.ProductID AND p2.ProductSet = " & _
-                        cValue & " AND p2.Deleted = 0 AND " & _
+                        productSet & " AND p2.Deleted = 0 AND " & _
                     " (p.ProductExpireDateTime >= " & saleDate & " OR p.ProductExpireDateTime IS NULL) " & _
                     strProductSet & strColumnSearch & strProductActivateCondition
         End If
@@ -709,10 +709,10 @@ Public Class POSProductSQL
         Dim strProductSet, strProductGroupInProductLevelLinkGroup As String
         Dim strSQLQuery1, strSQLQuery2 As String
         Dim strSearchCode As String
-        Dim cValue As String
+        Dim productSet As String
 
         pCode = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(pCode)
-        cValue = "2"
+        productSet = "2"
         If selProductSet <> "" Then
             strProductSet = " AND p.ProductSet IN (" & selProductSet & ") "
         Else
@@ -739,7 +739,7 @@ Public Class POSProductSQL
                     " INNER JOIN ProductGroup pg ON pd.ProductGroupID = pg.ProductGroupID " & _
                     " INNER JOIN ProductComponent pc ON p.ProductID = pc.MaterialID " & _
                     " INNER JOIN Products p2 ON pc.ProductID = p2.ProductID AND p2.ProductSet = " & _
-                        cValue & _
+                        productSet & _
                     " LEFT OUTER JOIN ProductPrice pp ON p.ProductID = pp.ProductID AND pp.MainPrice = 1 AND pp.SaleMode = " & saleMode & " AND  pp.FromDate <= " & saleDate & " AND pp.ToDate >= " & saleDate & " " & _
                     "Where p.Deleted = 0 AND " & strSearchCode & " AND p.ProductActivate = 0 AND pd.Deleted = 0 AND pg.Deleted = 0 AND  p2.Deleted = 0 AND " & _
                     " (p.ProductExpireDateTime >= " & saleDate & " OR p.ProductExpireDateTime IS NULL) " & _
@@ -757,7 +757,7 @@ Public Class POSProductSQL
                     "Where p.Deleted = 0 AND " & strSearchCode & " AND p.ProductActivate = 0 AND p.ProductDeptID = pd.ProductDeptID AND " & _
                     " pd.ProductGroupID = pg.ProductGroupID AND pd.Deleted = 0 AND pg.Deleted = 0 AND p2.Deleted = 0 AND " & _
                     " p.ProductID = pc.MaterialID AND pc.ProductID = p2.ProductID AND p2.ProductSet = " & _
-                        cValue & " AND " & _
+                        productSet & " AND " & _
                     " (p.ProductExpireDateTime >= " & saleDate & " OR p.ProductExpireDateTime IS NULL) " & _
                     strProductSet
         End If
@@ -802,10 +802,10 @@ Public Class POSProductSQL
         Dim previousProductID As Integer
         Dim strProductSet, strProductGroupInProductLevelLinkGroup As String
         Dim strSQLQuery1, strSQLQuery2 As String
-        Dim cValue As String
+        Dim productSet As String
 
         pName = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(pName)
-        cValue = "2"
+        productSet = "2"
         If selProductSet <> "" Then
             strProductSet = " AND p.ProductSet IN (" & selProductSet & ") "
         Else
@@ -826,7 +826,7 @@ Public Class POSProductSQL
                     " INNER JOIN ProductGroup pg ON pd.ProductGroupID = pg.ProductGroupID " & _
                     " INNER JOIN ProductComponent pc ON p.ProductID = pc.MaterialID " & _
                     " INNER JOIN Products p2 ON pc.ProductID = p2.ProductID AND p2.ProductSet = " & _
-                        cValue & _
+                        productSet & _
                     " LEFT OUTER JOIN ProductPrice pp ON p.ProductID = pp.ProductID AND pp.MainPrice = 1 AND pp.SaleMode = " & saleMode & " AND  pp.FromDate <= " & saleDate & " AND pp.ToDate >= " & saleDate & " " & _
                     "Where p.ProductName Like '" & pName & "%' And p.Deleted = 0 AND p.ProductActivate = 0 AND " & _
                     "p2.Deleted = 0 AND  pd.Deleted = 0 AND pg.Deleted = 0 AND (p.ProductExpireDateTime >= " & saleDate & " OR " & _
@@ -844,7 +844,7 @@ Public Class POSProductSQL
                     "Where p.ProductName Like '" & pName & "%' And p.Deleted = 0 AND p.ProductActivate = 0 AND " & _
                     " p.ProductDeptID = pd.ProductDeptID AND pd.ProductGroupID = pg.ProductGroupID AND " & _
                     " p.ProductID = pc.MaterialID AND pc.ProductID = p2.ProductID AND p2.ProductSet = " & _
-                        cValue & " AND " & _
+                        productSet & " AND " & _
                     " p2.Deleted = 0 AND pd.Deleted = 0 AND pg.Deleted = 0 AND (p.ProductExpireDateTime >= " & saleDate & " OR " & _
                     " p.ProductExpireDateTime IS NULL) " & strProductSet
         End If
@@ -957,7 +957,7 @@ Public Class POSProductSQL
 
     Public Shared Function StringForProductNameInSQLStatement(ByVal langIDForProductName _
                             As Integer) As String
-        Dim strLast As String
+        Dim fieldName As String
 
         Select Case langIDForProductName
             Case 0
@@ -965,15 +965,15 @@ Public Class POSProductSQL
                 StringForProductNameInSQLStatement = "p.ProductName"
 
             Case Else
-                strLast = "p.ProductName" & langIDForProductName
-                StringForProductNameInSQLStatement = "If ((" & strLast & " = '' OR " & _
-                                strLast & " IS NULL), p.ProductName, " & strLast & ") "
+                fieldName = "p.ProductName" & langIDForProductName
+                StringForProductNameInSQLStatement = "If ((" & fieldName & " = '' OR " & _
+                                fieldName & " IS NULL), p.ProductName, " & fieldName & ") "
         End Select
 
     End Function
 
     Public Shared Function StringForProductDeptNameInSQLStatement(ByVal langIDForProductDeptName As Integer) As String
-        Dim strLast As String
+        Dim fieldName As String
 
         Select Case langIDForProductDeptName
             Case 0
@@ -981,15 +981,15 @@ Public Class POSProductSQL
                 StringForProductDeptNameInSQLStatement = "pd.ProductDeptName"
 
             Case Else
-                strLast = "pd.ProductDeptName" & langIDForProductDeptName
-                StringForProductDeptNameInSQLStatement = "If ((" & strLast & " = '' OR " & _
-                                strLast & " IS NULL), pd.ProductDeptName, " & strLast & ") "
+                fieldName = "pd.ProductDeptName" & langIDForProductDeptName
+                StringForProductDeptNameInSQLStatement = "If ((" & fieldName & " = '' OR " & _
+                                fieldName & " IS NULL), pd.ProductDeptName, " & fieldName & ") "
         End Select
 
     End Function
 
     Public Shared Function StringForProductGroupNameInSQLStatement(ByVal langIDForProductGroupName As Integer) As String
-        Dim strLast As String
+        Dim fieldName As String
 
         Select Case langIDForProductGroupName
             Case 0
@@ -997,9 +997,9 @@ Public Class POSProductSQL
                 StringForProductGroupNameInSQLStatement = "pg.ProductGroupName"
 
             Case Else
-                strLast = "pg.ProductGroupName" & langIDForProductGroupName
-                StringForProductGroupNameInSQLStatement = "If ((" & strLast & " = '' OR " & _
-                                strLast & " IS NULL), pg.ProductGroupName, " & strLast & ") "
+                fieldName = "pg.ProductGroupName" & langIDForProductGroupName
+                StringForProductGroupNameInSQLStatement = "If ((" & fieldName & " = '' OR " & _
+                                fieldName & " IS NULL), pg.ProductGroupName, " & fieldName & ") "
         End Select
 
     End Function
