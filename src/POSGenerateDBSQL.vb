@@ -258,14 +258,9 @@ Public Class POSGenerateDBSQL
         ' One value per server field, in SHOW FIELDS order, so values line up with the list from
         ' GenerateAddColumnSQL.
         Dim addColumnString(TableStructure.Rows.Count - 1) As String
-        Dim cultureInfo As System.Globalization.CultureInfo
-        cultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
-        Dim indexArray As Integer
-        indexArray = 0
         For countColumn = 0 To TableStructure.Rows.Count - 1
-            addColumnString(indexArray) = GetStringDataFieldForAddSQL(TableStructure, UpdateData, RowIndex, countColumn)
-            indexArray = indexArray + 1
+            addColumnString(countColumn) = GetStringDataFieldForAddSQL(TableStructure, UpdateData, RowIndex, countColumn)
         Next
 
         Dim str As String

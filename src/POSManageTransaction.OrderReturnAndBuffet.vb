@@ -100,14 +100,14 @@ Partial Public Class POSManageTransaction
             Case 0, 2
                 productNameSQL = "p.ProductName"
             Case Else
-                Dim fieldName As String = "p.ProductName" & CStr(langIDForProductName)
+                Dim fieldName As String = "p.ProductName" & langIDForProductName
                 productNameSQL = "If ((" & fieldName & " = '' OR " & fieldName & " IS NULL), p.ProductName, " & fieldName & ") "
         End Select
         ' When isTempTable is True, comment links are not read and the rows come from
         ' OrderDetailFront. Otherwise they come from OrderDetail.
         If isTempTable = False Then
             sqlStr = "Select * From OrderCommentLinkFront Where TransactionID = " & _
-                     CStr(transID) & " AND ComputerID = " & CStr(transComID) & " AND  ProductSetType = " & _
+                     transID & " AND ComputerID = " & transComID & " AND  ProductSetType = " & _
                      CStr(ProductSetType.CommentForReturnProduct)
             dtOrderCommentID = dbUtil.List(sqlStr, objCnn)
 
@@ -136,10 +136,10 @@ Partial Public Class POSManageTransaction
         ' The work table is per POS computer (suffix posComID), so terminals do not share rows. It
         ' is dropped before it is created so rows left by an earlier call, including one that
         ' failed before the final drop, never join this result.
-        sqlStr = "Drop Table If Exists ReturnOrderDetailTemp" & CStr(posComID) & "; "
+        sqlStr = "Drop Table If Exists ReturnOrderDetailTemp" & posComID & "; "
         dbUtil.sqlExecute(sqlStr, objCnn)
 
-        sqlStr = "Create Table If Not Exists ReturnOrderDetailTemp" & CStr(posComID) & " (" & _
+        sqlStr = "Create Table If Not Exists ReturnOrderDetailTemp" & posComID & " (" & _
             "ProductID int NOT NULL, " & _
             "ProductName varchar(100), " & _
             "TotalAmount decimal(18, 4), " & _
@@ -157,13 +157,13 @@ Partial Public Class POSManageTransaction
         ' the net sum of their amounts, e.g. 3 and -1 give 2. OrderIDHasComment is 0 on these
         ' rows. Open-food lines (ProductID 0) have no Products row, so they are grouped by
         ' OtherFoodName and skip the CanReturnProduct check.
-        sqlStr = "Insert INTO ReturnOrderDetailTemp" & CStr(posComID) & "(ProductID, ProductName, TotalAmount, " & _
+        sqlStr = "Insert INTO ReturnOrderDetailTemp" & posComID & "(ProductID, ProductName, TotalAmount, " & _
                     " ProductSetType, OrderIDHasComment, SaleMode) " & _
                 "Select od.ProductID, " & productNameSQL & ", Sum(od.Amount) as Amount, " & _
                         "od.ProductSetType, 0 as OrderIDHasComment, od.SaleMode From " & _
                         orderDetailTableName & " od, Products p " & _
-                    "Where p.ProductID = od.ProductID AND od.TransactionID = " & CStr(transID) & _
-                        " AND   od.ComputerID = " & CStr(transComID) & " AND od.OrderStatusID IN (1) AND od.ProductID <> 0 AND   od.ProductSetType IN (" & productSetTypeInString & ") " & _
+                    "Where p.ProductID = od.ProductID AND od.TransactionID = " & transID & _
+                        " AND   od.ComputerID = " & transComID & " AND od.OrderStatusID IN (1) AND od.ProductID <> 0 AND   od.ProductSetType IN (" & productSetTypeInString & ") " & _
                             "AND p.CanReturnProduct = 1 AND  od.OrderDetailID NOT IN (" & _
                         orderIDCommentInString & ") AND od.SubRoomID IN (" & subRoomIDForSale & ") " & _
                 " Group by od.ProductID, p.ProductName, od.ProductSetType  " & _
@@ -171,8 +171,8 @@ Partial Public Class POSManageTransaction
                 "Select od.ProductID, od.OtherFoodName as ProductName, Sum(od.Amount) as Amount,  " & _
                         "od.ProductSetType, 0 as OrderIDHasComment, od.SaleMode From " & _
                     orderDetailTableName & " od " & _
-                    "Where od.ProductID = 0 AND od.TransactionID = " & CStr(transID) & _
-                    " AND   od.ComputerID = " & CStr(transComID) & " AND od.OrderStatusID IN (1) AND  od.OrderDetailID NOT IN (" & orderIDCommentInString & ") AND od.SubRoomID IN (" & subRoomIDForSale & ") " & _
+                    "Where od.ProductID = 0 AND od.TransactionID = " & transID & _
+                    " AND   od.ComputerID = " & transComID & " AND od.OrderStatusID IN (1) AND  od.OrderDetailID NOT IN (" & orderIDCommentInString & ") AND od.SubRoomID IN (" & subRoomIDForSale & ") " & _
                 " Group by od.OtherFoodName, od.ProductSetType "
         dbUtil.sqlExecute(sqlStr, objCnn)
 
@@ -181,36 +181,36 @@ Partial Public Class POSManageTransaction
             ' Lines that carry a return comment are never merged. Each gets its own row, and
             ' OrderIDHasComment holds its OrderDetailID so later returns can be matched to that
             ' exact line. Only positive amounts are copied here.
-            sqlStr = "Insert INTO ReturnOrderDetailTemp" & CStr(posComID) & "(ProductID, ProductName, TotalAmount, " & _
+            sqlStr = "Insert INTO ReturnOrderDetailTemp" & posComID & "(ProductID, ProductName, TotalAmount, " & _
                         " ProductSetType, OrderIDHasComment, SaleMode) " & _
                     "Select od.ProductID, " & productNameSQL & ", " & _
                            "od.Amount, " & _
                             "od.ProductSetType, od.OrderDetailID, od.SaleMode From " & _
                             orderDetailTableName & " od, Products p " & _
-                        "Where p.ProductID = od.ProductID AND od.TransactionID = " & CStr(transID) & _
-                            " AND   od.ComputerID = " & CStr(transComID) & " AND od.OrderStatusID IN (1) AND od.ProductID <> 0 AND   od.ProductSetType IN (" & productSetTypeInString & ") " & _
+                        "Where p.ProductID = od.ProductID AND od.TransactionID = " & transID & _
+                            " AND   od.ComputerID = " & transComID & " AND od.OrderStatusID IN (1) AND od.ProductID <> 0 AND   od.ProductSetType IN (" & productSetTypeInString & ") " & _
                                 "AND p.CanReturnProduct = 1 AND  od.OrderDetailID IN (" & _
                             orderIDCommentInString & ") AND od.Amount > 0 AND od.SubRoomID IN (" & subRoomIDForSale & ") " & _
                     " UNION " & _
                             "Select od.ProductID, od.OtherFoodName as ProductName, od.Amount, od.ProductSetType, " & _
                                 " od.OrderDetailID, od.SaleMode From " & _
                         orderDetailTableName & " od " & _
-                        "Where od.ProductID = 0 AND od.TransactionID = " & CStr(transID) & _
-                        " AND   od.ComputerID = " & CStr(transComID) & " AND od.OrderStatusID IN (1) AND  od.OrderDetailID IN (" & orderIDCommentInString & ") AND od.Amount > 0 AND od.SubRoomID IN (" & subRoomIDForSale & ") "
+                        "Where od.ProductID = 0 AND od.TransactionID = " & transID & _
+                        " AND   od.ComputerID = " & transComID & " AND od.OrderStatusID IN (1) AND  od.OrderDetailID IN (" & orderIDCommentInString & ") AND od.Amount > 0 AND od.SubRoomID IN (" & subRoomIDForSale & ") "
             dbUtil.sqlExecute(sqlStr, objCnn)
 
             'Update phan tra lai truoc
             sqlStr = "Select ort.ReturnFromOrderDetailID, Sum(od.Amount) as ReturnAmount From " & _
                 orderDetailTableName & " od, OrderReturnProductLinkTemp ort " & _
-                "Where od.TransactionID = " & CStr(transID) & _
-                " AND od.ComputerID = " & CStr(transComID) & _
+                "Where od.TransactionID = " & transID & _
+                " AND od.ComputerID = " & transComID & _
                 " AND  od.TransactionID = ort.TransactionID And od.ComputerID = ort.ComputerID AND " & _
                 " od.OrderDetailID = ort.OrderDetailID Group by ort.ReturnFromOrderDetailID "
             dtReturnOrderDetail = dbUtil.List(sqlStr, objCnn)
             ' There is one UPDATE per source line. ReturnFromOrderDetailID is matched against
             ' OrderIDHasComment, so uncommented rows (0) are never touched here.
             For i = 0 To dtReturnOrderDetail.Rows.Count - 1
-                sqlStr = "Update ReturnOrderDetailTemp" & CStr(posComID) & " Set TotalAmount = TotalAmount + " & CDec(dtReturnOrderDetail.Rows(i)("ReturnAmount")).ToString(System.Globalization.CultureInfo.InvariantCulture) & _
+                sqlStr = "Update ReturnOrderDetailTemp" & posComID & " Set TotalAmount = TotalAmount + " & CDec(dtReturnOrderDetail.Rows(i)("ReturnAmount")).ToString(System.Globalization.CultureInfo.InvariantCulture) & _
                     " Where OrderIDHasComment = " & dtReturnOrderDetail.Rows(i)("ReturnFromOrderDetailID")
                 dbUtil.sqlExecute(sqlStr, objCnn)
             Next i
@@ -219,8 +219,8 @@ Partial Public Class POSManageTransaction
         '*****************Them order ko co comment****************
         If dtOrderCommentID.Rows.Count <> 0 Then
             'Tao chuoi So luong order ko co comment da tra lai
-            sqlStr = "Select OrderDetailID From OrderReturnProductLinkTemp Where TransactionID = " & CStr(transID) & _
-                " AND ComputerID = " & CStr(transComID)
+            sqlStr = "Select OrderDetailID From OrderReturnProductLinkTemp Where TransactionID = " & transID & _
+                " AND ComputerID = " & transComID
             dtReturnOrderDetail = dbUtil.List(sqlStr, objCnn)
 
             orderIDCommentInString = ""
@@ -245,9 +245,9 @@ Partial Public Class POSManageTransaction
         sqlStr = "Select od.OrderDetailID, od.ProductID, ro.ProductName, od.Amount as ReturnAmount, " & _
                 " ro.TotalAmount as CurrentAmount, od.ProductSetType, od.OrderStatusID, od.SaleMode, " & _
                 " 0 as ReturnFromOrderDetailID, s.PositionPrefix, s.PrefixTextPrinting From " & _
-                orderDetailTableName & " od, ReturnOrderDetailTemp" & CStr(posComID) & " ro, SaleMode s " & _
+                orderDetailTableName & " od, ReturnOrderDetailTemp" & posComID & " ro, SaleMode s " & _
             "Where od.ProductID <> 0 AND ro.ProductID = od.ProductID AND od.TransactionID = " & _
-                CStr(transID) & " AND   od.ComputerID = " & CStr(transComID) & " AND od.Amount < 0" & _
+                transID & " AND   od.ComputerID = " & transComID & " AND od.Amount < 0" & _
                     " AND ro.OrderIDHasComment = 0 AND   od.OrderDetailID NOT IN (" & orderIDCommentInString & ") AND " & _
                     "od.SaleMode = s.SaleModeID AND   od.SubRoomID IN (" & subRoomIDForSale & ") " & _
                 " UNION " & _
@@ -255,9 +255,9 @@ Partial Public Class POSManageTransaction
                         "od.Amount as ReturnAmount, " & _
                         " ro.TotalAmount as CurrentAmount, od.ProductSetType, od.OrderStatusID, od.SaleMode, " & _
                             " 0 as ReturnFromOrderDetailID, s.PositionPrefix, s.PrefixTextPrinting From " & _
-                        orderDetailTableName & " od, ReturnOrderDetailTemp" & CStr(posComID) & " ro, SaleMode s " & _
-                        "Where od.ProductID = 0 AND od.TransactionID = " & CStr(transID) & _
-                            " AND  od.ComputerID = " & CStr(transComID) & " AND od.Amount < 0 AND " & _
+                        orderDetailTableName & " od, ReturnOrderDetailTemp" & posComID & " ro, SaleMode s " & _
+                        "Where od.ProductID = 0 AND od.TransactionID = " & transID & _
+                            " AND  od.ComputerID = " & transComID & " AND od.Amount < 0 AND " & _
                             "ro.ProductName = od.OtherFoodName AND  ro.OrderIDHasComment = 0 AND od.OrderDetailID NOT IN (" & _
                         orderIDCommentInString & ") AND od.SaleMode = s.SaleModeID AND " & _
                         " od.SubRoomID IN (" & subRoomIDForSale & ") "
@@ -268,10 +268,10 @@ Partial Public Class POSManageTransaction
                 "Select od.OrderDetailID, od.ProductID, ro.ProductName, od.Amount as ReturnAmount, " & _
                 " ro.TotalAmount as CurrentAmount, od.ProductSetType, od.OrderStatusID, od.SaleMode, " & _
                 " ort.ReturnFromOrderDetailID, s.PositionPrefix, s.PrefixTextPrinting From " & _
-                orderDetailTableName & " od, ReturnOrderDetailTemp" & CStr(posComID) & " ro, SaleMode s, " & _
+                orderDetailTableName & " od, ReturnOrderDetailTemp" & posComID & " ro, SaleMode s, " & _
                 " OrderReturnProductLinkTemp ort " & _
             "Where od.ProductID <> 0 AND ro.ProductID = od.ProductID AND od.TransactionID = " & _
-                CStr(transID) & " AND  od.ComputerID = " & CStr(transComID) & " AND od.Amount < 0 AND " & _
+                transID & " AND  od.ComputerID = " & transComID & " AND od.Amount < 0 AND " & _
                     "od.TransactionID = ort.TransactionID And " & _
                     " od.ComputerID = ort.ComputerID AND od.OrderDetailID = ort.OrderDetailID AND " & _
                     " ro.OrderIDHasComment = ort.ReturnFromOrderDetailID AND od.SaleMode = s.SaleModeID AND " & _
@@ -281,10 +281,10 @@ Partial Public Class POSManageTransaction
                         "od.Amount as ReturnAmount, " & _
                         " ro.TotalAmount as CurrentAmount, od.ProductSetType, od.OrderStatusID, od.SaleMode, " & _
                             " ort.ReturnFromOrderDetailID, s.PositionPrefix, s.PrefixTextPrinting From " & _
-                        orderDetailTableName & " od, ReturnOrderDetailTemp" & CStr(posComID) & " ro, SaleMode s, " & _
+                        orderDetailTableName & " od, ReturnOrderDetailTemp" & posComID & " ro, SaleMode s, " & _
                          " OrderReturnProductLinkTemp ort " & _
-                        "Where od.ProductID = 0 AND od.TransactionID = " & CStr(transID) & _
-                            " AND   od.ComputerID = " & CStr(transComID) & " AND od.Amount < 0 AND " & _
+                        "Where od.ProductID = 0 AND od.TransactionID = " & transID & _
+                            " AND   od.ComputerID = " & transComID & " AND od.Amount < 0 AND " & _
                             "ro.ProductName = od.OtherFoodName AND  od.TransactionID = ort.TransactionID AND " & _
                             " od.ComputerID = ort.ComputerID AND od.OrderDetailID = ort.OrderDetailID AND " & _
                             " ro.OrderIDHasComment = ort.ReturnFromOrderDetailID AND od.SaleMode = s.SaleModeID AND " & _
@@ -304,11 +304,11 @@ Partial Public Class POSManageTransaction
         Next i
 
         'Tao ket qua tra ve gom nhung product con co the tra lai
-        sqlStr = "Select r.*, s.PositionPrefix, s.PrefixTextPrinting From ReturnOrderDetailTemp" & CStr(posComID) & " r, SaleMode s Where r.SaleMode = s.SaleModeID Order by ProductName, ProductID "
+        sqlStr = "Select r.*, s.PositionPrefix, s.PrefixTextPrinting From ReturnOrderDetailTemp" & posComID & " r, SaleMode s Where r.SaleMode = s.SaleModeID Order by ProductName, ProductID "
 
         dtReturnOrderDetail = dbUtil.List(sqlStr, objCnn)
 
-        sqlStr = "Drop Table If Exists ReturnOrderDetailTemp" & CStr(posComID) & "; "
+        sqlStr = "Drop Table If Exists ReturnOrderDetailTemp" & posComID & "; "
         dbUtil.sqlExecute(sqlStr, objCnn)
         Return dtReturnOrderDetail
     End Function
@@ -323,9 +323,9 @@ Partial Public Class POSManageTransaction
                                               ByVal newOrderAmount As Decimal) As Integer
         Dim sqlStr As String
         sqlStr = "Update OrderDetailFront Set Amount = " & newOrderAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & _
-                " Where OrderDetailID = " & CStr(orderID) & _
-                " AND TransactionID = " & CStr(transID) & _
-                " AND ComputerID = " & CStr(transComID)
+                " Where OrderDetailID = " & orderID & _
+                " AND TransactionID = " & transID & _
+                " AND ComputerID = " & transComID
         Return dbUtil.sqlExecute(sqlStr, objCnn, objTrans)
     End Function
 
@@ -337,9 +337,9 @@ Partial Public Class POSManageTransaction
                                           ByVal newOrderAmount As Decimal) As Integer
         Dim sqlStr As String
         sqlStr = "Update OrderDetailFront Set Amount = " & newOrderAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & _
-                " Where OrderDetailID = " & CStr(orderID) & _
-                " AND TransactionID = " & CStr(transID) & _
-                " AND ComputerID = " & CStr(transComID)
+                " Where OrderDetailID = " & orderID & _
+                " AND TransactionID = " & transID & _
+                " AND ComputerID = " & transComID
         Return dbUtil.sqlExecute(sqlStr, objCnn)
     End Function
 
@@ -355,7 +355,7 @@ Partial Public Class POSManageTransaction
         Dim dtOrderInfo As DataTable
         Dim sqlStr As String
         sqlStr = "Select Sum(od.Amount) as TotalAmount From OrderDetailFront od, ProductBuffetSetting pb Where od.TransactionID = " & _
-                    CStr(transID) & " AND od.ComputerID = " & CStr(transComID) & " AND  od.OrderStatusID IN (" & _
+                    transID & " AND od.ComputerID = " & transComID & " AND  od.OrderStatusID IN (" & _
                     orderStatusID & ") " & _
                     "AND pb.ProductBuffetID = od.ProductID "
         dtOrderInfo = dbUtil.List(sqlStr, objCnn)
@@ -382,7 +382,7 @@ Partial Public Class POSManageTransaction
         sqlStr = "Select pb.ProductBuffetID, pb.ExtentTimeEvery, pb.ExtentTimeRoundUp, pb.ExtentProductID, Sum(od.Amount) as TotalAmount " & _
                  "From OrderDetailFront od, ProductBuffetSetting pb " & _
                  "Where od.TransactionID = " & _
-                CStr(transID) & " AND od.ComputerID = " & CStr(transComID) & " AND  od.OrderStatusID IN (" & _
+                transID & " AND od.ComputerID = " & transComID & " AND  od.OrderStatusID IN (" & _
                 orderStatusID & ") " & _
                 "AND pb.ProductBuffetID = od.ProductID AND od.ProductID <> pb.ExtentProductID " & _
                 "Group by pb.ProductBuffetID, pb.ExtentTimeEvery, pb.ExtentTimeRoundUp, pb.ExtentProductID "
@@ -407,7 +407,7 @@ Partial Public Class POSManageTransaction
         ' A buffet time of 0 is skipped, so Min returns the shortest non-zero time, e.g. 90 and
         ' 120 give 90.
         sqlStr = "Select Min(pb.ProductBuffetTime) as BuffetTime From " & orderDetailTableName & " od, ProductBuffetSetting pb Where od.TransactionID = " & _
-                    CStr(transID) & " AND od.ComputerID = " & CStr(transComID) & " AND  od.OrderStatusID IN (" & _
+                    transID & " AND od.ComputerID = " & transComID & " AND  od.OrderStatusID IN (" & _
                     orderStatusID & ") " & _
                     "AND pb.ProductBuffetID = od.ProductID AND pb.ProductBuffetTime <> 0 "
 
@@ -445,7 +445,7 @@ Partial Public Class POSManageTransaction
         sqlStr = " Select Max(InputID) as MaxInput From TableNoForOrder tfo, OrderTransactionFront trans Where trans.TransactionID = tfo.TransactionID And trans.TransactionStatusID IN (" & _
             transStatus & ") AND " & _
             " trans.ComputerID = tfo.ComputerID AND trans.Deleted = 0 AND trans.ShopID = " & shopID & _
-            " AND tfo.TableNo = " & CStr(tableID)
+            " AND tfo.TableNo = " & tableID
         dtOrderInfo = dbUtil.List(sqlStr, objCnn)
         If dtOrderInfo.Rows.Count = 0 Then
             inputID = 0
@@ -458,7 +458,7 @@ Partial Public Class POSManageTransaction
         End If
         ' With no match, InputID 0 is looked up, so the result is empty unless a row has InputID
         ' 0. Callers must check Rows.Count.
-        sqlStr = "Select TransactionID, ComputerID From TableNoForOrder Where InputID = " & CStr(inputID)
+        sqlStr = "Select TransactionID, ComputerID From TableNoForOrder Where InputID = " & inputID
         dtOrderInfo = dbUtil.List(sqlStr, objCnn)
         Return dtOrderInfo
     End Function
@@ -469,12 +469,11 @@ Partial Public Class POSManageTransaction
           ByVal changeNote As String, ByVal shopID As Integer, _
           ByVal changeDate As String, ByVal updateDate As Date) As Integer
         Dim sqlStr As String
-        Dim newOrderID As Integer
 
         ' Any earlier link for this change bill is removed first, so this method leaves at most
         ' one link per change transaction and computer.
-        sqlStr = "Delete From ChangeReturnTransactionLink Where ChangeTransactionID = " & CStr(transID) & _
-                " AND ChangeComputerID = " & CStr(transComID)
+        sqlStr = "Delete From ChangeReturnTransactionLink Where ChangeTransactionID = " & transID & _
+                " AND ChangeComputerID = " & transComID
         dbUtil.sqlExecute(sqlStr, objCnn)
 
         ' changeNote passes through ReplaceSuitableStringForSQL and updateDate through
@@ -482,24 +481,23 @@ Partial Public Class POSManageTransaction
         ' SQL value.
         sqlStr = "Insert INTO ChangeReturnTransactionLink(ChangeTransactionID, ChangeComputerID, " & _
                 "FromTransactionID, FromComputerID, ChangeNote, ShopID, ChangeDate, UpdateDate) " & _
-                "VALUES(" & CStr(transID) & ", " & CStr(transComID) & ", " & CStr(fromTransID) & _
-                ", " & CStr(fromTransComID) & _
-                ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(changeNote) & "', " & CStr(shopID) & _
+                "VALUES(" & transID & ", " & transComID & ", " & fromTransID & _
+                ", " & fromTransComID & _
+                ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(changeNote) & "', " & shopID & _
                 ", " & changeDate & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(updateDate) & ")"
         dbUtil.sqlExecute(sqlStr, objCnn)
 
-        Return newOrderID
+        Return 0
     End Function
     Public Shared Function DeleteChangeTransactionOrderLink(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
           ByVal transID As Integer, ByVal transComID As Integer) As Integer
         Dim sqlStr As String
-        Dim newOrderID As Integer
 
         ' Removes every order-line link recorded for this change bill.
-        sqlStr = "Delete From ChangeReturnOrderDetailLink Where ChangeTransactionID = " & CStr(transID) & _
-                " AND ChangeComputerID = " & CStr(transComID)
+        sqlStr = "Delete From ChangeReturnOrderDetailLink Where ChangeTransactionID = " & transID & _
+                " AND ChangeComputerID = " & transComID
         dbUtil.sqlExecute(sqlStr, objCnn)
 
-        Return newOrderID
+        Return 0
     End Function
 End Class

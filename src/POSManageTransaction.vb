@@ -51,11 +51,10 @@ Partial Public Class POSManageTransaction
     Public Shared Function GetTableName(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySqlConnection, ByVal tableID As Integer) As String
         Dim sql As String
         Dim dt As DataTable
-        Dim i As Integer
         sql = "Select TableID, TableName From TableNo Where TableID = " & tableID
         dt = dbUtil.List(sql, objCnn)
         If dt.Rows.Count > 0 Then
-            Return dt.Rows(i).Item("TableName")
+            Return dt.Rows(0).Item("TableName")
         Else
             Return ""
         End If

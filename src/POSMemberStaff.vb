@@ -533,12 +533,6 @@ Public Class POSMemberStaff
                                  memberGroupCondition & _
                             " Order By ma.SettingID DESC "
             Case -99
-                Dim memberGroupCondition As String
-                If memberGroupID > 0 Then
-                    memberGroupCondition = " AND mg.MemberGroupID = " & memberGroupID
-                Else : memberGroupCondition = " "
-                End If
-
                 strSQL = "Select ma.*, -1 as MemberGroupID " & _
                             "From MemberActivateRenewSetting ma  " & _
                             "Where ma.Deleted = 0 " & _

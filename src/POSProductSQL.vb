@@ -222,8 +222,8 @@ Public Class POSProductSQL
         strSQL = "Select p.*, pc.FlexibleProductPrice, pc.FlexibleProductIncludePrice as FlexibleIncludePrice, pc.MaterialAmount as ProductAmount,  pc.ShowOnOrder, pc.DataType, " & _
                     "pp.ProductPrice, pp.PriceRemark, pc.PGroupID, 0 as ButtonOrder, 0 as ButtonColorCode " & _
                     "From Products p JOIN ProductComponent pc ON p.ProductID = pc.MaterialID " & _
-                    " LEFT OUTER JOIN ProductPrice pp ON pp.ProductID = p.ProductID AND pp.MainPrice = 1 AND pp.SaleMode = " & (saleMode) & " AND  pp.FromDate <= " & strSaleDate & " AND pp.ToDate >= " & strSaleDate & " " & _
-                    "Where pc.ProductID = " & productID & " AND p.Deleted = 0 AND pc.SaleMode = " & (saleMode) & " AND pc.PGroupID = " & pGroupID & " AND " & _
+                    " LEFT OUTER JOIN ProductPrice pp ON pp.ProductID = p.ProductID AND pp.MainPrice = 1 AND pp.SaleMode = " & saleMode & " AND  pp.FromDate <= " & strSaleDate & " AND pp.ToDate >= " & strSaleDate & " " & _
+                    "Where pc.ProductID = " & productID & " AND p.Deleted = 0 AND pc.SaleMode = " & saleMode & " AND pc.PGroupID = " & pGroupID & " AND " & _
                     " (p.ProductExpireDateTime >= " & strSaleDate & " OR p.ProductExpireDateTime IS NULL) " & _
                     "Order by pc.Ordering, p.ProductName "
 
@@ -244,9 +244,9 @@ Public Class POSProductSQL
         strSQL = "Select p.*, pc.FlexibleProductPrice, pc.FlexibleProductIncludePrice as FlexibleIncludePrice, pc.MaterialAmount as ProductAmount,  pc.ShowOnOrder, pc.DataType, " & _
                     "pp.ProductPrice, pp.PriceRemark, pc.PGroupID,  IF (f.ButtonOrder IS NULL, 100000, f.ButtonOrder) as ButtonOrder, IF (f.ButtonColorCode IS NULL, 0, f.ButtonColorCode) as ButtonColorCode " & _
                     "From Products p JOIN ProductComponent pc ON p.ProductID = pc.MaterialID " & _
-                    " LEFT OUTER JOIN ProductPrice pp ON pp.ProductID = p.ProductID AND pp.MainPrice = 1 AND pp.SaleMode = " & (saleMode) & " AND  pp.FromDate <= " & strSaleDate & " AND pp.ToDate >= " & strSaleDate & " " & _
+                    " LEFT OUTER JOIN ProductPrice pp ON pp.ProductID = p.ProductID AND pp.MainPrice = 1 AND pp.SaleMode = " & saleMode & " AND  pp.FromDate <= " & strSaleDate & " AND pp.ToDate >= " & strSaleDate & " " & _
                     " LEFT OUTER JOIN FavoriteProducts f ON p.ProductID = f.ProductID AND f.ComputerType= 2 " & _
-                    "Where pc.ProductID = " & productID & " AND p.Deleted = 0 AND pc.SaleMode = " & (saleMode) & " AND pc.PGroupID = " & pGroupID & " AND " & _
+                    "Where pc.ProductID = " & productID & " AND p.Deleted = 0 AND pc.SaleMode = " & saleMode & " AND pc.PGroupID = " & pGroupID & " AND " & _
                     " (p.ProductExpireDateTime >= " & strSaleDate & " OR p.ProductExpireDateTime IS NULL) " & _
                     "Order by ButtonOrder, pc.Ordering, p.ProductOrdering, p.ProductName "
 
