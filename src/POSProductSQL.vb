@@ -23,16 +23,16 @@ Public Class POSProductSQL
                                              ByVal productCode() As String) As DataTable
         Dim strSQL As String
         Dim I As Integer
-        Dim groupID As String
+        Dim groupOfProductCode As String
 
         If productCode.Length = 0 Then Return New DataTable
-        groupID = ""
+        groupOfProductCode = ""
         For I = 0 To productCode.Length - 1
-            groupID = groupID & "'" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(productCode(I)) & "', "
+            groupOfProductCode = groupOfProductCode & "'" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(productCode(I)) & "', "
         Next
-        groupID = Mid(groupID, 1, Len(groupID) - 2)
+        groupOfProductCode = Mid(groupOfProductCode, 1, Len(groupOfProductCode) - 2)
 
-        strSQL = "SELECT * FROM Products Where ProductCode IN (" & groupID & ") AND Deleted = 0 "
+        strSQL = "SELECT * FROM Products Where ProductCode IN (" & groupOfProductCode & ") AND Deleted = 0 "
         Return dbUtil.List(strSQL, objCnn)
 
     End Function
