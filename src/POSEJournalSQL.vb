@@ -545,7 +545,7 @@ Public Class POSEJournalSQL
               serviceChargeVAT.ToString(ci) & ", " & _
               paymentAmount.ToString(ci) & ", " & _
               paymentVAT.ToString(ci) & ", " & _
-              "0" & ", " & _
+              "0, " & _
               fullTaxStatus & ", " & _
               updateDate & ")"
 

@@ -46,7 +46,7 @@ Partial Public Class POSManageTransaction
         ' is deposit orders, a constant 0 is selected instead, so the result always has an
         ' OrderGroupID column.
         If fromDepositOrderTable = False Then
-            strSQL = "Show Fields From " + "OrderDetailFront" + " Where Field = 'OrderGroupID' "
+            strSQL = "Show Fields From OrderDetailFront Where Field = 'OrderGroupID' "
             dtProductTemp = dbUtil.List(strSQL, objCnn)
             If dtProductTemp.Rows.Count = 0 Then
                 orderGroupIDField = ", 0 as OrderGroupID "
@@ -64,9 +64,9 @@ Partial Public Class POSManageTransaction
             Case 0, 2
                 productNameField = "p.ProductName"
             Case 1
-                productNameField = "If ((" & "p.ProductName1" & " = '' OR " & "p.ProductName1" & " IS NULL), p.ProductName, " & "p.ProductName1" & ") "
+                productNameField = "If ((p.ProductName1 = '' OR p.ProductName1 IS NULL), p.ProductName, p.ProductName1) "
             Case Else
-                productNameField = "If ((" & "p.ProductName" & langIDForProductName & " = '' OR " & "p.ProductName" & langIDForProductName & " IS NULL), p.ProductName, " & "p.ProductName" & langIDForProductName & ") "
+                productNameField = "If ((p.ProductName" & langIDForProductName & " = '' OR p.ProductName" & langIDForProductName & " IS NULL), p.ProductName, p.ProductName" & langIDForProductName & ") "
         End Select
 
         productScreenNameField = ""
@@ -74,9 +74,9 @@ Partial Public Class POSManageTransaction
             Case 0, 2
                 productScreenNameField &= "p.ProductName as ProductScreenName, "
             Case 1
-                productScreenNameField &= "If ((" & "p.ProductName1" & " = '' OR " & "p.ProductName1" & " IS NULL), p.ProductName, " & "p.ProductName1" & ") as ProductScreenName, "
+                productScreenNameField &= "If ((p.ProductName1 = '' OR p.ProductName1 IS NULL), p.ProductName, p.ProductName1) as ProductScreenName, "
             Case Else
-                productScreenNameField &= "If ((" & "p.ProductName" & langIDForProductScreenName & " = '' OR " & "p.ProductName" & langIDForProductScreenName & " IS NULL), p.ProductName, " & "p.ProductName" & langIDForProductScreenName & ") as ProductScreenName, "
+                productScreenNameField &= "If ((p.ProductName" & langIDForProductScreenName & " = '' OR p.ProductName" & langIDForProductScreenName & " IS NULL), p.ProductName, p.ProductName" & langIDForProductScreenName & ") as ProductScreenName, "
         End Select
         ' Each ProductName1 to ProductName3 falls back to ProductName when the column is absent.
         ' Every select then has the same column list, which the UNIONs and the later insert depend
@@ -208,7 +208,7 @@ Partial Public Class POSManageTransaction
                           productNameField & " as ProductName, " &
                           productScreenNameField &
                           " oc.CommentForOrderID, s.PositionPrefix, s.PrefixText, p.RequireAddAmountForProduct " &
-                          "From " & "OrderDetailFront" & " od, Products p, OrderCommentLinkFront oc, SaleMode s " &
+                          "From OrderDetailFront od, Products p, OrderCommentLinkFront oc, SaleMode s " &
                           "Where " &
                           "od.OrderDetailID = oc.OrderDetailID AND " &
                           " od.TransactionID = oc.TransactionID AND od.ComputerID = oc.ComputerID AND " &
@@ -277,19 +277,19 @@ Partial Public Class POSManageTransaction
                         productNameField & " as ProductName, " &
                         productScreenNameField &
                         " oc.CommentForOrderID, s.PositionPrefix, s.PrefixText, p.RequireAddAmountForProduct " &
-                        "From SelectTransactionForOrder" & posComID & " ot, " & "OrderDetailFront" & " od, Products p, OrderCommentLinkFront oc, SaleMode s " &
+                        "From SelectTransactionForOrder" & posComID & " ot, OrderDetailFront od, Products p, OrderCommentLinkFront oc, SaleMode s " &
                         "Where " &
                         "od.OrderDetailID = oc.OrderDetailID AND " &
                         " od.TransactionID = oc.TransactionID AND od.ComputerID = oc.ComputerID AND " &
                         " od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID AND " &
                         " od.ProductID = p.ProductID AND od.Deleted = 0 AND oc.CommentForOrderID <> 0 AND " &
-                        " s.SaleModeID = od.SaleMode" & " Order by od.TransactionID, od.ComputerID, oc.CommentForOrderID DESC "
+                        " s.SaleModeID = od.SaleMode Order by od.TransactionID, od.ComputerID, oc.CommentForOrderID DESC "
             Else
                 strSQL = "Select od.TransactionID, od.ComputerID, od.DepositOrderID as OrderDetailID, od.ProductSetType, p.ProductCode, " &
                         productNameField & " as ProductName, " &
                         productScreenNameField &
                         " oc.CommentForOrderID, s.PositionPrefix, s.PrefixText, p.RequireAddAmountForProduct " &
-                        "From SelectTransactionForOrder" & posComID & " ot, " & "DepositOrderDetail od, Products p, DepositOrderCommentDetailLink oc, SaleMode s " &
+                        "From SelectTransactionForOrder" & posComID & " ot, DepositOrderDetail od, Products p, DepositOrderCommentDetailLink oc, SaleMode s " &
                         "Where " &
                         "od.DepositOrderID = oc.OrderDetailID AND " &
                         " od.TransactionID = oc.TransactionID AND od.ComputerID = oc.ComputerID AND " &

@@ -391,7 +391,7 @@ Partial Public Class POSManageTransaction
         " p2.ProductCode as NotOrderProductCode, p2.ProductName as NotOrderProductName From OrderDetailFront od, ProductNotOrderTogether pd, Products p, Products p2 " & _
         "Where od.TransactionID = " & transID & " AND od.ComputerID = " & transComID & " AND pd.ProductID IN (" & groupOfProductID & ") AND  od.ProductID = pd.NotTogetherProductID AND od.ProductID = p.ProductID" & _
         " AND pd.ProductID = p2.ProductID AND " & _
-        " od.OrderStatusID IN (" & orderStatusList & ")" & " AND od.ProductID <> 0 " & _
+        " od.OrderStatusID IN (" & orderStatusList & ") AND od.ProductID <> 0 " & _
         "Order By OrderDetailID "
 
         Return dbUtil.List(sql, objCnn)

@@ -8,7 +8,7 @@ Public Class POSSyncAndActionDataSQL
 
     'Insert SyncDataLogFront
     Public Shared Function InsertSyncDataLogFront(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal productLevelID As Integer, ByVal syncType As Integer, ByVal syncTime As String, ByVal keyID1 As Integer, ByVal keyID2 As Integer, ByVal keyID3 As Integer, ByVal keyID4 As Integer, ByVal keyText As String, ByVal syncNote As String, ByVal insertDate As String) As Integer
-        Dim sqlString As String = "Insert INTO SyncDataLogFront(ProductLevelID, SyncType, SyncTime, SyncSuccess, KeyID1, KeyID2, KeyID3, KeyID4, KeyText, " & " SyncNote, InsertDate, UpdateDate) VALUES(" & productLevelID & ", " & syncType & ", " & syncTime & ", 0, " & keyID1 & ", " & keyID2 & ", " & keyID3 & ", " & keyID4 & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(keyText) & "', " & "'" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(syncNote) & "', " & insertDate & ", " & insertDate & ")  "
+        Dim sqlString As String = "Insert INTO SyncDataLogFront(ProductLevelID, SyncType, SyncTime, SyncSuccess, KeyID1, KeyID2, KeyID3, KeyID4, KeyText,  SyncNote, InsertDate, UpdateDate) VALUES(" & productLevelID & ", " & syncType & ", " & syncTime & ", 0, " & keyID1 & ", " & keyID2 & ", " & keyID3 & ", " & keyID4 & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(keyText) & "', '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(syncNote) & "', " & insertDate & ", " & insertDate & ")  "
         InsertSyncDataLogFront = dbUtil.sqlExecute(sqlString, objCnn, objTrans)
     End Function
 
@@ -33,7 +33,7 @@ Public Class POSSyncAndActionDataSQL
     Public Shared Function InsertActionDataLog(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal actionType As Integer, ByVal keyID1 As Integer, ByVal keyID2 As Integer, ByVal keyID3 As Integer, ByVal keyID4 As Integer, ByVal keyText As String, ByVal actionNote As String, ByVal actionTime As String, ByVal shopID As Integer, ByVal staffID As Integer) As Integer
         Dim actionUDID As String = POSUtilSQL.CreateNewGUID
         actionUDID = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(actionUDID)
-        Dim sqlString As String = "Insert INTO ActionDataLog(ActionUDID, ActionType, KeyID1, KeyID2, KeyID3, KeyID4, KeyText, ActionNote, ActionTime, ActionAtShopID, ActionStaffID) VALUES('" & actionUDID & "', " & actionType & ", " & keyID1 & ", " & keyID2 & ", " & keyID3 & ", " & keyID4 & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(keyText) & "', " & "'" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(actionNote) & "', " & actionTime & ", " & shopID & ", " & staffID & ")  "
+        Dim sqlString As String = "Insert INTO ActionDataLog(ActionUDID, ActionType, KeyID1, KeyID2, KeyID3, KeyID4, KeyText, ActionNote, ActionTime, ActionAtShopID, ActionStaffID) VALUES('" & actionUDID & "', " & actionType & ", " & keyID1 & ", " & keyID2 & ", " & keyID3 & ", " & keyID4 & ", '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(keyText) & "', '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(actionNote) & "', " & actionTime & ", " & shopID & ", " & staffID & ")  "
         InsertActionDataLog = dbUtil.sqlExecute(sqlString, objCnn, objTrans)
     End Function
 
