@@ -206,7 +206,7 @@ Public Class POSManageTransactionHistory
 
         sSQL = "Select OrderDetailID From OrderCommentLinkFront " & _
                 " Where CommentForOrderID IN (" & sOrderDetailList & ")" & _
-                " AND ProductSetType = " & ProductSetType.CommentForReturnProduct & _
+                " AND ProductSetType = " & CStr(ProductSetType.CommentForReturnProduct) & _
                 " AND TransactionID = " & transID & _
                 " AND  ComputerID = " & comID
         dtComment = dbUtil.List(sSQL, objCnn, objTrans)
